@@ -1,0 +1,56 @@
+Partial Public Class DesktopModules_Spread_CampaignTracking_URLSub
+
+    '''<summary>
+    '''lbSort control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lbSort As Global.System.Web.UI.WebControls.Label
+
+    '''<summary>
+    '''lbRow control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lbRow As Global.System.Web.UI.WebControls.Label
+
+    '''<summary>
+    '''lbReferer control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents lbReferer As Global.System.Web.UI.WebControls.Label
+
+    '''<summary>
+    '''gvSubscriber control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents gvSubscriber As Global.System.Web.UI.WebControls.GridView
+
+    '''<summary>
+    '''ddlRecord control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents ddlRecord As Global.System.Web.UI.WebControls.DropDownList
+
+    '''<summary>
+    '''bPrevious control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents bPrevious As Global.System.Web.UI.WebControls.Button
+End Class

@@ -1,0 +1,4 @@
+Partial Public Class Management_Subscription_AddSubscription
+    Inherits System.Web.UI.Page
+
+End Class

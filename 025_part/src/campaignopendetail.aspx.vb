@@ -1,0 +1,3 @@
+Partial Class DesktopModules_Spread_CampaignOpenDetail
+    Inherits System.Web.UI.Page
+End Class

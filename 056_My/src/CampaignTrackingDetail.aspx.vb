@@ -1,0 +1,4 @@
+Partial Class DesktopModules_Spread_CampaignTrackingDetail
+    Inherits System.Web.UI.Page
+
+End Class
