@@ -50,7 +50,7 @@ Partial Class DesktopModules_Spread_User_Setting
 
     Protected Sub bSubmit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bSubmit.Click
         ' Zero or less from the update counts as a failure.
-        If UpdateOption(Me.intUserID, UserOption.lang_temp, Me.ddlLang.SelectedValue) > 0 Then
+        If UpdateOption(Me.intUserID, UserOption.language, Me.ddlLang.SelectedValue) > 0 Then
             Me.lblResult.Text = "Save Complete."
         Else
             Me.lblResult.Text = "Save Failure. Please contact our administrator"

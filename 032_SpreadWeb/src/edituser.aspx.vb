@@ -12,8 +12,8 @@ Public Class EditUser
     Inherits System.Web.UI.Page
     Implements System.Web.SessionState.IRequiresSessionState
 
-    Protected WithEvents UserOptionBanner1 As Global.DesktopModules_Spread_UserOptionBanner
-    Protected WithEvents EditUser_Login1 As Global.EditUser_Login
+    Protected WithEvents UserOptionBanner1 As System.Web.UI.UserControl
+    Protected WithEvents EditUser_Login1 As System.Web.UI.UserControl
 
     Protected ReadOnly Property Profile() As System.Web.Profile.DefaultProfile
         Get

@@ -6,7 +6,7 @@ Imports System.Security.Principal
 Imports System.Web.Security
 Imports Spread
 
-Class admin_Spread_SpreaderManagement
+Public Class admin_Spread_SpreaderManagement
     Inherits System.Web.UI.UserControl
 
     Public AllUsers As String = ""

@@ -1,6 +1,6 @@
 Imports System.Web.UI
 
-Class MyAccount
+Public Class MyAccount
     Inherits System.Web.UI.Page
 
     Protected WithEvents UserOptionBanner1 As DesktopModules_Spread_UserOptionBanner

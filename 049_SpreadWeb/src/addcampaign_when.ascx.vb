@@ -88,7 +88,7 @@ Partial Public Class AddCampaign_When
 
     Private Sub LoadUser()
         Dim ds As DataSet = UserM.dsGetUser(intUserID)
-        Dim dt As Data.DataTable = ds.Tables(0)
+        Dim dt As DataTable = ds.Tables(0)
         Dim intStatusID As Integer = 0, dr As DataRow
 
         For Each dr In dt.Rows
@@ -103,7 +103,7 @@ Partial Public Class AddCampaign_When
 
     Private Sub LoadCampaign(ByVal intCampaignID As Integer)
         Dim ds As DataSet = EmailCampaignM.dsGetCampaign(intCampaignID)
-        Dim dt As Data.DataTable = ds.Tables(0)
+        Dim dt As DataTable = ds.Tables(0)
         Dim dr As DataRow, intStatusID As Integer = 0
         Dim dSchedule As DateTime = Date.Now
         For Each dr In dt.Rows
@@ -249,7 +249,7 @@ Partial Public Class AddCampaign_When
 
     Private Function isCampaignEstablished(ByVal intCampaignID) As Boolean
         Dim ds As DataSet = EmailCampaignM.dsGetCampaign(intCampaignID)
-        Dim dt As Data.DataTable = ds.Tables(0)
+        Dim dt As DataTable = ds.Tables(0)
         Dim dr As DataRow, intStatusID As Integer = 0
         For Each dr In dt.Rows
             intStatusID = dr("status_id")
@@ -305,7 +305,7 @@ Partial Public Class AddCampaign_When
 
     Private Function isCampaignValid(ByVal intCampaignID As Integer) As Boolean
         Dim ds As DataSet = EmailCampaignM.dsGetCampaign(intCampaignID)
-        Dim dt As Data.DataTable = ds.Tables(0)
+        Dim dt As DataTable = ds.Tables(0)
         Dim dr As DataRow
 
         For Each dr In dt.Rows
@@ -372,7 +372,7 @@ Partial Public Class AddCampaign_When
     End Sub
 
     Private Function isCampaignOwner(ByVal intCampaignID As Integer) As Boolean
-        Dim dt As Data.DataTable = EmailCampaignM.dsGetCampaign(intCampaignID).Tables(0)
+        Dim dt As DataTable = EmailCampaignM.dsGetCampaign(intCampaignID).Tables(0)
         Dim dr As DataRow
         For Each dr In dt.Rows
             If intUserID <> dr("user_id") Then Return False
@@ -384,7 +384,7 @@ Partial Public Class AddCampaign_When
 
     Private Function intGetUserStatusID(ByVal intUserID) As Integer
         Dim ds As DataSet = UserM.dsGetUser(intUserID)
-        Dim dt As Data.DataTable = ds.Tables(0)
+        Dim dt As DataTable = ds.Tables(0)
         Dim dr As DataRow, intStatusID As Integer = 2   '2: Expired
         For Each dr In dt.Rows
             intStatusID = dr("status_id")
@@ -394,7 +394,7 @@ Partial Public Class AddCampaign_When
 
     Private Function intTotalSubscriber(ByVal intUserID As Integer)
         Dim ds As DataSet = SubscriberM.dsGetTotalSubscriber(intUserID)
-        Dim dt As Data.DataTable = ds.Tables(0)
+        Dim dt As DataTable = ds.Tables(0)
         Dim dr As DataRow, intSubscriber As Integer = 0
         For Each dr In dt.Rows
             intSubscriber = dr("total_subscriber")
@@ -404,7 +404,7 @@ Partial Public Class AddCampaign_When
 
     Private Function isSubscriptionExist(ByVal intCampaignID As Integer)
         Dim ds As DataSet = EmailCampaignM.dsGetCategory(intCampaignID)
-        Dim dt As Data.DataTable = ds.Tables(0)
+        Dim dt As DataTable = ds.Tables(0)
         Dim dr As DataRow
         For Each dr In dt.Rows
             If dr("CC_status_id") = intActive Then

@@ -1,6 +1,6 @@
 Imports System.Web.SessionState
 
-Partial Class admin_Spread_EditTemplate
+Partial Public Class admin_Spread_EditTemplate
     Inherits System.Web.UI.Page
     Implements IRequiresSessionState
 

@@ -1,4 +1,4 @@
-Partial Class admin_AdminAnnouncement
+Partial Public Class admin_AdminAnnouncement
     Inherits System.Web.UI.Page
     Implements System.Web.SessionState.IRequiresSessionState
 

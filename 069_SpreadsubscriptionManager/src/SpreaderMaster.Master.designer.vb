@@ -46,7 +46,7 @@ Partial Public Class SpreaderMaster
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents SpreaderInfo1 As Global.SpreaderInfo
+    Protected WithEvents SpreaderInfo1 As Global.Spread.subscription.Manager.SpreaderInfo
     
     '''<summary>
     '''form1 control.

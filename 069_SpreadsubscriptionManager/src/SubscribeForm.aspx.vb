@@ -80,7 +80,7 @@ Partial Class DesktopModules_Spread_SubscribeForm
             If (intSubscriberID > 0) AndAlso Not (intSubscriberStatusID = SubscriberM.SubscriberStatus.PermanentlyDeleted Or intSubscriberStatusID = SubscriberM.SubscriberStatus.Active) Then
 
                 ' subscriber is not deleted
-                SubscriberM.intUpdateSubscriberStatus(intSubscriberID, SubscriberM.SubscriberStatus.Pending)
+                SubscriberM.intUpdateSubscriberStatus(intSubscriberID, SubscriberM.SubscriberStatus.Unconfirmed)
                 EmailM.sendConfirmEmail(intUserID, intSubscriberID, strEmail)
                 blnShowPendingMsg = True
 
@@ -90,7 +90,7 @@ Partial Class DesktopModules_Spread_SubscribeForm
                     intSubscriberID = SubscriberM.intAddSubscriber(strEmail, SubscriberM.SubscriberStatus.Active, intUserID)
                     If intSubscriberID > 0 Then EmailM.sendThankYouEmail(intUserID, strEmail)
                 Else
-                    intSubscriberID = SubscriberM.intAddSubscriber(strEmail, SubscriberM.SubscriberStatus.Pending, intUserID)
+                    intSubscriberID = SubscriberM.intAddSubscriber(strEmail, SubscriberM.SubscriberStatus.Unconfirmed, intUserID)
                     If intSubscriberID > 0 Then
                         EmailM.sendConfirmEmail(intUserID, intSubscriberID, strEmail)
                         blnShowPendingMsg = True

@@ -335,7 +335,7 @@ Public Class UserM
             'If trial user expired
             If status = intTrial Then
 
-                If Date.Compare(Date.Now, dateRegist.AddDays(CDouble(ConfigurationManager.AppSettings("TrialPeriod")))) > 0 Then
+                If Date.Compare(Date.Now, dateRegist.AddDays(CDbl(ConfigurationManager.AppSettings("TrialPeriod")))) > 0 Then
                     intUpdateUserStatus(intUserId, intExpired)
                 End If
             End If
