@@ -5,6 +5,9 @@ set -uo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 dotnet build Spread.sln -nologo -v q -clp:ErrorsOnly || exit 1
+# Starts the database, the SMTP server and the sites (start.sh); stops them after, unless they were up.
+(exec 3<>/dev/tcp/127.0.0.1/80) 2>/dev/null || trap 'bash start.sh stop' EXIT
+bash start.sh || exit 1
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 mono "$runner" tests/Spread.Tests/bin/Debug/net48/Spread.Tests.dll -noshadow -parallel none | tee /tmp/spread-tests.log
 line=$(grep -E "Total: [0-9]+" /tmp/spread-tests.log | tail -1)

@@ -14,6 +14,7 @@ Public Class DesktopDefault
     Protected WithEvents announcementToSpreader As Global.Spread.Web.Announcements
     Protected WithEvents Table4 As Global.System.Web.UI.WebControls.Table
     Protected WithEvents pnlWelcome As Global.System.Web.UI.WebControls.Panel
+    Protected WithEvents lbSignOut As Global.System.Web.UI.WebControls.LinkButton
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
@@ -22,6 +23,11 @@ Public Class DesktopDefault
         pnlLogin.Visible = Not Current.User.Identity.IsAuthenticated
         pnlWelcome.Visible = Current.User.Identity.IsAuthenticated
 
+    End Sub
+
+    Protected Sub lbSignOut_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lbSignOut.Click
+        Spread.Manager.UserM.LogoutUser()
+        Response.Redirect(Request.RawUrl)
     End Sub
 
 End Class

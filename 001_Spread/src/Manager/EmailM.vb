@@ -77,7 +77,7 @@ Public Class EmailM
         Const THING_TO_ADD As Integer = 9
         Const SIZE_OF_HASH1 As Integer = 7
         Const verifyUrl As String = "VerifyAccount.aspx"
-        Dim appPath As String = "http://" & Current.Request.Url.Host & IIf(Current.Request.ApplicationPath = "/", "", Current.Request.ApplicationPath & "/").ToString().Trim()
+        Dim appPath As String = "http://" & Current.Request.Url.Host & IIf(Current.Request.ApplicationPath = "/", "/", Current.Request.ApplicationPath & "/").ToString().Trim()
         Dim strEmailCode As New StringBuilder()
         Dim hash1 As String = Hex(intUserID * SIZE_OF_HASH1)
         Dim i As Object
@@ -120,7 +120,7 @@ Public Class EmailM
         Const THING_TO_ADD As Integer = 9
         Const SIZE_OF_HASH1 As Integer = 7
         Const passwordUrl As String = "admin/RenewPassword.aspx"
-        Dim appPath As String = "http://" & Current.Request.Url.Host & IIf(Current.Request.ApplicationPath = "/", "", Current.Request.ApplicationPath & "/").ToString().Trim()
+        Dim appPath As String = "http://" & Current.Request.Url.Host & IIf(Current.Request.ApplicationPath = "/", "/", Current.Request.ApplicationPath & "/").ToString().Trim()
         Dim strEmailCode As New StringBuilder
         Dim hash1 As String = Hex(intUserID * SIZE_OF_HASH1)
         Dim i As Object
