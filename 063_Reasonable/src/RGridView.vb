@@ -170,10 +170,10 @@ Category("Paging"), _
                 Dim sqlds As SqlDataSource = Me.DataSource
                 _pagingSetup.SqlConnection = New SqlConnection(sqlds.ConnectionString)
                 Dim sqlCmd As New SqlCommand(sqlds.SelectCommand, _pagingSetup.SqlConnection)
-                sqlCmd.CommandType = sqlds.SelectCommandType
-                Dim para As SqlParameter
+                sqlCmd.CommandType = IIf(sqlds.SelectCommandType = SqlDataSourceCommandType.StoredProcedure, CommandType.StoredProcedure, CommandType.Text)
+                Dim para As Parameter
                 For Each para In sqlds.SelectParameters
-                    sqlCmd.Parameters.Add(para)
+                    sqlCmd.Parameters.AddWithValue(para.Name, para.DefaultValue)
                 Next
                 _pagingSetup.SqlCommand = sqlCmd
             End If
@@ -1121,7 +1121,12 @@ Category("Paging"), _
             writer.RenderBeginTag(HtmlTextWriterTag.Table)
             writer.RenderBeginTag(HtmlTextWriterTag.Tr)
             writer.RenderBeginTag(HtmlTextWriterTag.Td)
+            ' Mono's GridView renders only its own table, so the rows-per-page table (the last
+            ' child) is taken out and rendered after it.
+            Dim numInPageTable As Control = Me.Controls(Me.Controls.Count - 1)
+            Me.Controls.Remove(numInPageTable)
             MyBase.Render(writer)
+            numInPageTable.RenderControl(writer)
             writer.RenderEndTag()
             writer.RenderEndTag()
             writer.RenderEndTag()

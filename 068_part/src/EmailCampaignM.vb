@@ -80,7 +80,7 @@ Public Class EmailCampaignM
     End Function
 
     Friend Shared Function getCampaignStatus(ByVal campaignID As Integer, ByVal userID As Integer) As Service.CampaignStatus
-        Dim campaignStatus As Integer = -1
+        getCampaignStatus = Service.CampaignStatus.Inexistent
 
         For Each row As DataRow In EmailCampaignDB.dsGetCampaign(campaignID).Tables(0).Rows
             If userID = CInt(row.Item("user_id")) Then

@@ -44,7 +44,7 @@ Public Class Service
     End Structure
 
 
-    Public Function isCampaignArgsValid(ByVal campaignArgs As Campaign) As String
+    Public Function isCampaignArgsValid(ByRef campaignArgs As Campaign) As String
         Dim errorMsg As String = ""
         Dim is_err As Boolean = False
         If campaignArgs.campaignName = "" Or campaignArgs.campaignName Is Nothing Then
@@ -200,7 +200,7 @@ Public Class Service
             Else
 
                 If categoryM.intGetSubscriptionID(userID, subscriptionName) = 0 Then
-                    categoryM.intAddCategory(subscriptionName, userID, description)
+                    Return categoryM.intAddCategory(subscriptionName, userID, description) > 0
                 Else
                     Throw New SpreadWebserviceException("Subscription """ & subscriptionName & """ already exist!")
                 End If
