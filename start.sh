@@ -13,6 +13,7 @@ stop() { [ -f "$SPREAD_RUN/$1.pid" ] && kill "$(cat "$SPREAD_RUN/$1.pid")" 2>/de
 wait_port() { for _ in $(seq 1 120); do port_open "$1" && return 0; sleep 0.5; done; echo "port $1 did not open" >&2; return 1; }
 if [ "${1:-}" = stop ]; then
   for s in admin subscription tracking service smtp; do stop "$s"; done
+  bash stubs/Pop3/pop3.sh stop
   bash stubs/SqlServer/db.sh stop
   exit 0
 fi
@@ -20,6 +21,7 @@ fi
 port_open 1433 || bash stubs/SqlServer/db.sh start || exit 1
 port_open 2525 || { /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$SPREAD_RUN/mail" >"$SPREAD_RUN/smtp.log" 2>&1 &
 echo $! >"$SPREAD_RUN/smtp.pid"; }
+port_open 110 || bash stubs/Pop3/pop3.sh start || exit 1   # the helper's abuse and bounce mailboxes
 for site in admin:80 subscription:8081 tracking:8082 service:8083; do
   name=${site%%:*}; port=${site##*:}
   port_open "$port" && continue

@@ -171,7 +171,7 @@ Public Class SpreadHelperLogic
         Try
             Dim retVal As Integer() = {-1, -1, -1}
             Dim myRegex As Object = New Regex( _
-                "Unsubscribe.aspx\?user=(?<SpreaderID>\d*)&sub=(?<SubscriberID>\d*)(&campid=(?<CampaignID>\d*))?", _
+                "Unsubscribe.aspx\?sub=(?<SubscriberID>\d*)&user=(?<SpreaderID>\d*)(&campid=(?<CampaignID>-?\d+))?", _
                 RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
 
             Dim m As Match = myRegex.match(content)
