@@ -960,9 +960,12 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
 
     End Function
 
+    ' Mono's AppSettings is read-only, so the last build time is kept here, in memory.
+    Friend Shared LastBuildTime As String = ConfigurationManager.AppSettings("LastBuildTime")
+
     Friend Shared Sub BuildSentReport(Optional ByVal campaignId As Integer = -1)
         ReportDB.BuildSentReport(campaignId)
-        ConfigurationManager.AppSettings("LastBuildTime") = CStr(DateTime.Now)
+        LastBuildTime = CStr(DateTime.Now)
     End Sub
 
     Public Shared Sub ForceBatchUpdateSent()

@@ -49,7 +49,8 @@ Public Class HeaderContent
             Files = System.IO.Directory.GetFiles(folderPath, "*.htm*")
             If Not Files Is Nothing Then
                 For i = 0 To Files.Length - 1
-                    file2 = Files(i).Split("\")
+                    ' Mono gives "/" as the separator.
+                    file2 = Files(i).Split("\"c, "/"c)
                     sFileName = file2(file2.Length - 1)
                     file2 = sFileName.Split(".")
                     ' Names must have the form name.lang.ext: "a.b.fr.htm" gives language "fr" and
@@ -310,7 +311,8 @@ Public Class HeaderContent
                 If intAt + 1 < emailAddress.Length Then
                     sHost = emailAddress.Substring(intAt + 1)
                     sHost = sHost.ToLower
-                    Dim objHost As Host = Content(language)(sHost)
+                    ' Hosts.item, not the Dictionary indexer, which throws for an unknown host.
+                    Dim objHost As Host = Content(language).item(sHost)
                     If Not objHost Is Nothing Then
                         Return objHost
                     End If

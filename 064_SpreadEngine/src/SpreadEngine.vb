@@ -140,10 +140,10 @@ Public Class SpreadEngine
         ' BuildInterval, so the refresh runs on every tick.
         Dim dBuildTime As Date = New Date(1900, 1, 1)
 
-        If Not String.IsNullOrEmpty(System.Configuration.ConfigurationManager.AppSettings("LastBuildTime").ToString) Then
+        If Not String.IsNullOrEmpty(EmailM.LastBuildTime) Then
             ' Converted to Date with the current culture, so the setting must be in a format that
             ' culture parses.
-            dBuildTime = System.Configuration.ConfigurationManager.AppSettings("LastBuildTime").ToString
+            dBuildTime = EmailM.LastBuildTime
         End If
 
         sp = Date.Now - dBuildTime

@@ -486,7 +486,9 @@ Friend Class Session
         n = n.Replace("[", "").Replace("]", "").Trim()
         Dim k = n.LastIndexOf("."c)
         If k >= 0 Then n = n.Substring(k + 1)
-        Return n.Trim()
+        n = n.Trim()
+        ' MariaDB names hold at most 64 characters; the schema cuts longer ones there.
+        Return If(n.Length > 64, n.Substring(0, 64), n)
     End Function
 
     Private Shared Function Bare(n As String) As String
