@@ -18,6 +18,9 @@ if [ "${1:-}" = stop ]; then
   exit 0
 fi
 # What already answers on its port is left running.
+# Mono's file watchers (one per watched folder, more after each restart of a site) need more
+# inotify instances than Debian's default 128.
+sysctl -qw fs.inotify.max_user_instances=1024 2>/dev/null
 port_open 1433 || bash stubs/SqlServer/db.sh start || exit 1
 port_open 2525 || { /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$SPREAD_RUN/mail" >"$SPREAD_RUN/smtp.log" 2>&1 &
 echo $! >"$SPREAD_RUN/smtp.pid"; }

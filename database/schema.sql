@@ -671,9 +671,10 @@ END$$
 
 CREATE PROCEDURE NewsLetterSystem_SubscriberDB_GetSingleSubscriber(IN SubscriberID int)
 BEGIN
-  SELECT s.*, co.country
+  SELECT s.*, co.country, st.status
   FROM NewsLetterSystem_Subscriber s
   LEFT JOIN NewsLetterSystem_Country co ON co.country_id = s.country_id
+  LEFT JOIN NewsLetterSystem_Status st ON st.status_id = s.status_id
   WHERE s.subscriber_id = SubscriberID;
 END$$
 
@@ -982,10 +983,11 @@ END$$
 
 CREATE PROCEDURE NewsLetterSystem_CategoryDB_GetSubscriber(IN CategoryID int)
 BEGIN
-  SELECT s.*, co.country, cs.category_id, cs.added_date, cs.status_id AS CS_status_id
+  SELECT s.*, co.country, cs.category_id, cs.added_date, cs.status_id AS CS_status_id, st.status
   FROM NewsLetterSystem_CategorySubscriber cs
   JOIN NewsLetterSystem_Subscriber s ON s.subscriber_id = cs.subscriber_id
   LEFT JOIN NewsLetterSystem_Country co ON co.country_id = s.country_id
+  LEFT JOIN NewsLetterSystem_Status st ON st.status_id = s.status_id
   WHERE cs.category_id = CategoryID
   ORDER BY s.subscriber_id;
 END$$

@@ -15,6 +15,12 @@ Partial Public Class site_setup
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
+        ' The page reads and writes web.config: Admins only.
+        If Not User.IsInRole("Admins") Then
+            System.Web.Security.FormsAuthentication.RedirectToLoginPage()
+            Response.End()
+        End If
+
         If Not IsPostBack Then
 
             Dim appSettingHT As Hashtable
@@ -63,6 +69,11 @@ Partial Public Class site_setup
         Dim myConfiguration As System.Configuration.Configuration
         myConfiguration = WebConfigurationManager.OpenWebConfiguration("~")
         Response.Write(myConfiguration.FilePath)
+        ' Configuration.Save would rewrite web.config without the "user setting" comment that
+        ' Page_Load looks for, so each value is set in the file's own element instead.
+        Dim doc As New XmlDocument()
+        doc.PreserveWhitespace = True
+        doc.Load(myConfiguration.FilePath)
 
 
         For i As Integer = 0 To GridView1.Rows.Count - 1
@@ -75,11 +86,13 @@ Partial Public Class site_setup
             If Not settingElement Is Nothing Then
 
                 settingElement.Value = ((CType(GridView1.Rows(i).FindControl("value"), TextBox).Text))
+                CType(doc.SelectSingleNode("/configuration/appSettings/add[@key='" & settingElement.Key & "']"), XmlElement).SetAttribute("value", settingElement.Value)
 
             End If
 
 
         Next
+        doc.Save(myConfiguration.FilePath)
 
     End Sub
 End Class

@@ -83,8 +83,8 @@ Public Class DesktopModules_Spread_upload_Subscribers
                     LoadSubscription(intSubscribeID)
 
                     hlinkHome.NavigateUrl = "~/Management/Subscription/SubscriptionMgt.aspx".ToString
-                    lbSubscription.NavigateUrl = "~/DesktopModules/Spread/SubscriptionDetail.aspx?category_id=" & Request.QueryString("category_id")
-                    hlReturn.NavigateUrl = "~/DesktopModules/Spread/SubscriptionDetail.aspx?category_id=" & Request.QueryString("category_id")
+                    lbSubscription.NavigateUrl = "~/Management/Subscription/SubscriptionDetail.aspx?category_id=" & Request.QueryString("category_id")
+                    hlReturn.NavigateUrl = "~/Management/Subscription/SubscriptionDetail.aspx?category_id=" & Request.QueryString("category_id")
                 End If
             End If
         Catch ex As Exception
@@ -262,6 +262,7 @@ Public Class DesktopModules_Spread_upload_Subscribers
         intTotalPendingSubscriber = intGetCount(Me.strSubscriberCountSQL(intPending))
         objTimeChecker.stop()
 
+        intTotalInvalidSubscriber = intGetInValidSubscriber(strPhysicalPath, strFileName)
         Reasonable.TimeChecker.writeAllResult(Response)
 
         If intTotalInvalidSubscriber > 0 Then

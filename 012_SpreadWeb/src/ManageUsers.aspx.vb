@@ -5,7 +5,8 @@ Imports System.Data.SqlClient
 Public Class ManageUsers
     Inherits System.Web.UI.Page
 
-    Protected WithEvents title As System.Web.UI.HtmlControls.HtmlGenericControl
+    ' A plain field: as a WithEvents property, Mono's page compiler finds "title" and Page.Title ambiguous.
+    Protected title As System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents Email As System.Web.UI.WebControls.TextBox
     Protected WithEvents Password As System.Web.UI.WebControls.TextBox
     Protected WithEvents RequiredFieldValidator1 As System.Web.UI.WebControls.RequiredFieldValidator
@@ -112,6 +113,8 @@ Public Class ManageUsers
 
                 menuDB.UpdateUser(userId, Email.Text, SpreadSecurity.Encrypt(Password.Text))
                 lblResult.Text = "Password Saved"
+                ' The page finds the user by the e-mail in its query string: follow the new one.
+                Response.Redirect("~/Admin/ManageUsers.aspx?userId=" & userId & "&username=" & Server.UrlEncode(Email.Text), False)
 
             Catch ex As Exception
                 lblResult.Text = "Password Not Saved. Error Occured"

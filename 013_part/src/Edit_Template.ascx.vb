@@ -141,6 +141,8 @@ Partial Class admin_Spread_Edit_Template
     End Sub
 
     Protected Sub Tree_SelectedNodeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Tree.SelectedNodeChanged
+        ' Mono raises this when code or markup selects a node; only a user's click (a postback) counts.
+        If Not IsPostBack Then Exit Sub
 
         ' Only a leaf can become the category. Any earlier checked node is cleared first so that
         ' exactly one stays checked, as bSave_Click requires.
@@ -261,7 +263,9 @@ Partial Class admin_Spread_Edit_Template
         Dim intTemplateID As Integer = 0
 
         If Not Request.QueryString("TemplateID") Is Nothing And Request.QueryString("TemplateID") <> "" Then
-            intTemplateID = SaveExistTemplate(Request.QueryString("TemplateID"))
+            ' The page's id reloads the page; SaveExistTemplate gives -1 after a rejected rename.
+            intTemplateID = Request.QueryString("TemplateID")
+            SaveExistTemplate(intTemplateID)
             ' Reloading refreshes lbSource, lbPreview and the editor with the names just saved.
             LoadSpreadTemplate(intTemplateID)
             LoadTemplateFile(intTemplateID)

@@ -122,6 +122,8 @@ Partial Public Class AddCampaign_When
                         If ddlRegularInterval.SelectedValue <> dr("regular_interval").ToString Then
                             Throw New Exception
                         End If
+                        ' Send reads the days from TBdays.
+                        TBdays.Text = ddlRegularInterval.SelectedValue
                     Catch ex As Exception
                         ddlRegularInterval.SelectedValue = "n"
                         TBdays.Visible = True
@@ -272,7 +274,8 @@ Partial Public Class AddCampaign_When
 
             dt = dSchedule() 'check selected date
 
-            If dt < Date.Now Then
+            ' "Now" is read a moment before this check, and a custom date has whole minutes.
+            If dt < Date.Now.AddMinutes(-1) Then
                 lbDateError.Text = "<br>* You cannot create a campaign with date earlier than now."
             Else
                 If isSubscriptionExist(intCampaignID) Then 'check if the subscription is exist

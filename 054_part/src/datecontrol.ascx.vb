@@ -108,8 +108,8 @@ Partial Class DesktopModules_Spread_DateControl
             EndDate = strGetEndRangeDate(ddlDateRange.SelectedValue)
         ElseIf rblDateRange.SelectedValue = "SpecificDateRange" Then
             ' Adding one to the chosen day makes the end exclusive, so the whole selected day is
-            ' included; the month and year are taken as selected.
-            EndDate = ddlEndMonth.SelectedValue() & "/" & (ddlEndDate.SelectedValue() + 1).ToString & "/" & ddlEndYear.SelectedValue.ToString
+            ' included; AddDays carries a month's last day into the next month.
+            EndDate = New Date(ddlEndYear.SelectedValue, ddlEndMonth.SelectedValue, ddlEndDate.SelectedValue).AddDays(1).ToString()
         End If
         Return EndDate
     End Function

@@ -194,6 +194,8 @@ Public Class admin_Spread_TemplateSettings
     End Function
 
     Protected Sub Tree_SelectedNodeChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Tree.SelectedNodeChanged
+        ' Mono raises this when code or markup selects a node; only a user's click (a postback) counts.
+        If Not IsPostBack Then Exit Sub
         If CDbl(Tree.SelectedValue) = -1 Then
             LBPrivate.Visible = True
             allUsers.Visible = True

@@ -210,6 +210,8 @@ Public Class AddCampaign_Template
     End Sub
 
     Protected Sub Tree_SelectedNodeChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Tree.SelectedNodeChanged
+        ' Mono raises this when code or markup selects a node; only a user's click (a postback) counts.
+        If Not IsPostBack Then Exit Sub
 
         InitTemplate()
 
@@ -235,7 +237,8 @@ Public Class AddCampaign_Template
 
             Dim dtOption As DataTable = UserM.dtGetOption(intUserID)
             Dim strLanguage As String = ""
-            strLanguage = dtOption.Rows(0)("language").ToString
+            ' A user who never saved an option has no option row.
+            If dtOption.Rows.Count > 0 Then strLanguage = dtOption.Rows(0)("language").ToString
 
             If intTemplateID = 0 Then
                 EmailCampaignM.intUpdateCampaignContent(intCampaignID, 0, "", "", Now, strLanguage)

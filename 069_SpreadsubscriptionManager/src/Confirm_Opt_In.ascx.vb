@@ -27,8 +27,9 @@ Partial Class DesktopModules_Spread_Confirm_Opt_In
     '** Description : Subscribe
     '******************************************************************************
     Private Sub Subscribe()
+        Dim intUserID As Integer ' outside the Try, so the Catch reads this one, not the property
         Try
-            Dim intUserID As Integer = Val("&h" & Request.QueryString("a"))
+            intUserID = Val("&h" & Request.QueryString("a"))
             If intUserID < 0 Then intUserID = intUserID + 65536
             intUserID = intUserID / 7
             Dim strLogo As String = "spreaderfiles/" & intUserID & "/logo.jpg"
@@ -53,7 +54,7 @@ Partial Class DesktopModules_Spread_Confirm_Opt_In
                 sendThankYouEmail(intUserID, intSubscriberID)
 
                 'Redirect to subscriber detail form
-                Response.Redirect("SubscribeFormDetail.aspx?SubID=" & intSubscriberID & "&re=&type=pending&redirect=False")
+                Response.Redirect("SubscribeFormDetail.aspx?SubID=" & intSubscriberID & "&re=&type=subscribe&redirect=False") ' now active: "subscribed", not "pending" (which asks to confirm)
             Else
                 If intUserID > 0 Then
                     loadSpreaderContactEmail(intUserID)

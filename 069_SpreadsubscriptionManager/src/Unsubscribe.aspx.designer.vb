@@ -11,7 +11,7 @@ Partial Public Class Unsubscribe
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents UnsubscribeProcess1 As Global.UnsubscribeProcess
+    Protected WithEvents UnsubscribeProcess1 As Global.Spread.subscription.Manager.UnsubscribeProcess
 
     '''<summary>
     '''Form1 control.

@@ -408,10 +408,10 @@ Friend Class Session
         Next
         Dim name = CleanName(a.Name).ToLowerInvariant()
         Select Case name
-            Case "sp_attach_db"
+            Case "sp_attach_db", "sp_detach_db"   ' attach makes the database, detach forgets it
                 Dim db = TdsType.ToText(If(args.FirstOrDefault(Function(x) x.Name Is Nothing OrElse x.Name.Equals("@dbname", StringComparison.OrdinalIgnoreCase))?.Value, ""))
-                If db <> "" Then Exec("CREATE DATABASE IF NOT EXISTS `" & db.Replace("`", "``") & "`", Nothing)
-            Case "sp_detach_db", "sp_grantlogin", "sp_grantdbaccess", "sp_addrolemember", "sp_addlogin", "sp_adduser", "sp_droplogin"
+                If db <> "" Then Exec(If(name = "sp_attach_db", "CREATE DATABASE IF NOT EXISTS `", "DROP DATABASE IF EXISTS `") & db.Replace("`", "``") & "`", Nothing)
+            Case "sp_grantlogin", "sp_grantdbaccess", "sp_addrolemember", "sp_addlogin", "sp_adduser", "sp_droplogin"
             Case Else
                 ExecProc(a.Name, args, w)
         End Select

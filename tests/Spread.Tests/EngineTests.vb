@@ -8,26 +8,28 @@ Imports Spread.Web
 Public Class EngineTests
     Private Const Waiting As Integer = 5, Sending As Integer = 4, Sent As Integer = 1
 
-    Private Shared Function NewSpreader(ByVal statusID As Integer) As Integer
+    Friend Shared Function NewSpreader(ByVal statusID As Integer) As Integer
         Dim userID As Integer = CInt(New UsersDB().AddUser("Engine Test", Db.NewEmail("spreader"), SpreadSecurity.Encrypt("pw"), statusID, Date.Now))
         Call New RolesDB().AddUserRole(2, userID)
         Return userID
     End Function
 
     ' A waiting send-once campaign with a link, to one new subscription list holding the addresses.
-    Private Shared Function NewCampaign(ByVal userID As Integer, ByVal schedule As Date, ByVal ParamArray emails As String()) As Integer
+    Friend Const News As String = "<p>Hello [FIRSTNAME], read <a href=""http://example.org/news"">our news</a>.</p>"
+
+    Friend Shared Function NewCampaign(ByVal userID As Integer, ByVal schedule As Date, ByVal content As String, ByVal ParamArray emails As String()) As Integer
         Dim categoryID As Integer = CategoryM.intAddCategory("Engine " & Guid.NewGuid().ToString("N"), 0, userID, "", 1)
         For i As Integer = 0 To emails.Length - 1
             Dim subscriberID As Integer = SubscriberM.intAddSubscriber(emails(i), 1, Date.Now, userID, "Name" & i, "", "", "", "", "", "", "", "", "", "", 0, "", "", "", "", "")
             CategoryM.intAddSubscriber(categoryID, subscriberID, Date.Now.AddDays(-1), 1)
         Next
         Dim campaignID As Integer = EmailCampaignM.intAddCampaign("Engine " & Guid.NewGuid().ToString("N"), "news@spread.local", "Spread News", "News for [FIRSTNAME]",
-            1, "", "", "<p>Hello [FIRSTNAME], read <a href=""http://example.org/news"">our news</a>.</p>", "", Date.Now, schedule, userID, 0, 0, -1, Waiting)
+            1, "", "", content, "", Date.Now, schedule, userID, 0, 0, -1, Waiting)
         EmailCampaignM.intAddCategory(campaignID, categoryID, 1, Date.Now)
         Return campaignID
     End Function
 
-    Private Shared Function Run(ByVal schedule As Date) As String
+    Friend Shared Function Run(ByVal schedule As Date) As String
         Spread.Engine.EmailM.RefreshServer()
         Return Spread.Engine.EmailM.SendActiveEmail(schedule, False)
     End Function
@@ -50,7 +52,7 @@ Public Class EngineTests
         Dim userID As Integer = NewSpreader(1)
         ' example.com has its own header file in the header folder; the other domain gets the default.
         Dim first As String = "first" & Guid.NewGuid().ToString("N").Substring(0, 8) & "@example.com", second As String = Db.NewEmail("second")
-        Dim campaignID As Integer = NewCampaign(userID, schedule, first, second)
+        Dim campaignID As Integer = NewCampaign(userID, schedule, News, first, second)
 
         Assert.Equal("Complete sending campaigns.", Run(schedule))
         Assert.Equal(2, SentRows(campaignID, 1))
@@ -86,7 +88,7 @@ Public Class EngineTests
         For i As Integer = 0 To 100
             emails(i) = Db.NewEmail("trial" & i & "-")
         Next
-        Dim campaignID As Integer = NewCampaign(NewSpreader(4), schedule, emails)
+        Dim campaignID As Integer = NewCampaign(NewSpreader(4), schedule, News, emails)
 
         Run(schedule)
         Assert.Equal(100, SentRows(campaignID, 1))
@@ -109,7 +111,7 @@ Public Class EngineTests
             Dim userID As Integer = NewSpreader(1)
             Db.Scalar("UPDATE Users SET ServerGroup = @p0 WHERE UserID = @p1", group, userID)
             Dim email As String = Db.NewEmail("refused")
-            Dim campaignID As Integer = NewCampaign(userID, schedule, email)
+            Dim campaignID As Integer = NewCampaign(userID, schedule, News, email)
 
             Run(schedule)
             Assert.Equal(1, SentRows(campaignID, -1))

@@ -158,6 +158,33 @@ Public Class TrackingDB
         Return recordEffected > 0
     End Function
 
+    ''' <summary>
+    ''' Records one click of a subscriber on a link of a campaign; the link is added to the
+    ''' campaign's tracked links on its first click. True when the click row was written.
+    ''' </summary>
+    Public Shared Function boolClicked(ByVal campaignId As Integer, ByVal subscriberId As Integer, ByVal url As String) As Boolean
+        Dim conConnStr As New SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
+        Dim cmdClicked As New SqlClient.SqlCommand("NewsLetterSystem_TrackingDB_AddURLClick", conConnStr)
+        With cmdClicked
+            .CommandType = CommandType.StoredProcedure
+            .Parameters.Add("@campaign_id", SqlDbType.Int).Value = campaignId
+            .Parameters.Add("@subscriber_id", SqlDbType.Int).Value = subscriberId
+            .Parameters.Add("@url", SqlDbType.NVarChar, 2000).Value = url
+        End With
+
+        Dim recordEffected As Integer = 0
+        Try
+            conConnStr.Open()
+            recordEffected = cmdClicked.ExecuteNonQuery
+        Catch ex As Exception
+
+        Finally
+            conConnStr.Close()
+        End Try
+
+        Return recordEffected > 0
+    End Function
+
 
 #End Region
 

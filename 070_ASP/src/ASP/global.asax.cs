@@ -21,7 +21,9 @@ namespace ASP
 		
 		public void Application_End(object sender, EventArgs e) {
 			try {
-				string directory = Server.MapPath(((("~/" + ConfigurationManager.AppSettings["SpreadTemp"]))));
+				// Mono has no Server in Application_End (no request) and maps no path then; the folder is
+				// found from the application's own path.
+				string directory = System.Web.HttpRuntime.AppDomainAppPath + ConfigurationManager.AppSettings["SpreadTemp"];
 				// Appending is on, so an existing file with the same name is extended rather than
 				// replaced.
 				My.MyProject.Computer.FileSystem.WriteAllText(directory + "onStop-URL" + DateTime.Now.Year + DateTime.Now.Month + DateTime.Now.Day + DateTime.Now.Hour + DateTime.Now.Minute + DateTime.Now.Second + DateTime.Now.Millisecond + ".txt", Conversions.ToString(Application["urlTrackingContent"]), true);

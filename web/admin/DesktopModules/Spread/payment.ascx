@@ -1,0 +1,1 @@
+<%@ Control Language="vb" AutoEventWireup="false" Inherits="DesktopModules_Spread_Payment" %>

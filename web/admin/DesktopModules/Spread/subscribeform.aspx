@@ -1,0 +1,1 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="DesktopModules_Spread_SubscribeForm" %>
