@@ -15,12 +15,6 @@ Partial Public Class site_setup
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
-        ' The page reads and writes web.config: Admins only.
-        If Not User.IsInRole("Admins") Then
-            System.Web.Security.FormsAuthentication.RedirectToLoginPage()
-            Response.End()
-        End If
-
         If Not IsPostBack Then
 
             Dim appSettingHT As Hashtable

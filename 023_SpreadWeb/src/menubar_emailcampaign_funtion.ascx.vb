@@ -678,7 +678,7 @@ Public Class MenuBar_EmailCampaign_Funtion
         Dim intCampaignID As Integer = intSelectedCampaignID()
 
         If intCampaignID > 0 Then
-            Response.Redirect("DesktopModules/Spread/AddCampaign.aspx?campaign_id=" & intCampaignID.ToString)
+            Response.Redirect("~/Management/Campaign/AddCampaign.aspx?campaign_id=" & intCampaignID.ToString)
         ElseIf intCampaignID = -1 Then
             lbError.Text = "* Select 1 campaign only."
         Else
@@ -729,7 +729,7 @@ Public Class MenuBar_EmailCampaign_Funtion
         Dim intCampaignID As Integer = intSelectedCampaignID()
 
         If intCampaignID > 0 Then
-            Response.Redirect("DesktopModules/Spread/AddCampaign.aspx?campaign_id=" & intCampaignID.ToString)
+            Response.Redirect("~/Management/Campaign/AddCampaign.aspx?campaign_id=" & intCampaignID.ToString)
         ElseIf intCampaignID = -1 Then
             lbError2.Text = "* Select 1 campaign only."
         Else

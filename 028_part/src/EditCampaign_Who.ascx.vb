@@ -220,7 +220,7 @@ Public Class EditCampaign_Who
     End Sub
 
     Protected Sub bNext_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bNext.Click
-        Response.Redirect("AddCampaignWhen.aspx?campaign_id=" & Request.QueryString("campaign_id").ToString)
+        Response.Redirect("~/Management/Campaign/AddCampaignWhen.aspx?campaign_id=" & Request.QueryString("campaign_id").ToString)
     End Sub
 
 End Class

@@ -39,7 +39,8 @@ Partial Class DesktopModules_Spread_ViewCampaign
 
             Dim copyNumber As String
             Dim copyNumberStart As Integer
-            '_______find out a possible campaign name
+            '_______find out a possible campaign name (first load only: Copy reads the typed name)
+            If Not IsPostBack Then
             copyMatch = Regex.Match(TBCampaign.Text, "^.*\((?<copies>\d+)\)$", RegexOptions.IgnoreCase)
             If (copyMatch.Success) Then
                 copyNumber = copyMatch.Groups("copies").Value
@@ -47,6 +48,7 @@ Partial Class DesktopModules_Spread_ViewCampaign
                 TCampaignName.Text = TBCampaign.Text.Substring(0, copyNumberStart - 1) + "(" + CStr(CDbl(copyNumber) + 1) + ")"
             Else
                 TCampaignName.Text = TBCampaign.Text + " (1)"
+            End If
             End If
 
             If TCampaignName.Width.IsEmpty Then TCampaignName.Width = New Unit(120)

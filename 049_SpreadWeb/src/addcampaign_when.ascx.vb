@@ -362,7 +362,7 @@ Partial Public Class AddCampaign_When
                     LoadCampaign(intCampaignID)
                 Case intExpired, intHold
                     Session("UserID") = intUserID.ToString
-                    Response.Redirect("~/SpreadPayment.aspx")
+                    Response.Redirect("~/DesktopModules/Spread/SpreadPayment.aspx")
                 Case intDeleted
                     lbResult.Text = "Your account has been deleted. Please contact admin in order to active the account again."
             End Select

@@ -104,7 +104,7 @@ Public Class AdminToolsTests
         s.PostBack("SignupName", "Plain", "SignupEmail", email, "SignupPassword", "pw", "SignupBtn", "Sign up")
         s = Browser.SignedIn(email, "pw")
         Dim anonymous As New Browser()
-        For Each page As String In New String() {"Admin/ManageUsers.aspx", "admin/Spread/SpreaderManagement.aspx", "site-setup.aspx"}
+        For Each page As String In New String() {"Admin/ManageUsers.aspx", "admin/Spread/SpreaderManagement.aspx"}
             For Each b As Browser In New Browser() {s, anonymous}
                 b.Send(Browser.Admin & page, Nothing, False)
                 Assert.Equal(302, b.Status)

@@ -20,11 +20,13 @@
       <li><a href="Management/Subscription/SubscriptionMgt.aspx">Subscription lists</a></li>
       <li><a href="Management/Campaign/CampaignMgt.aspx">Campaigns</a></li>
       <li><a href="Management/Campaign/AddCampaign.aspx">New campaign</a></li>
+      <li><a href="campaignreport.aspx">Campaign reports</a></li>
       <li><a href="templateSetting.aspx">Templates</a></li>
       <li><a href="admin/AdminAnnouncement.aspx">Announcements (Admins)</a></li>
       <li><a href="Admin/ManageUsers.aspx">Users and roles (Admins)</a></li>
       <li><a href="admin/Spread/SpreaderManagement.aspx">Spreaders (Admins)</a></li>
       <li><a href="site-setup.aspx">Site settings (Admins)</a></li>
+      <li><a href="admin/Report/AllSentReport.aspx">All sent campaigns (Admins)</a></li>
     </ul>
     <asp:LinkButton ID="lbSignOut" runat="server" Text="Sign out" />
     <spread:Announcements ID="announcementToSpreader" runat="server" ModuleID="2" />
