@@ -76,7 +76,7 @@ Partial Class DesktopModules_Spread_CampaignTracking_URLSub
         Dim strURL As String = ""
 
         If Eval("status_id") <> intPermanantlyDeleted Then
-            strURL = "SubscriberDetail.aspx?sub_id=" & Eval("subscriber_id")
+            strURL = "~/Management/Subscription/SubscriberDetail.aspx?sub_id=" & Eval("subscriber_id")
         End If
 
         Return strURL

@@ -108,8 +108,8 @@ Public Class DesktopModules_Spread_CampaignTracking_Bounce
     End Function
 
     Protected Sub ddlRecord_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ddlRecord.SelectedIndexChanged
+        GridView1.PageSize = CInt(ddlRecord.SelectedValue)
         GridView1.DataBind()
-        Me.Response.Write(GridView1.PageSize)
     End Sub
 
     Protected Sub bPrevious_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bPrevious.Click

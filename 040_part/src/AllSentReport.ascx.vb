@@ -18,6 +18,7 @@ Public Class DesktopModules_Spread_Management_AllSentReport
     Protected WithEvents ddlRecord As System.Web.UI.WebControls.DropDownList
 
     Protected Sub ddlRecord_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles ddlRecord.SelectedIndexChanged
+        gvReport.PageSize = CInt(ddlRecord.SelectedValue)
         gvReport.DataBind()
     End Sub
 

@@ -1,7 +1,7 @@
 <%@ Control Language="vb" AutoEventWireup="false" Inherits="DesktopModules_Spread_CampaignTracking" %>
 <asp:Label ID="lbSort" runat="server" Visible="false" />
 <asp:Label ID="lbRow" runat="server" Visible="false" />
-<asp:GridView ID="gvTracking" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" PageSize="10">
+<asp:GridView ID="gvTracking" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" PageSize="10" EmptyDataText="None.">
   <Columns>
     <asp:HyperLinkField DataTextField="campaign_name" HeaderText="Campaign" SortExpression="campaign_name"
       DataNavigateUrlFields="campaign_id" DataNavigateUrlFormatString="~/Campaign/Report/CampaignRawDetail.aspx?campid={0}" />

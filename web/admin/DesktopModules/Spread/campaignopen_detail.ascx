@@ -1,7 +1,7 @@
 <%@ Control Language="vb" AutoEventWireup="false" Inherits="DesktopModules_Spread_CampaignOpen_Detail" %>
 <asp:Label ID="lbSort" runat="server" Visible="false" />
 <asp:Label ID="lbRow" runat="server" Visible="false" />
-<asp:GridView ID="gvSubscriber" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" PageSize="10">
+<asp:GridView ID="gvSubscriber" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" PageSize="10" EmptyDataText="None.">
   <Columns>
     <asp:TemplateField HeaderText="Subscriber" SortExpression="subscriber_email">
       <ItemTemplate><asp:HyperLink ID="hlSubscriber" runat="server" Text='<%# getText() %>' NavigateUrl='<%# getURL() %>' /></ItemTemplate>

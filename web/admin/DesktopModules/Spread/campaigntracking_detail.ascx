@@ -2,7 +2,7 @@
 <asp:Label ID="lbSort" runat="server" Visible="false" />
 <asp:Label ID="lbRow" runat="server" Visible="false" />
 <asp:Label ID="lbReferer" runat="server" Visible="false" />
-<asp:GridView ID="gvURLTracking" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" PageSize="10">
+<asp:GridView ID="gvURLTracking" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" PageSize="10" EmptyDataText="None.">
   <Columns>
     <asp:HyperLinkField DataTextField="url" HeaderText="Link" SortExpression="url"
       DataNavigateUrlFields="link_id" DataNavigateUrlFormatString="~/DesktopModules/Spread/campaigntracking-urlsub.aspx?lid={0}" />

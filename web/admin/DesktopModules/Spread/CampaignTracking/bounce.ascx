@@ -6,7 +6,7 @@
     <asp:QueryStringParameter Name="campid" QueryStringField="campid" Type="Int32" />
   </SelectParameters>
 </asp:SqlDataSource>
-<asp:GridView ID="GridView1" runat="server" DataSourceID="SqlDataSource1" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" PageSize="10">
+<asp:GridView ID="GridView1" runat="server" DataSourceID="SqlDataSource1" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" PageSize="10" EmptyDataText="None.">
   <Columns>
     <asp:TemplateField HeaderText="Subscriber" SortExpression="subscriber_email">
       <ItemTemplate><asp:HyperLink ID="hlSubscriber" runat="server" Text='<%# getText() %>' NavigateUrl='<%# getURL() %>' /></ItemTemplate>

@@ -8,7 +8,7 @@
 User: <asp:DropDownList ID="ddlfilterUser" runat="server" DataSourceID="SqlDataSource2" DataTextField="email" DataValueField="email" />
 Status: <asp:DropDownList ID="ddlfilterStatus" runat="server" DataSourceID="SqlDataSource3" DataTextField="status" DataValueField="status_id" />
 <asp:Button ID="btnFilter" runat="server" Text="Filter" />
-<asp:GridView ID="gvReport" runat="server" DataSourceID="SqlDataSource1" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" PageSize="10">
+<asp:GridView ID="gvReport" runat="server" DataSourceID="SqlDataSource1" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" PageSize="10" EmptyDataText="None.">
   <Columns>
     <asp:BoundField DataField="campaign_id" HeaderText="ID" SortExpression="campaign_id" />
     <asp:BoundField DataField="email" HeaderText="User" SortExpression="email" />
