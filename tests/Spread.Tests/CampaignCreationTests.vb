@@ -9,22 +9,22 @@ Public Class CampaignCreationTests
 
     ' One spreader for the class: signed up on the site, e-mail verified, and a subscription list
     ' with two subscribers (made through the Manager classes).
-    Private Class Spreader
+    Friend Class Spreader
         Public Email As String, UserID As Integer, ListID As Integer
     End Class
-    Private Shared ReadOnly User As New Lazy(Of Spreader)(AddressOf NewSpreader)
+    Private Shared ReadOnly User As New Lazy(Of Spreader)(Function() NewSpreader("Campaign User"))
 
-    Private Shared Function SignUp(ByVal email As String) As Integer
+    Private Shared Function SignUp(ByVal email As String, Optional ByVal name As String = "Campaign User") As Integer
         Dim b As New Browser()
         b.GetPage(Browser.Admin & "desktopDefault.aspx")
-        b.PostBack("SignupName", "Campaign User", "SignupEmail", email, "SignupPassword", Password, "SignupBtn", "Sign up")
+        b.PostBack("SignupName", name, "SignupEmail", email, "SignupPassword", Password, "SignupBtn", "Sign up")
         Return UserM.intGetUserID(email)
     End Function
 
-    Private Shared Function NewSpreader() As Spreader
+    Friend Shared Function NewSpreader(ByVal name As String) As Spreader
         Dim s As New Spreader()
         s.Email = Db.NewEmail("campaign")
-        s.UserID = SignUp(s.Email)
+        s.UserID = SignUp(s.Email, name)
         UserM.intVerifyEmail(s.UserID, s.Email)
         s.ListID = CategoryM.intAddCategory(Unique("List"), 0, s.UserID, "", 1)
         For Each address As String In {Db.NewEmail("sub"), Db.NewEmail("sub")}
@@ -33,11 +33,11 @@ Public Class CampaignCreationTests
         Return s
     End Function
 
-    Private Shared Function Unique(ByVal prefix As String) As String
+    Friend Shared Function Unique(ByVal prefix As String) As String
         Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
-    Private Shared Function Field(ByVal campaignID As Integer, ByVal column As String) As Object
+    Friend Shared Function Field(ByVal campaignID As Integer, ByVal column As String) As Object
         Return Db.Scalar("SELECT " & column & " FROM NewsLetterSystem_EmailCampaign WHERE campaign_id = @p0", campaignID)
     End Function
 

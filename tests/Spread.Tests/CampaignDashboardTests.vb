@@ -7,30 +7,8 @@ Public Class CampaignDashboardTests
     Private Const Password As String = "pw"
     Private Const Mgt As String = Browser.Admin & "Management/Campaign/CampaignMgt.aspx"
 
-    ' One spreader for the class: signed up on the site, e-mail verified, one list of two.
-    Private Class Spreader
-        Public Email As String, UserID As Integer, ListID As Integer
-    End Class
-    Private Shared ReadOnly User As New Lazy(Of Spreader)(AddressOf NewSpreader)
-
-    Private Shared Function NewSpreader() As Spreader
-        Dim s As New Spreader()
-        s.Email = Db.NewEmail("dashboard")
-        Dim b As New Browser()
-        b.GetPage(Browser.Admin & "desktopDefault.aspx")
-        b.PostBack("SignupName", "Dashboard User", "SignupEmail", s.Email, "SignupPassword", Password, "SignupBtn", "Sign up")
-        s.UserID = UserM.intGetUserID(s.Email)
-        UserM.intVerifyEmail(s.UserID, s.Email)
-        s.ListID = CategoryM.intAddCategory(Unique("List"), 0, s.UserID, "", 1)
-        For Each address As String In {Db.NewEmail("sub"), Db.NewEmail("sub")}
-            CategoryM.intAddSubscriber(s.ListID, SubscriberM.intAddSubscriber(address, 1, s.UserID), Now, 1)
-        Next
-        Return s
-    End Function
-
-    Private Shared Function Unique(ByVal prefix As String) As String
-        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
-    End Function
+    ' One spreader for the class, made as the campaign-creation tests make theirs.
+    Private Shared ReadOnly User As New Lazy(Of CampaignCreationTests.Spreader)(Function() CampaignCreationTests.NewSpreader("Dashboard User"))
 
     ' A campaign of the user with content, on the user's list.
     Private Shared Function NewCampaign(ByVal name As String, ByVal status As Integer, Optional ByVal created As Date = Nothing) As Integer
@@ -41,10 +19,6 @@ Public Class CampaignDashboardTests
         Return id
     End Function
 
-    Private Shared Function Field(ByVal campaignID As Integer, ByVal column As String) As Object
-        Return Db.Scalar("SELECT " & column & " FROM NewsLetterSystem_EmailCampaign WHERE campaign_id = @p0", campaignID)
-    End Function
-
     ' The dashboard's row checkbox of a campaign ("" when the row is not shown).
     Private Shared Function Box(ByVal b As Browser, ByVal campaignID As Integer) As String
         Return Regex.Match(b.Html, "name=""([^""]*dgCheckbox)""[^>]*/>\s*</td><td>" & campaignID & "</td>").Groups(1).Value
@@ -52,8 +26,8 @@ Public Class CampaignDashboardTests
 
     <Fact>
     Public Sub Dashboard_ListsTheUsersCampaigns_FilteredByStatusAndByDate()
-        Dim draft As Integer = NewCampaign(Unique("Draft"), 2), waiting As Integer = NewCampaign(Unique("Waiting"), 5)
-        Dim old As Integer = NewCampaign(Unique("Old"), 2, Today.AddDays(-3))
+        Dim draft As Integer = NewCampaign(CampaignCreationTests.Unique("Draft"), 2), waiting As Integer = NewCampaign(CampaignCreationTests.Unique("Waiting"), 5)
+        Dim old As Integer = NewCampaign(CampaignCreationTests.Unique("Old"), 2, Today.AddDays(-3))
         Dim b As Browser = Browser.SignedIn(User.Value.Email, Password)
         b.GetPage(Mgt)
         Assert.Contains("Dashboard User", b.Html)
@@ -91,24 +65,24 @@ Public Class CampaignDashboardTests
 
     <Fact>
     Public Sub Dashboard_PausesResumesDeletesAndRenames()
-        Dim waiting As Integer = NewCampaign(Unique("Pause"), 5), draft As Integer = NewCampaign(Unique("Rename"), 2)
+        Dim waiting As Integer = NewCampaign(CampaignCreationTests.Unique("Pause"), 5), draft As Integer = NewCampaign(CampaignCreationTests.Unique("Rename"), 2)
         Dim b As Browser = Browser.SignedIn(User.Value.Email, Password)
         b.GetPage(Mgt)
         b.PostBack(Box(b, waiting), "on", "bPause", "Pause")
-        Assert.Equal(3, CInt(Field(waiting, "status_id")))
+        Assert.Equal(3, CInt(CampaignCreationTests.Field(waiting, "status_id")))
         Assert.Matches("<td>" & waiting & "</td>.*?<td>Pause</td>", b.Html)
         b.PostBack(Box(b, waiting), "on", "bResume", "Resume")
-        Assert.Equal(5, CInt(Field(waiting, "status_id")))
+        Assert.Equal(5, CInt(CampaignCreationTests.Field(waiting, "status_id")))
         b.PostBack(Box(b, waiting), "on", "bDelete", "Delete")
-        Assert.Equal(0, CInt(Field(waiting, "status_id")))
+        Assert.Equal(0, CInt(CampaignCreationTests.Field(waiting, "status_id")))
         Assert.Equal("", Box(b, waiting))
 
         ' Rename opens the name step of the campaign.
-        Dim name As String = Unique("Renamed")
+        Dim name As String = CampaignCreationTests.Unique("Renamed")
         b.PostBack(Box(b, draft), "on", "bRename", "Rename")
         Assert.EndsWith("Management/Campaign/AddCampaign.aspx?campaign_id=" & draft, b.Url)
         b.PostBack("tbCampaignName", name, "bNext", "Next")
-        Assert.Equal(name, Field(draft, "campaign_name").ToString())
+        Assert.Equal(name, CampaignCreationTests.Field(draft, "campaign_name").ToString())
     End Sub
 
     <Fact>
@@ -119,13 +93,13 @@ Public Class CampaignDashboardTests
         Dim sent As Integer = EngineTests.NewCampaign(userID, schedule, EngineTests.News, Db.NewEmail("sub"))
         EngineTests.Run(schedule)
         EngineTests.Run(schedule)
-        Assert.Equal(1, CInt(Field(sent, "status_id")))
+        Assert.Equal(1, CInt(CampaignCreationTests.Field(sent, "status_id")))
 
         Dim b As Browser = Browser.SignedIn(Db.Scalar("SELECT Email FROM Users WHERE UserID = @p0", userID).ToString(), Password)
         b.GetPage(Mgt)
         Assert.DoesNotContain("Make a subscription list", b.Html)
         b.PostBack(Box(b, sent), "on", "bPause", "Pause")
-        Assert.Equal(1, CInt(Field(sent, "status_id")))
+        Assert.Equal(1, CInt(CampaignCreationTests.Field(sent, "status_id")))
         Assert.Matches("<td>" & sent & "</td>.*?<td>Sent</td>", b.Html)
         b.PostBack(Box(b, sent), "on", "bRename", "Rename")
         Assert.Contains("* Cannot rename sent campaign.", b.Html)
@@ -134,7 +108,7 @@ Public Class CampaignDashboardTests
 
     <Fact>
     Public Sub ViewCampaign_ShowsItAndCopiesItUnderTheTypedName()
-        Dim name As String = Unique("View")
+        Dim name As String = CampaignCreationTests.Unique("View")
         Dim id As Integer = NewCampaign(name, 2)
         Dim b As Browser = Browser.SignedIn(User.Value.Email, Password)
         b.GetPage(Browser.Admin & "DesktopModules/Spread/viewcampaign.aspx?campaign_id=" & id)
@@ -142,14 +116,14 @@ Public Class CampaignDashboardTests
         Assert.Contains("&lt;p>Content of " & name, b.Html.Replace("&gt;", ">"))
         Assert.Contains("value=""" & name & " (1)""", b.Html)
 
-        Dim copy As String = Unique("Copy")
+        Dim copy As String = CampaignCreationTests.Unique("Copy")
         b.PostBack("TCampaignName", copy, "create", "Copy")
         Dim m As Match = Regex.Match(b.Url, "AddCampaignContent\.aspx\?campaign_id=(\d+)$")
         Assert.True(m.Success, b.Url)
         Dim copyID As Integer = CInt(m.Groups(1).Value)
-        Assert.Equal(copy, Field(copyID, "campaign_name").ToString())
-        Assert.Equal("<p>Content of " & name & "</p>", Field(copyID, "campaign_content").ToString())
-        Assert.Equal(2, CInt(Field(copyID, "status_id")))
+        Assert.Equal(copy, CampaignCreationTests.Field(copyID, "campaign_name").ToString())
+        Assert.Equal("<p>Content of " & name & "</p>", CampaignCreationTests.Field(copyID, "campaign_content").ToString())
+        Assert.Equal(2, CInt(CampaignCreationTests.Field(copyID, "status_id")))
         Assert.Equal(1, CInt(Db.Scalar("SELECT COUNT(*) FROM NewsLetterSystem_CampaignCategory WHERE campaign_id = @p0 AND status_id = 1", copyID)))
 
         ' A name in use is refused.
@@ -160,7 +134,7 @@ Public Class CampaignDashboardTests
 
     <Fact>
     Public Sub ContentAndDetails_ShowOneCampaign()
-        Dim name As String = Unique("Detail")
+        Dim name As String = CampaignCreationTests.Unique("Detail")
         Dim id As Integer = NewCampaign(name, 5)
         Dim b As Browser = Browser.SignedIn(User.Value.Email, Password)
         b.GetPage(Browser.Admin & "DesktopModules/Spread/CampaignContent.aspx?campaign_id=" & id)
@@ -177,22 +151,22 @@ Public Class CampaignDashboardTests
 
     <Fact>
     Public Sub EditCampaign_ChangesContentRecipientsAndScheduleOnOnePage()
-        Dim id As Integer = NewCampaign(Unique("Edit"), 2)
+        Dim id As Integer = NewCampaign(CampaignCreationTests.Unique("Edit"), 2)
         EmailCampaignM.intUpdateCampaignCategoryStatus(id, User.Value.ListID, 0, Now)
         Dim page As String = Browser.Admin & "Campaign/EditCampaign.aspx?campaign_id=" & id
         Dim b As Browser = Browser.SignedIn(User.Value.Email, Password)
         b.GetPage(page)
         b.PostBack("tbSubject", "Edited subject", "tbContent", "<p>Edited</p>", "AddCampaign_Content1$bSave", "Save")
         Assert.Contains("The content is saved.", b.Html)
-        Assert.Equal("Edited subject", Field(id, "campaign_subject").ToString())
-        Assert.Equal("<p>Edited</p>", Field(id, "campaign_content").ToString())
+        Assert.Equal("Edited subject", CampaignCreationTests.Field(id, "campaign_subject").ToString())
+        Assert.Equal("<p>Edited</p>", CampaignCreationTests.Field(id, "campaign_content").ToString())
 
         Dim list As String = Regex.Match(b.Html, "name=""([^""]*dgAllCheckbox)""[^>]*/></td><td>" & User.Value.ListID & "</td>").Groups(1).Value
         b.PostBack(list, "on", "bAdd", "Add")
         Assert.Equal(1, CInt(Db.Scalar("SELECT status_id FROM NewsLetterSystem_CampaignCategory WHERE campaign_id = @p0 AND category_id = @p1", id, User.Value.ListID)))
         b.PostBack("ddlWhen", "Tomorrow", "bSend", "Send")
         Assert.Contains("The campaign is ready to send.", b.Html)
-        Assert.Equal(5, CInt(Field(id, "status_id")))
+        Assert.Equal(5, CInt(CampaignCreationTests.Field(id, "status_id")))
 
         ' The recipients' Next goes on to the schedule page.
         b.GetPage(page)
@@ -211,6 +185,6 @@ Public Class CampaignDashboardTests
         b.PostBack("ddlWhen", "Tomorrow", "bSend", "Send")
         Assert.EndsWith("DesktopModules/Spread/SpreadPayment.aspx", b.Url)
         Assert.Contains("Monthly fee by peak subscribers", b.Html)
-        Assert.Equal(2, CInt(Field(id, "status_id")))
+        Assert.Equal(2, CInt(CampaignCreationTests.Field(id, "status_id")))
     End Sub
 End Class
