@@ -1,6 +1,3 @@
-Option Strict On
-Option Explicit On
-
 Imports Spread.Manager
 Imports Spread.Web
 
