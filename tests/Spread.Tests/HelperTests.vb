@@ -101,8 +101,11 @@ Public Class HelperRun
         Next
     End Sub
 
+    ' Each run's files are named anew: dovecot gives a file name that comes back the UID it had.
+    Private ReadOnly RunTag As String = Guid.NewGuid().ToString("N")
+
     Private Sub Write(ByVal box As String, ByVal name As String, ByVal message As String)
-        IO.File.WriteAllText(Path.Combine(Boxes, box, "new", name & ".helpertest"), message)
+        IO.File.WriteAllText(Path.Combine(Boxes, box, "new", name & "." & RunTag & ".helpertest"), message)
     End Sub
 
     ' The names of the messages left in a box.
