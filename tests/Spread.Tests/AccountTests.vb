@@ -7,8 +7,7 @@ Public Class AccountTests
     Private Shared Function NewSpreader(ByVal prefix As String, ByVal password As String) As String
         Dim email As String = Db.NewEmail(prefix)
         Dim b As New Browser()
-        b.GetPage(Browser.Admin & "desktopDefault.aspx")
-        b.PostBack("SignupName", "Acc " & prefix, "SignupEmail", email, "SignupPassword", password, "SignupBtn", "Sign up")
+        b.SignUp("Acc " & prefix, email, password)
         Return email
     End Function
 

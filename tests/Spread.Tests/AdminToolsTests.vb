@@ -100,8 +100,7 @@ Public Class AdminToolsTests
     Public Sub NonAdmins_AreSentToTheLoginPage()
         Dim email As String = Db.NewEmail("notadmin")
         Dim s As New Browser()
-        s.GetPage(Browser.Admin & "desktopDefault.aspx")
-        s.PostBack("SignupName", "Plain", "SignupEmail", email, "SignupPassword", "pw", "SignupBtn", "Sign up")
+        s.SignUp("Plain", email, "pw")
         s = Browser.SignedIn(email, "pw")
         Dim anonymous As New Browser()
         For Each page As String In New String() {"Admin/ManageUsers.aspx", "admin/Spread/SpreaderManagement.aspx"}

@@ -16,8 +16,7 @@ Public Class CampaignCreationTests
 
     Private Shared Function SignUp(ByVal email As String, Optional ByVal name As String = "Campaign User") As Integer
         Dim b As New Browser()
-        b.GetPage(Browser.Admin & "desktopDefault.aspx")
-        b.PostBack("SignupName", name, "SignupEmail", email, "SignupPassword", Password, "SignupBtn", "Sign up")
+        b.SignUp(name, email, Password)
         Return UserM.intGetUserID(email)
     End Function
 

@@ -126,6 +126,12 @@ Public Class Browser
         Return Html
     End Function
 
+    ' Signs up a new trial user through the home page's sign-up form.
+    Public Function SignUp(ByVal name As String, ByVal email As String, ByVal password As String) As String
+        GetPage(Admin & "desktopDefault.aspx")
+        Return PostBack("SignupName", name, "SignupEmail", email, "SignupPassword", password, "SignupBtn", "Sign up")
+    End Function
+
     ' Signs in on the admin site.
     Public Shared Function SignedIn(ByVal email As String, ByVal password As String) As Browser
         Dim b As New Browser()

@@ -199,8 +199,7 @@ Public Class SubscriptionListTests
     Private Shared Function NewSpreader(Optional ByRef userID As Integer = 0) As Browser
         Dim email As String = Db.NewEmail("lists")
         Dim b As New Browser()
-        b.GetPage(Browser.Admin & "desktopDefault.aspx")
-        b.PostBack("SignupName", "List Keeper", "SignupEmail", email, "SignupPassword", "pw", "SignupBtn", "Sign up")
+        b.SignUp("List Keeper", email, "pw")
         userID = CInt(Db.Scalar("SELECT UserID FROM Users WHERE Email = @p0", email))
         Return Browser.SignedIn(email, "pw")
     End Function

@@ -7,8 +7,7 @@ Public Class SubscriptionSiteTests
     Private Shared Function NewSpreader() As Integer
         Dim email As String = Db.NewEmail("spreader")
         Dim b As New Browser()
-        b.GetPage(Browser.Admin & "desktopDefault.aspx")
-        b.PostBack("SignupName", "Spreader", "SignupEmail", email, "SignupPassword", "pw", "SignupBtn", "Sign up")
+        b.SignUp("Spreader", email, "pw")
         Return CInt(Db.Scalar("SELECT UserID FROM Users WHERE Email = @p0", email))
     End Function
 

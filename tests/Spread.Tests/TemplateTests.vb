@@ -164,8 +164,7 @@ Public Class TemplateTests
     ' A new spreader signed up on the home page, with the password "pw".
     Private Shared Sub SignUp(ByVal email As String)
         Dim s As New Browser()
-        s.GetPage(Browser.Admin & "desktopDefault.aspx")
-        s.PostBack("SignupName", "Spreader", "SignupEmail", email, "SignupPassword", "pw", "SignupBtn", "Sign up")
+        s.SignUp("Spreader", email, "pw")
     End Sub
 
     Private Shared Function CategoryID(ByVal name As String) As Integer

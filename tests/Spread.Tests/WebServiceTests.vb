@@ -12,8 +12,7 @@ Public Class WebServiceTests
     Private Shared Function SignUp() As String
         Dim email As String = Db.NewEmail("ws")
         Dim b As New Browser()
-        b.GetPage(Browser.Admin & "desktopDefault.aspx")
-        b.PostBack("SignupName", "Service User", "SignupEmail", email, "SignupPassword", Password, "SignupBtn", "Sign up")
+        b.SignUp("Service User", email, Password)
         Call New Browser().GetPage(Mailbox.Link(Mailbox.Latest(email), "VerifyAccount.aspx"))
         Return email
     End Function
