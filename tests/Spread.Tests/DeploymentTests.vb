@@ -62,20 +62,26 @@ Public Class DeploymentTests
         Assert.Contains("No Active Servers with the requested port were found. Port=9999", Assert.ThrowsAny(Of Exception)(Function() iis.FindServerNum("9999")).Message)
     End Sub
 
-    ' The database calls ask for a Windows (trusted) login, which Mono's SqlClient cannot send: the
-    ' first Open fails in GSSAPI (Kerberos), the fallback localhost\sqlexpress finds no SQL Browser.
+    ' The database calls log in with the Windows (trusted) login; gss-ntlmssp sends it from the
+    ' credentials in the file NTLM_USER_FILE names. Attach makes the database, detach forgets it.
     <Fact>
-    Public Sub DatabaseCalls_StopAtTheTrustedLogin()
+    Public Sub DatabaseCalls_AttachGrantDetach()
         Metabase({"1", ":80:", "2"})
+        Dim creds As String = Path.GetTempFileName()
+        File.WriteAllText(creds, Environment.MachineName & ":" & Environment.UserName & ":secret" & vbLf)
+        Environment.SetEnvironmentVariable("NTLM_USER_FILE", creds)
         Dim log As New MemoryStream()
         Dim iis As New IISInterface() With {.streamwriter = New StreamWriter(log) With {.AutoFlush = True}}
         Dim dbName As String = "deploy" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim count As Func(Of Integer) = Function() CInt(Db.Scalar("SELECT COUNT(*) FROM information_schema.SCHEMATA WHERE SCHEMA_NAME = @p0", dbName))
 
         Assert.Contains("Port=8080", Assert.ThrowsAny(Of Exception)(Sub() iis.SetupDatabase("Spread", "", "8080", dbName, "\a.mdf", "\a.ldf")).Message)
-        Assert.Throws(Of SqlException)(Sub() iis.SetupDatabase("Spread", "", "80", dbName, "\a.mdf", "\a.ldf"))
-        Assert.Throws(Of SqlException)(Sub() iis.GrantPermissionForDB(dbName, "HOST\ASPNET"))
-        Assert.Throws(Of SqlException)(Sub() iis.DetachDatabase(dbName))
-        Assert.Equal(0, log.Length)   ' Grant logs only once connected
-        Assert.Equal(0, CInt(Db.Scalar("SELECT COUNT(*) FROM information_schema.SCHEMATA WHERE SCHEMA_NAME = @p0", dbName)))
+        Assert.Equal(0, count())
+        iis.SetupDatabase("Spread", "", "80", dbName, "\a.mdf", "\a.ldf")
+        Assert.Equal(1, count())
+        iis.GrantPermissionForDB(dbName, "HOST\ASPNET")
+        Assert.Contains("Finish Grant Database Ownership to : " & Environment.MachineName & "\ASPNET' in DB " & dbName, System.Text.Encoding.UTF8.GetString(log.ToArray()))
+        iis.DetachDatabase(dbName)
+        Assert.Equal(0, count())
     End Sub
 End Class
