@@ -32,4 +32,4 @@ for site in admin:80 subscription:8081 tracking:8082 service:8083; do
   echo $! >"$SPREAD_RUN/$name.pid"
 done
 for port in 2525 80 8081 8082 8083; do wait_port "$port" || exit 1; done
-echo "Spread is up: http://127.0.0.1/ (sign in as admin@spread.local / admin)"
+echo "Spread is up: http://127.0.0.1/desktopDefault.aspx (sign in as admin@spread.local / admin)"

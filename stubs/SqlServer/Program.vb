@@ -1,7 +1,7 @@
 ' Stands in for SQL Server: a TDS 7.4 endpoint that hands every connection on to MariaDB through
 ' MySqlConnector, rewriting the T-SQL the code sends just enough for MariaDB.
-' Usage: SqlServer [--port 1433] [--mariadb "Server=127.0.0.1;Port=3306;User ID=spread;Password=spread"]
-' (or env SQLSERVER_PORT, SQLSERVER_MARIADB, SQLSERVER_DEFAULT_DB).
+' Usage: SqlServer [--mariadb "Server=127.0.0.1;Port=3306;User ID=spread;Password=spread"]
+' (or env SQLSERVER_MARIADB); it listens on 127.0.0.1:1433.
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
@@ -10,11 +10,9 @@ Imports System.Threading
 Module Program
     Sub Main(args As String())
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
-        Dim port = CInt(If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433"))
+        Const port = 1433
         Session.MariaDb = If(Environment.GetEnvironmentVariable("SQLSERVER_MARIADB"), "Server=127.0.0.1;Port=3306;User ID=spread;Password=spread")
-        Session.DefaultDb = If(Environment.GetEnvironmentVariable("SQLSERVER_DEFAULT_DB"), "spread")
         For i = 0 To args.Length - 2
-            If args(i) = "--port" Then port = CInt(args(i + 1))
             If args(i) = "--mariadb" Then Session.MariaDb = args(i + 1)
         Next
         Dim listener As New TcpListener(IPAddress.Loopback, port)

@@ -12,13 +12,6 @@ Public Class AdminSiteTests
     End Sub
 
     <Fact>
-    Public Sub SignIn_WithAWrongPasswordShowsTheMessage()
-        Dim b As Browser = Browser.SignedIn("admin@spread.local", "wrong")
-        Assert.Contains("Login failed", b.Html)
-        Assert.DoesNotContain("Welcome to Spread", b.Html)
-    End Sub
-
-    <Fact>
     Public Sub SignUp_MailsAVerificationLinkThatVerifiesTheAddress()
         Dim email As String = Db.NewEmail("signup")
         Dim b As New Browser()

@@ -103,7 +103,7 @@ Public Class AdminToolsTests
         s.SignUp("Plain", email, "pw")
         s = Browser.SignedIn(email, "pw")
         Dim anonymous As New Browser()
-        For Each page As String In New String() {"Admin/ManageUsers.aspx", "admin/Spread/SpreaderManagement.aspx"}
+        For Each page As String In New String() {"Admin/ManageUsers.aspx", "admin/Spread/SpreaderManagement.aspx", "templateSetting.aspx", "site-setup.aspx"}
             For Each b As Browser In New Browser() {s, anonymous}
                 b.Send(Browser.Admin & page, Nothing, False)
                 Assert.Equal(302, b.Status)

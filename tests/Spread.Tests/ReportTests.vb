@@ -65,7 +65,7 @@ Public Class ReportRun
     End Sub
 End Class
 
-' The campaign reports of the admin site (issue: campaign reports), through the site.
+' The campaign reports of the admin site, through the site.
 Public Class ReportTests
     Implements IClassFixture(Of ReportRun)
 
@@ -185,6 +185,11 @@ Public Class ReportTests
                      {cells(0), cells(3), cells(5), cells(6), cells(7), cells(8), cells(9), cells(10), cells(11)})
         admin.PostBack("ddlfilterUser", run.OwnerEmail, "ddlfilterStatus", "2", "btnFilter", "Filter")
         Assert.Null(Row(admin.Html, run.OwnerEmail))
+        ' The "Any" items add no condition: every user's newest campaigns again.
+        admin.PostBack("ddlfilterUser", "", "ddlfilterStatus", "", "btnFilter", "Filter")
+        Dim ids As Integer() = Regex.Matches(admin.Html, "<tr>\s*<td>(\d+)</td>").Cast(Of Match)().Select(Function(m) CInt(m.Groups(1).Value)).ToArray()
+        Assert.Equal(Math.Min(10, CInt(Db.Scalar("SELECT COUNT(*) FROM Spread_Report_Sent"))), ids.Length)
+        Assert.Equal(CInt(Db.Scalar("SELECT MAX(campaign_id) FROM Spread_Report_Sent")), ids(0))
 
         ' A spreader is sent to sign in.
         run.Owner.GetPage(Browser.Admin & "admin/Report/AllSentReport.aspx")

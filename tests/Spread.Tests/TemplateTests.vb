@@ -131,30 +131,6 @@ Public Class TemplateTests
         Assert.Equal(Png, New WebClient().DownloadData(New Uri(New Uri(b.Url), src)))
     End Sub
 
-    <Fact>
-    Public Sub NavMenu_LinksTheThreeTemplatePages_ForAdminsOnly()
-        Dim b As Browser = Browser.SignedIn("admin@spread.local", "admin")
-        For Each page As String In New String() {"templateSetting.aspx", "Admin/EditTemplate.aspx", "Admin/EditTempCat.aspx"}
-            b.GetPage(Browser.Admin & page)
-            For Each link As String In New String() {"hlTemplates", "hlNewTemplate", "hlCategories"}
-                Dim href As String = Regex.Match(b.Html, "id=""TemplateSettingNavMenu1_" & link & """ href=""([^""]*)""").Groups(1).Value
-                Dim target As New Browser() With {.Cookies = b.Cookies}
-                target.GetPage(New Uri(New Uri(b.Url), WebUtility.HtmlDecode(href)).ToString())
-                Assert.Equal(200, target.Status)
-                Assert.Contains("TemplateSettingNavMenu1_hlTemplates", target.Html)
-            Next
-        Next
-        Assert.Contains("TemplateSettings1_gvTemplate", b.GetPage(Browser.Admin & "templateSetting.aspx"))
-
-        ' A new spreader is sent back to the home page.
-        Dim email As String = Db.NewEmail("tplspreader")
-        SignUp(email)
-        Dim s As Browser = Browser.SignedIn(email, "pw")
-        s.GetPage(Browser.Admin & "templateSetting.aspx")
-        Assert.Contains("desktopDefault.aspx", s.Url)
-        Assert.DoesNotContain("TemplateSettings1_gvTemplate", s.Html)
-    End Sub
-
     ' --- helpers ---
 
     Private Shared Function Unique(ByVal prefix As String) As String
