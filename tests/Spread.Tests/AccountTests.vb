@@ -146,16 +146,18 @@ Public Class AccountTests
     Public Sub SignIn_ExpiresATrialAccountPastItsTrialPeriod()
         Dim email As String = NewSpreader("expire", "pw")
         Dim id As Integer = UserID(email)
-        Db.Scalar("UPDATE Users SET date_registered = @p0 WHERE UserID = @p1", Date.Now.AddDays(-31), id)
+        Db.Scalar("UPDATE Users SET date_registered = @p0 WHERE UserID = @p1", Date.Now.AddDays(-61), id)
         Assert.Equal(4, CInt(Db.Scalar("SELECT status_id FROM Users WHERE UserID = @p0", id)))
         Dim b As Browser = Browser.SignedIn(email, "pw")
         Assert.Equal(2, CInt(Db.Scalar("SELECT status_id FROM Users WHERE UserID = @p0", id)))
         b.GetPage(Browser.Admin & "MyAccount.aspx")
         Assert.Equal("Expired", Text(b.Html, "lbStatus"))
+        b.GetPage(Browser.Admin & "Payment.aspx")
+        Assert.Contains("DesktopModules/Spread/SpreadPayment.aspx", b.Url)
 
-        ' Within the TrialPeriod (30 days in web.config) the account stays on trial.
+        ' Within the TrialPeriod (60 days in web.config) the account stays on trial.
         Dim other As String = NewSpreader("intrial", "pw")
-        Db.Scalar("UPDATE Users SET date_registered = @p0 WHERE UserID = @p1", Date.Now.AddDays(-29), UserID(other))
+        Db.Scalar("UPDATE Users SET date_registered = @p0 WHERE UserID = @p1", Date.Now.AddDays(-45), UserID(other))
         Browser.SignedIn(other, "pw")
         Assert.Equal(4, CInt(Db.Scalar("SELECT status_id FROM Users WHERE UserID = @p0", UserID(other))))
     End Sub
