@@ -1701,15 +1701,16 @@ BEGIN
   ORDER BY ut.link_id;
 END$$
 
--- Subscribers who clicked a link (status_id = subscriber status; sending_status_time = last click).
+-- Subscribers who clicked a link (status_id = subscriber status; sending_status_time = last click;
+-- user_id = the subscriber's owner).
 CREATE PROCEDURE NewsLetterSystem_TrackingDB_GetURLSubTracking(IN LinkID int)
 BEGIN
-  SELECT s.subscriber_id, s.subscriber_email, s.status_id,
+  SELECT s.subscriber_id, s.subscriber_email, s.status_id, s.user_id,
          MAX(k.click_time) AS sending_status_time, COUNT(*) AS clicks
   FROM NewsLetterSystem_URLClick k
   JOIN NewsLetterSystem_Subscriber s ON s.subscriber_id = k.subscriber_id
   WHERE k.link_id = LinkID
-  GROUP BY s.subscriber_id, s.subscriber_email, s.status_id
+  GROUP BY s.subscriber_id, s.subscriber_email, s.status_id, s.user_id
   ORDER BY s.subscriber_id;
 END$$
 

@@ -10,6 +10,7 @@ Partial Class DesktopModules_Spread_CampaignTracking_URLSub
         Dim objUser As System.Security.Principal.IIdentity = HttpContext.Current.User.Identity
         If objUser.Name Is Nothing Or objUser.Name = "" Then
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
         Try
             If Not IsPostBack Then
@@ -31,6 +32,8 @@ Partial Class DesktopModules_Spread_CampaignTracking_URLSub
         Dim objDV As New DataView
         With objDV
             .Table = Spread.Manager.TrackingM.dsGetURLSubTracking(intURLID).Tables(0)
+            ' Only the signed-in user's own subscribers are listed.
+            .RowFilter = "user_id = " & Spread.Manager.UserM.intGetUserID(HttpContext.Current.User.Identity.Name)
             If strRowSorting <> "" Then
                 .Sort = strRowSorting & " " & lbSort.Text
             End If

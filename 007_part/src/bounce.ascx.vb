@@ -28,6 +28,7 @@ Public Class DesktopModules_Spread_CampaignTracking_Bounce
         Dim identity As System.Security.Principal.IIdentity = System.Web.HttpContext.Current.User.Identity()
         If identity.Name Is Nothing Or identity.Name = "" Then
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
 
         Me.intUserID = Spread.Manager.UserM.intGetUserID(identity.Name)
@@ -74,10 +75,12 @@ Public Class DesktopModules_Spread_CampaignTracking_Bounce
             ' The grid is bound only when the campaign's user_id matches the signed-in user.
             If ds.Tables(0).Rows(0).Item("user_id") <> intUserID Then
                 FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
             GridView1.DataBind()
         Else
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
 
     End Sub

@@ -21,6 +21,7 @@ Partial Class admin_Spread_Edit_Template
         'Security Check
         If Not HttpContext.Current.User.IsInRole("Admins") Then
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
 
         'If User is not Authenticated
@@ -28,6 +29,7 @@ Partial Class admin_Spread_Edit_Template
         ident = HttpContext.Current.User.Identity
         If ident.Name Is Nothing Or ident.Name = "" Then
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
 
         lbResult.Text = ""
@@ -385,6 +387,7 @@ Partial Class admin_Spread_Edit_Template
             End If
 
             Dim i As System.Drawing.Image = System.Drawing.Image.FromFile(sFolder & strFileName)
+            Dim preview As System.Drawing.Image = i
 
             With i
                 ' The longer side becomes thumbnailsize: 800x600 at 200 gives 200x150, and 600x800
@@ -397,7 +400,10 @@ Partial Class admin_Spread_Edit_Template
                     i = i.GetThumbnailImage(thumbnailsize, CInt(thumbnailsize * ratio), Nothing, System.IntPtr.Zero)
                 End If
             End With
+            ' Both images are released, so the preview file can be deleted or uploaded again.
+            preview.Dispose()
             i.Save(sFolder & "thumbnail.jpg")
+            i.Dispose()
         End If
     End Sub
 

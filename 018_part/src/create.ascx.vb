@@ -38,6 +38,7 @@ Partial Public Class AddSubscription_Create
             identity = HttpContext.Current.User.Identity
             If identity.Name Is Nothing Or identity.Name = "" Then
                 System.Web.Security.FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
             Me.intUserID = Spread.Manager.UserM.intGetUserID(identity.Name)
             If Not IsPostBack Then
@@ -64,7 +65,7 @@ Partial Public Class AddSubscription_Create
             End If
 
         Catch exp
-            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@mailer.example>support@mailer.example</a>.<br>" & exp.Message & "<br>" & exp.StackTrace)
+            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@mailer.example>support@mailer.example</a>.<br>" & Server.HtmlEncode(exp.Message))
         End Try
     End Sub
 
@@ -76,6 +77,7 @@ Partial Public Class AddSubscription_Create
         For Each dr In dtSubscription.Rows
             If intUserID <> dr("user_id") Then
                 FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
             Me.lbCurrentName.Text = dr("category_name").ToString()
 

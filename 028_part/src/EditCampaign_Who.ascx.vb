@@ -82,9 +82,19 @@ Public Class EditCampaign_Who
             objIdentity = HttpContext.Current.User.Identity
             If objIdentity.Name Is Nothing Or objIdentity.Name = "" Then
                 FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
 
             intUserID = UserM.intGetUserID(objIdentity.Name)
+
+            ' Only the owner may see or change the campaign's subscriptions.
+            If Not String.IsNullOrEmpty(Request.QueryString("campaign_id")) Then
+                Dim dtOwner As DataTable = EmailCampaignM.dsGetCampaign(CInt(Request.QueryString("campaign_id"))).Tables(0)
+                If dtOwner.Rows.Count = 0 OrElse CInt(dtOwner.Rows(0)("user_id")) <> intUserID Then
+                    FormsAuthentication.RedirectToLoginPage()
+                    Response.End()
+                End If
+            End If
 
             If Not IsPostBack Then
                 If Not String.IsNullOrEmpty(Request.QueryString("campaign_id")) Then
@@ -109,7 +119,7 @@ Public Class EditCampaign_Who
             End If
 
         Catch ex As Exception
-            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@mailhost.example>support@mailhost.example</a>.<br>" & ex.Message & "<br>" & ex.StackTrace)
+            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@mailhost.example>support@mailhost.example</a>.<br>" & Server.HtmlEncode(ex.Message))
         End Try
     End Sub
 

@@ -51,6 +51,7 @@ Public Class EditUser
         If (Not (SpreadSecurity.IsInRole("Admins")) And Not (SpreadSecurity.IsInRole(ConfigurationManager.AppSettings("Spreader_role").ToString))) Then
             ' Everyone else goes to the login page configured for forms authentication.
             System.Web.Security.FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
     End Sub
 

@@ -14,6 +14,7 @@ Partial Class DesktopModules_Spread_ViewCampaign
         Get
             If String.IsNullOrEmpty(Request.QueryString("campaign_id")) Then
                 FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             Else
                 Return CInt(Request.QueryString("campaign_id"))
             End If
@@ -25,7 +26,7 @@ Partial Class DesktopModules_Spread_ViewCampaign
         Dim copyMatch As Match
         Try
             _identity = HttpContext.Current.User.Identity
-            If String.IsNullOrEmpty(_identity.Name) Then FormsAuthentication.RedirectToLoginPage()
+            If String.IsNullOrEmpty(_identity.Name) Then FormsAuthentication.RedirectToLoginPage() : Response.End()
 
             'populate user id
             intUserID = UserM.intGetUserID(_identity.Name)
@@ -58,7 +59,7 @@ Partial Class DesktopModules_Spread_ViewCampaign
             End If
 
         Catch ex As Exception
-            Response.Write(ex.Message)
+            Response.Write(Server.HtmlEncode(ex.Message))
         End Try
     End Sub
 

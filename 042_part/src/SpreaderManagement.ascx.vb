@@ -54,12 +54,14 @@ Public Class admin_Spread_SpreaderManagement
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Not HttpContext.Current.User.IsInRole("Admins") Then
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
 
         Dim p As IIdentity
         p = HttpContext.Current.User.Identity
         If (p.Name Is Nothing Or p.Name = "") Then
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
 
         If Not Page.IsPostBack Then

@@ -18,6 +18,7 @@ Public Class MyAccount
 
 
             System.Web.Security.FormsAuthentication.RedirectToLoginPage()
+            Response.End()
 
         End If
 

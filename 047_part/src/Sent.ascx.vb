@@ -19,6 +19,7 @@ Partial Class DesktopModules_Spread_CampaignTracking_Sent
         Dim IIdentity As System.Security.Principal.IIdentity = HttpContext.Current.User.Identity
         If IIdentity.Name Is Nothing Or IIdentity.Name = "" Then
             System.Web.Security.FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
         intUserID = Spread.Manager.UserM.intGetUserID(IIdentity.Name)
         Try
@@ -48,9 +49,11 @@ Partial Class DesktopModules_Spread_CampaignTracking_Sent
         If Not dsDataSet Is Nothing AndAlso dsDataSet.Tables.Count > 0 AndAlso dsDataSet.Tables(0).Rows.Count > 0 Then
             If dsDataSet.Tables(0).Rows(0)("user_id") <> intUserID Then
                 System.Web.Security.FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
         Else
             System.Web.Security.FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
 
         Dim dvSubscriber As New DataView

@@ -49,6 +49,7 @@ Partial Public Class AddCampaign_When
             Dim identity As IIdentity = Current.User.Identity
             If identity.Name Is Nothing Or identity.Name = "" Then
                 FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
 
             intUserID = UserM.intGetUserID(identity.Name) 'get userid from username
@@ -82,7 +83,7 @@ Partial Public Class AddCampaign_When
                 End If
             End If
         Catch ex As Exception
-            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@mailhost.example>support@mailhost.example</a>.<br>" & ex.Message & "<br>" & ex.StackTrace)
+            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@mailhost.example>support@mailhost.example</a>.<br>" & Server.HtmlEncode(ex.Message))
         End Try
     End Sub
 
@@ -107,7 +108,7 @@ Partial Public Class AddCampaign_When
         Dim dr As DataRow, intStatusID As Integer = 0
         Dim dSchedule As DateTime = Date.Now
         For Each dr In dt.Rows
-            If intUserID <> dr("user_id") Then FormsAuthentication.RedirectToLoginPage()
+            If intUserID <> dr("user_id") Then FormsAuthentication.RedirectToLoginPage() : Response.End()
 
             lbCampaign.Text = dr("campaign_name").ToString
             Select Case dr("regular_interval").ToString
@@ -302,7 +303,7 @@ Partial Public Class AddCampaign_When
             End If
         Catch ex As Exception 'provide def datetime.now
             lbDateError.Text = "<br>* Select a correct date."
-            Response.Write(ex.Message)
+            Response.Write(Server.HtmlEncode(ex.Message))
         End Try
     End Sub
 

@@ -26,6 +26,7 @@ Public Class Campaign_Report_CampaignRawDetail
         ' A blank identity name means the visitor is not signed in.
         If user.Name Is Nothing Or user.Name = "" Then
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
 
         ' This ID is checked against the campaign's user_id column below.
@@ -41,9 +42,11 @@ Public Class Campaign_Report_CampaignRawDetail
             'if this email doesn't belong to the current user, redirect to login page
             If dsCampaignID.Tables(0).Rows(0).Item("user_id") <> intUserID Then
                 FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
         Else
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
     End Sub
 End Class

@@ -102,6 +102,9 @@ Public Class AdminToolsTests
         Dim s As New Browser()
         s.SignUp("Plain", email, "pw")
         s = Browser.SignedIn(email, "pw")
+        ' The admin's roles cookie gives the spreader no admin rights.
+        Dim admin As Browser = Browser.SignedIn("admin@spread.local", "admin")
+        s.Cookies.Add(New Uri(Browser.Admin), admin.Cookies.GetCookies(New Uri(Browser.Admin))("portalroles"))
         Dim anonymous As New Browser()
         For Each page As String In New String() {"Admin/ManageUsers.aspx", "admin/Spread/SpreaderManagement.aspx", "templateSetting.aspx", "site-setup.aspx"}
             For Each b As Browser In New Browser() {s, anonymous}

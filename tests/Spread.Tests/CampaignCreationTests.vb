@@ -164,6 +164,24 @@ Public Class CampaignCreationTests
         Assert.Equal(1, CInt(status()))
         b.PostBack("bNext", "Next")
         Assert.EndsWith("AddCampaignWhen.aspx?campaign_id=" & id, b.Url)
+
+        ' Another spreader is sent to sign in and does not see the campaign.
+        Dim other As Browser = Browser.SignedIn(NewSpreader("Other User").Email, Password)
+        Dim html As String = other.Send(Browser.Admin & "Management/Campaign/EditCampaignWho.aspx?campaign_id=" & id, Nothing, False)
+        Assert.Equal(302, other.Status)
+        Assert.DoesNotContain(CStr(Field(id, "campaign_name")), html)
+    End Sub
+
+    <Fact>
+    Public Sub ANonNumericIdShowsTheErrorEncoded_WithoutTheStackTrace()
+        Dim b As Browser = Browser.SignedIn(User.Value.Email, Password)
+        For Each page As String In {"Management/Campaign/AddCampaignWhen.aspx?campaign_id=abc", "Management/Campaign/EditCampaignWho.aspx?campaign_id=abc",
+                                    "DesktopModules/Spread/viewcampaign.aspx?campaign_id=abc", "Management/Subscription/AddSubscription.aspx?category_id=abc"}
+            b.GetPage(Browser.Admin & page)
+            Assert.Contains("Conversion from string &quot;abc&quot;", b.Html)
+            Assert.DoesNotContain("Page_Load", b.Html)
+            Assert.DoesNotContain("ToInteger", b.Html)
+        Next
     End Sub
 
     <Fact>

@@ -172,6 +172,7 @@ Public Class ReportTests
                 Assert.DoesNotContain(email, html)
             Next
         Next
+        Assert.DoesNotContain(run.Opener, run.Other.GetPage(Browser.Admin & "DesktopModules/Spread/campaigntracking-urlsub.aspx?lid=" & run.Link))
     End Sub
 
     <Fact>

@@ -332,6 +332,7 @@ Public Class UserM
                 status = CInt(dbread("status_id"))
                 dateRegist = CDate(dbread("date_registered"))
             End If
+            dbread.Close()
             'If trial user expired
             If status = intTrial Then
 

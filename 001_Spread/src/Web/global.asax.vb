@@ -77,9 +77,11 @@ Public Class [Global]
         'this variable holds string representation of roles user is in
         Dim strRoles As String()
 
-        ' With no cookie, roles come from the database and a cookie is written. Otherwise roles
-        ' are read back from the encrypted ticket.
-        If (Request.Cookies("portalroles") Is Nothing) Then
+        ' With no cookie, or one whose ticket has expired or names another user, roles come from
+        ' the database and a cookie is written. Otherwise roles are read back from the ticket.
+        Dim rolesTicket As FormsAuthenticationTicket = Nothing
+        If Not (Request.Cookies("portalroles") Is Nothing) Then rolesTicket = FormsAuthentication.Decrypt(Request.Cookies("portalroles").Value)
+        If rolesTicket Is Nothing OrElse rolesTicket.Expired OrElse rolesTicket.Name <> Context.User.Identity.Name Then
 
             ' Create instance of UsersDB component that has to be called
             ' to get roles, if roles isn't found in the cookie.
@@ -101,7 +103,7 @@ Public Class [Global]
               New FormsAuthenticationTicket(1, _
                                             Context.User.Identity.Name, _
                                             DateTime.Now, _
-                                            DateTime.Now.AddHours(1), _
+                                            DateTime.Now.AddMinutes(1), _
                                             False, _
                                             myStr)
 
@@ -109,17 +111,13 @@ Public Class [Global]
             Dim cookieStr As String = FormsAuthentication.Encrypt(authTicket)
             Response.Cookies("portalroles").Value = cookieStr
             Response.Cookies("portalroles").Path = "/"
-            ' The cookie lasts one minute while the ticket says one hour. The browser drops the
-            ' cookie first, so roles reload from the database about every minute.
+            ' The cookie and its ticket last one minute, so roles reload from the database about
+            ' every minute.
             Response.Cookies("portalroles").Expires = System.DateTime.Now.AddMinutes(1)
 
         Else
-            ' Get cookie and decrypt it
-            Dim authTicket As System.Web.Security.FormsAuthenticationTicket = _
-              FormsAuthentication.Decrypt(Context.Request.Cookies("portalroles").Value)
-
             Dim myArrayList As New ArrayList()
-            For Each role As String In authTicket.UserData.Split(";"c)
+            For Each role As String In rolesTicket.UserData.Split(";"c)
                 myArrayList.Add(role)
             Next
 
