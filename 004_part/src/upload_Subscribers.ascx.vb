@@ -70,6 +70,7 @@ Public Class DesktopModules_Spread_upload_Subscribers
             ident = System.Web.HttpContext.Current.User.Identity
             If ident.Name Is Nothing Or ident.Name = "" Then
                 FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
             intUserID = Spread.Manager.UserM.intGetUserID(ident.Name)
             lbCount.Text = ""
@@ -88,7 +89,7 @@ Public Class DesktopModules_Spread_upload_Subscribers
                 End If
             End If
         Catch ex As Exception
-            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@newsletter.example>support@newsletter.example</a>." & "<br>" & ex.Message & "<br>" & ex.StackTrace)
+            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@newsletter.example>support@newsletter.example</a>." & "<br>" & Server.HtmlEncode(ex.Message))
         End Try
     End Sub
 

@@ -54,6 +54,7 @@ Partial Class UserAccount
 
 		If obUser.Name Is Nothing Or obUser.Name = "" Then	'user not login, pass user back to login page
 			FormsAuthentication.RedirectToLoginPage()
+			Response.End()
 		End If
 		intUserID = Manager.UserM.intGetUserID(obUser.Name)
 		' On postbacks the labels keep their text through view state, and no extra peak record is

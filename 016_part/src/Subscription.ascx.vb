@@ -46,6 +46,7 @@ Partial Public Class Subscription
         ' for.
         If identity.Name Is Nothing Or identity.Name = "" Then
             System.Web.Security.FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
         intUserID = Manager.UserM.intGetUserID(identity.Name)
         If Not IsPostBack Then
@@ -263,7 +264,7 @@ Partial Public Class Subscription
     Protected Sub bRename2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bRename2.Click
         Dim intSubscriptionID = intSelectedSubscriptionID()
         If intSubscriptionID > 0 Then
-            Response.Redirect("~/Management/Subscription/AddSubscription.aspx?category_id=" & intSubscriptionID.ToString)
+            Response.Redirect("~/Management/Subscription/AddSubscription.aspx?category_id=" & intSubscriptionID.ToString & "&mode=ed")
         Else
             lbError2.Text = "* Select 1 subscription only."
         End If

@@ -26,6 +26,7 @@ Partial Class EditUserPassword
         ' setting throws here, because And evaluates both checks.
         If Not Spread.Web.SpreadSecurity.IsInRole("Admins") And Not Spread.Web.SpreadSecurity.IsInRole(Configuration.ConfigurationManager.AppSettings("Spreader_role").ToString) Then
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
     End Sub
 

@@ -12,6 +12,11 @@ Public Class DesktopModules_Spread_CampaignContent
             If IsPostBack = False Then
                 Dim dtCampaign As DataTable = EmailCampaignM.dsGetCampaign(campaign_id).Tables(0)
                 If dtCampaign.Rows.Count > 0 Then
+                    ' Only the signed-in owner of the campaign sees its content.
+                    If CInt(dtCampaign.Rows(0)("user_id")) <> UserM.intGetUserID(User.Identity.Name) Then
+                        Web.Security.FormsAuthentication.RedirectToLoginPage()
+                        Response.End()
+                    End If
                     Response.Write(dtCampaign.Rows(0)("campaign_content"))
                 End If
             End If

@@ -45,6 +45,7 @@ Public Class DesktopModules_Spread_Subscription_Description
 
             If objIdentity.Name Is Nothing Or objIdentity.Name = "" Then
                 FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
 
             intUserID = UserM.intGetUserID(objIdentity.Name)
@@ -62,7 +63,7 @@ Public Class DesktopModules_Spread_Subscription_Description
                 End If
             End If
         Catch ex As Exception
-            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@example.com>support@example.com</a>." & "<br>" & ex.Message & "<br>" & ex.StackTrace)
+            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@example.com>support@example.com</a>." & "<br>" & Server.HtmlEncode(ex.Message))
         End Try
     End Sub
 

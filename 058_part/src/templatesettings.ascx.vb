@@ -66,6 +66,7 @@ Public Class admin_Spread_TemplateSettings
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If System.Web.HttpContext.Current.User.IsInRole("Admins") = False Then
             FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
 
         If Not IsPostBack Then

@@ -61,6 +61,7 @@ Public Class AddCampaign_Template
             Dim ident As System.Security.Principal.IIdentity = HttpContext.Current.User.Identity
             If ident.Name Is Nothing Or ident.Name = "" Then
                 FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
             intUserID = UserM.intGetUserID(ident.Name)
 
@@ -87,7 +88,7 @@ Public Class AddCampaign_Template
                 Tree.ExpandAll()
             End If
         Catch ex As Exception
-            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@contact.example>support@contact.example</a>." + "<br>" + ex.Message + "<br>" + ex.StackTrace)
+            Response.Write("Error occurred, please refresh this page to retry or report to us at <a href=mailto:support@contact.example>support@contact.example</a>." + "<br>" + Server.HtmlEncode(ex.Message))
         End Try
     End Sub
     Private Sub loadTree()
@@ -131,6 +132,7 @@ Public Class AddCampaign_Template
         For Each row In dt.Rows
             If Not intUserID = row("user_id") Then
                 FormsAuthentication.RedirectToLoginPage()
+                Response.End()
             End If
             lbCampaign.Text = row("campaign_name").ToString
             intTemplateID = CInt(row("template_id"))

@@ -26,7 +26,12 @@ Public Class IISInterface
         ' ADSI removes a child through its parent container, so the ROOT object is opened as well
         ' as the directory.
         parent = GetObject(strIIS)
-        vDir = GetObject(strIIS & "/" & strVDir)
+        Try
+            vDir = GetObject(strIIS & "/" & strVDir)
+        Catch ex As System.Runtime.InteropServices.COMException When ex.ErrorCode = &H80070003
+            ' The directory no longer exists, so there is nothing to remove.
+            vDir = Nothing
+        End Try
 
         If Not vDir Is Nothing Then
             vDir = parent.Delete("IISWebVirtualDir", strVDir)
@@ -47,8 +52,8 @@ Public Class IISInterface
                        Optional ByVal strPath As String = Nothing)
         Dim objService As Object
         Dim AccessScript As Boolean = True
-        Dim AccessExecute As Boolean = True
-        Dim AccessWrite As Boolean = True
+        Dim AccessExecute As Boolean = False
+        Dim AccessWrite As Boolean = False
         Dim AccessRead As Boolean = True
 
         Dim AppCreate As Boolean = False

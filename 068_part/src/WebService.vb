@@ -276,7 +276,7 @@ Public Class Service
                         Dim ints() As Integer = subscriberM.Subscribe(userID, categoryID, subscriberArgs.email, optInType)
                         Dim subscriberID As Integer = ints(0)
                         Dim addSuccess As Boolean = CBool(ints(1))
-                        If subscriberID > 0 Then subscriberM.intUpdateSubscriberInfo(subscriberID, subscriberArgs.firstName, subscriberArgs.middleName, subscriberArgs.lastName, subscriberArgs.jobTitle, subscriberArgs.company, subscriberArgs.homePhone, subscriberArgs.address1, subscriberArgs.address2, subscriberArgs.address3, subscriberArgs.city, subscriberArgs.state, subscriberArgs.country, subscriberArgs.postalCode, subscriberArgs.subPostalCode)
+                        If subscriberID > 0 Then subscriberM.intUpdateSubscriberInfo(subscriberID, subscriberArgs.firstName, subscriberArgs.middleName, subscriberArgs.lastName, subscriberArgs.jobTitle, subscriberArgs.company, subscriberArgs.homePhone, subscriberArgs.address1, subscriberArgs.address2, subscriberArgs.address3, subscriberArgs.city, subscriberArgs.state, subscriberArgs.country, subscriberArgs.postalCode, subscriberArgs.subPostalCode, subscriberArgs.customField1, subscriberArgs.customField2, subscriberArgs.customField3)
                         Return addSuccess
                     Else
                         Throw New SpreadWebserviceException("Subscription """ & subscription & """ does not exist!")
@@ -414,7 +414,8 @@ Public Class subscriberM
 
             Return New Integer() {subscriberID, CInt(sentConfirmEmail)}
         Catch ex As Exception
-            Return New Integer() {-1, 0}
+            ' The caller reports the failure (a SOAP fault, or an error row of a batch).
+            Throw
         End Try
     End Function
     Private Shared Function intAddPeakRecord(ByVal intUserID As Integer) As Integer
@@ -501,11 +502,12 @@ Public Class subscriberM
     ByVal strMiddleName As String, ByVal strLastName As String, ByVal strJobTitle As String, _
     ByVal strCompanyName As String, ByVal strHomePhone As String, ByVal strAddress1 As String, _
     ByVal strAddress2 As String, ByVal strAddress3 As String, ByVal strCity As String, ByVal strState As String, _
-    ByVal country As String, ByVal strPostalCode As String, ByVal strSubPostCode As String) As Integer
+    ByVal country As String, ByVal strPostalCode As String, ByVal strSubPostCode As String, _
+    ByVal strCustomField1 As String, ByVal strCustomField2 As String, ByVal strCustomField3 As String) As Integer
         Dim intCountryID As Integer = intGetCountryID(country)
         Return SubscriberDB.intUpdateSubscriberInfo(intSubscriberID, strFirstName, strMiddleName, strLastName, strJobTitle, _
         strCompanyName, strHomePhone, strAddress1, strAddress2, strAddress3, strCity, strState, _
-        intCountryID, strPostalCode, strSubPostCode)
+        intCountryID, strPostalCode, strSubPostCode, strCustomField1, strCustomField2, strCustomField3)
     End Function
 
 End Class

@@ -66,7 +66,7 @@ Public Class SpreaderInfo
                 If Not String.IsNullOrEmpty(userString) Then
                     lbContactUs.Visible = True
                     lbCompany.Visible = True
-                    lbCompany.Text &= userString & "<br>"
+                    lbCompany.Text &= Server.HtmlEncode(userString) & "<br>"
                 End If
             End If
             If Not IsDBNull(row("address1")) Then
@@ -74,21 +74,21 @@ Public Class SpreaderInfo
                 If Not String.IsNullOrEmpty(userString) Then
                     lbContactUs.Visible = True
                     lbAddress.Visible = True
-                    lbAddress.Text &= userString
+                    lbAddress.Text &= Server.HtmlEncode(userString)
                     commaStatus = True
                 End If
             End If
             If Not IsDBNull(row("address2")) Then
                 Dim userString As String = CStr(row("address2"))
                 If Not String.IsNullOrEmpty(userString) Then
-                    lbAddress.Text &= ", " & userString
+                    lbAddress.Text &= ", " & Server.HtmlEncode(userString)
                     commaStatus = True
                 End If
             End If
             If Not IsDBNull(row("address3")) Then
                 Dim userString As String = CStr(row("address3"))
                 If Not String.IsNullOrEmpty(userString) Then
-                    lbAddress.Text &= ", " & userString
+                    lbAddress.Text &= ", " & Server.HtmlEncode(userString)
                     commaStatus = True
                 End If
             End If
@@ -97,7 +97,7 @@ Public Class SpreaderInfo
                 If Not String.IsNullOrEmpty(userString) Then
                     lbContactUs.Visible = True
                     lbCity.Visible = True
-                    lbCity.Text = IIf(String.IsNullOrEmpty(lbAddress.Text), "", ", ") & userString
+                    lbCity.Text = IIf(String.IsNullOrEmpty(lbAddress.Text), "", ", ") & Server.HtmlEncode(userString)
                     commaStatus = True
                 End If
             End If
@@ -119,7 +119,7 @@ Public Class SpreaderInfo
                 If Not String.IsNullOrEmpty(userString) Then
                     lbContactUs.Visible = True
                     lbPhone.Visible = True
-                    lbPhone.Text &= userString
+                    lbPhone.Text &= Server.HtmlEncode(userString)
                     commaStatus = True
                 End If
             End If
@@ -128,7 +128,7 @@ Public Class SpreaderInfo
                 If Not String.IsNullOrEmpty(userString) Then
                     lbContactUs.Visible = True
                     lbFax.Visible = True
-                    lbFax.Text &= userString
+                    lbFax.Text &= Server.HtmlEncode(userString)
                     commaStatus = True
                 End If
             End If
@@ -138,7 +138,7 @@ Public Class SpreaderInfo
                     lbContactUs.Visible = True
                     userString = IIf(userString.ToLower.StartsWith("http://"), userString, "http://" & userString)
                     lbWeb.Visible = True
-                    lbWeb.Text &= String.Format("<a href=""{0}"">{0}</a>", userString)
+                    lbWeb.Text &= String.Format("<a href=""{0}"">{0}</a>", Server.HtmlEncode(userString))
                     commaStatus = True
                 End If
             End If

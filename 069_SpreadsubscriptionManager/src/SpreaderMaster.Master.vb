@@ -83,7 +83,7 @@ Partial Public Class SpreaderMaster
                 Dim company As String = dr("company_name")
                 If Not String.IsNullOrEmpty(company) Then
                     LBCompany.Visible = True
-                    LBCompany.Text += company
+                    LBCompany.Text += Server.HtmlEncode(company)
                     logoVisible = True
                 End If
             End If

@@ -153,7 +153,7 @@ Partial Class DesktopModules_Spread_SubscribeForm
                     strUserName = dr.Item("Email").ToString()
                 End If
             Next dr
-            Page.Title = strUserName & ": Newsletter Signup"
+            Page.Title = Server.HtmlEncode(strUserName) & ": Newsletter Signup"
         Catch ex As Exception
             strUserName = "Spreader"
         End Try

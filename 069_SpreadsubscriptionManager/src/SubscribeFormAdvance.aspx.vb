@@ -113,7 +113,7 @@ Public Class DesktopModules_Spread_SubscribeFormAdvance
                     strCompanyName = sub_row("Email").ToString
                 End If
             Next
-            Page.Title = strCompanyName & ": Newsletter Signup"
+            Page.Title = Server.HtmlEncode(strCompanyName) & ": Newsletter Signup"
         Catch ex As Exception
             strCompanyName = "Spreader"
         End Try

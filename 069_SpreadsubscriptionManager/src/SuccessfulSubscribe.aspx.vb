@@ -51,7 +51,8 @@ Partial Public Class DesktopModules_Spread_SuccessfulSubscribe
                 Response.Redirect("InvalidPage.aspx")
             End If
 
-            If Not String.IsNullOrEmpty(Request.QueryString("re")) Then
+            ' Only a return address on the spreader's own web site is followed.
+            If Not String.IsNullOrEmpty(Request.QueryString("re")) AndAlso isSpreaderSite(intSpreaderID, Request.QueryString("re").Trim) Then
                 strRedirectUrl = Request.QueryString("re").Trim
                 Me.metaRedirect.Attributes("HTTP-EQUIV") = "Refresh"
                 Me.metaRedirect.Attributes("Content") = "10;URL=" & "http://" & strRedirectUrl
@@ -88,6 +89,17 @@ Partial Public Class DesktopModules_Spread_SuccessfulSubscribe
             Call LoadSpreader(intSpreaderID)
         End If
     End Sub
+
+    ' True when the address is on the host of the spreader's web address.
+    Private Function isSpreaderSite(ByVal intSpreaderID As Integer, ByVal strAddress As String) As Boolean
+        Dim dt As DataTable = Spread.subscription.Manager.UserM.dsGetUser(intSpreaderID).Tables(0)
+        If dt.Rows.Count = 0 OrElse IsDBNull(dt.Rows(0)("web_address")) Then Return False
+        Dim strWebsite As String = dt.Rows(0)("web_address")
+        Dim uriWebsite As Uri = Nothing, uriAddress As Uri = Nothing
+        Return Uri.TryCreate(IIf(strWebsite.ToLower.StartsWith("http://"), strWebsite, "http://" & strWebsite), UriKind.Absolute, uriWebsite) _
+            AndAlso Uri.TryCreate(IIf(strAddress.ToLower.StartsWith("http://"), strAddress, "http://" & strAddress), UriKind.Absolute, uriAddress) _
+            AndAlso String.Equals(uriWebsite.Host, uriAddress.Host, StringComparison.OrdinalIgnoreCase)
+    End Function
 
     Private Function getUserID(ByVal intSubscriberID As Integer) As Integer
         Dim ds As DataSet = Spread.subscription.Manager.SubscriberM.dsGetSingleSubscriber(intSubscriberID)
@@ -135,7 +147,7 @@ Partial Public Class DesktopModules_Spread_SuccessfulSubscribe
                 End If
             Next
 
-            Me.Page.Title = strSpreader
+            Me.Page.Title = Server.HtmlEncode(strSpreader)
         Catch ex As Exception
             strSpreader = "Spreader"
         End Try

@@ -176,7 +176,9 @@ Public Class CampaignCreationTests
     Public Sub ANonNumericIdShowsTheErrorEncoded_WithoutTheStackTrace()
         Dim b As Browser = Browser.SignedIn(User.Value.Email, Password)
         For Each page As String In {"Management/Campaign/AddCampaignWhen.aspx?campaign_id=abc", "Management/Campaign/EditCampaignWho.aspx?campaign_id=abc",
-                                    "DesktopModules/Spread/viewcampaign.aspx?campaign_id=abc", "Management/Subscription/AddSubscription.aspx?category_id=abc"}
+                                    "Management/Campaign/AddCampaignTemplate.aspx?campaign_id=abc", "DesktopModules/Spread/viewcampaign.aspx?campaign_id=abc",
+                                    "Management/Subscription/AddSubscription.aspx?category_id=abc", "Management/Subscription/SubscriptionDescription.aspx?category_id=abc",
+                                    "Management/Subscription/UploadSubscribers.aspx?category_id=abc"}
             b.GetPage(Browser.Admin & page)
             Assert.Contains("Conversion from string &quot;abc&quot;", b.Html)
             Assert.DoesNotContain("Page_Load", b.Html)

@@ -139,6 +139,11 @@ Public Class CampaignDashboardTests
         Dim b As Browser = Browser.SignedIn(User.Value.Email, Password)
         b.GetPage(Browser.Admin & "DesktopModules/Spread/CampaignContent.aspx?campaign_id=" & id)
         Assert.StartsWith("<p>Content of " & name & "</p>", b.Html)
+        ' A visitor is sent to sign in.
+        Dim visitor As New Browser()
+        visitor.Send(Browser.Admin & "DesktopModules/Spread/CampaignContent.aspx?campaign_id=" & id, Nothing, False)
+        Assert.Equal(302, visitor.Status)
+        Assert.DoesNotContain("Content of " & name, visitor.Html)
 
         b.GetPage(Browser.Admin & "EmailCampaignDetail.aspx?campaign_id=" & id)
         Assert.Contains("<h2>" & name & "</h2>", b.Html)

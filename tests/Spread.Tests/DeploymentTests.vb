@@ -33,6 +33,8 @@ Public Class DeploymentTests
         Dim v As XElement = VDir(file, "2", "Demo")
         Assert.Equal("C:\Inetpub\site2\Spread\Demo", v.@Path)
         Assert.Equal("true", v.@AccessScript)
+        Assert.Equal("false", v.@AccessWrite)
+        Assert.Equal("false", v.@AccessExecute)
         Assert.Equal("true", v.@AuthNTLM)
         Assert.Equal("IUSR_" & Environment.MachineName, v.@AnonymousUserName)
         Assert.Equal("default.aspx,default.htm,default.asp", v.@DefaultDoc)
@@ -45,6 +47,8 @@ Public Class DeploymentTests
 
         iis.Uninstall("Demo", "8080")
         Assert.Null(VDir(file, "2", "Demo"))
+        ' Uninstalling a directory that is gone already does nothing.
+        iis.Uninstall("Demo", "8080")
         Dim written As String = System.Text.Encoding.UTF8.GetString(log.ToArray())
         Assert.Contains("Setting up Virutal Directory for IIS://" & Environment.MachineName & "/W3SVC/2/ROOT/Demo as Demo", written)
         Assert.Contains("Removed Virutal Directory Demo at port 8080", written)

@@ -10,7 +10,8 @@ Public Class SubscriptionListTests
 
     <Fact>
     Public Sub ManageLists_FilterMakeInvisibleDeleteActivateAndRename()
-        Dim b As Browser = NewSpreader()
+        Dim user As Integer
+        Dim b As Browser = NewSpreader(user)
         NewList(b, "Alpha")
         NewList(b, "Beta")
         b.GetPage(Pages & "SubscriptionMgt.aspx")
@@ -35,6 +36,15 @@ Public Class SubscriptionListTests
         b.PostBack("tbSubscriptionName", "Gamma", "bNext", "Finish")
         Assert.Contains("SubscriptionMgt.aspx", b.Url)
         Assert.Contains(">Active<", Row(b.Html, "Gamma"))
+        ' With 20 lists on a page the lower toolbar shows; its Rename edits the list the same way.
+        For i As Integer = 1 To 19
+            Spread.Manager.CategoryM.intAddCategory("More" & i, 0, user, "", 1)
+        Next
+        b.PostEvent("ddlRecord", "", "ddlRecord", "50")
+        b.PostBack(RowBox(b.Html, "Gamma"), "on", "bRename2", "Rename")
+        b.PostBack("tbSubscriptionName", "Delta", "bNext", "Finish")
+        Assert.Contains("SubscriptionMgt.aspx", b.Url)
+        Assert.Contains(">Active<", Row(b.Html, "Delta"))
     End Sub
 
     <Fact>

@@ -159,6 +159,30 @@ Public Class SubscriptionSiteTests
     End Sub
 
     <Fact>
+    Public Sub TheSpreadersProfileShowsAsText_AndOnlyItsOwnSiteIsAReturnAddress()
+        Dim userID As Integer = NewSpreader(), listID As Integer = NewList(userID)
+        Db.Scalar("UPDATE Users SET company_name = 'Smith & Sons', telephone_no = '555 & 556', fax = '557 & 558', web_address = 'shop.example/?a=1&b=2' WHERE UserID = @p0", userID)
+        Dim email As String = Db.NewEmail("profile")
+        Dim b As New Browser()
+        SubscribeByGeneratedForm(b, userID, listID, email)
+        Dim details As String = b.Html
+        For Each html As String In {details, b.GetPage(Browser.Subscription & "SubscribeFormAdvance.aspx?UserID=" & userID & "&re=&redirect=False")}
+            Assert.Contains("Smith &amp; Sons", html)
+            For Each raw As String In {"Smith & Sons", "555 & 556", "557 & 558", "a=1&b=2"}
+                Assert.DoesNotContain(raw, html)
+            Next
+        Next
+
+        Dim page As String = Browser.Subscription & "SuccessfulSubscribe.aspx?SubID=" & SubscriberID(userID, email) & "&type=subscribe&redirect=True&re="
+        b.Send(page & "shop.example/thanks", Nothing, False)
+        Assert.Equal("http://shop.example/thanks", b.Location)
+        ' A return address elsewhere is not followed; the page leads to the spreader's site.
+        b.Send(page & "elsewhere.example/thanks", Nothing, False)
+        Assert.Equal(200, b.Status)
+        Assert.Contains("URL=http://shop.example/?a=1&amp;b=2", b.Html)
+    End Sub
+
+    <Fact>
     Public Sub AListTheUserDoesNotOwn_GoesToInvalidPage()
         Dim userID As Integer = NewSpreader(), otherList As Integer = NewList(NewSpreader())
         Dim email As String = Db.NewEmail("notown")

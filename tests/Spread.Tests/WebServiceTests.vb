@@ -145,16 +145,20 @@ Public Class WebServiceTests
         Dim list As String = NewList()
         Assert.Contains("is not valid", Fault(Soap("addSubscriberByEmail", "<subscriberEmail>no-at-sign.example.com</subscriberEmail><subscription>" & list & "</subscription><optInType>Off</optInType>")))
         Assert.Contains("is not valid", Fault(Soap("addSubscriberByInfo", "<subscriberArgs><email>a@@b</email></subscriberArgs><subscription>" & list & "</subscription><optInType>Off</optInType>")))
+        ' An address too long for the database is a fault, not an answer that looks like success.
+        Dim tooLong As String = New String("x"c, 300) & "@test.example.com"
+        Fault(Soap("addSubscriberByEmail", "<subscriberEmail>" & tooLong & "</subscriberEmail><subscription>" & list & "</subscription><optInType>Off</optInType>"))
     End Sub
 
     <Fact>
     Public Sub AddSubscriberByInfo_StoresTheDetails()
         Dim list As String = NewList()
         Dim email As String = Db.NewEmail("info")
-        Assert.Equal("false", Result(Soap("addSubscriberByInfo", "<subscriberArgs>" & Subscriber(email, "<firstName>Ann</firstName><city>Oslo</city><country>Norway</country>") &
+        Assert.Equal("false", Result(Soap("addSubscriberByInfo", "<subscriberArgs>" & Subscriber(email, "<firstName>Ann</firstName><city>Oslo</city><country>Norway</country><customField1>blue</customField1>") &
                                          "</subscriberArgs><subscription>" & list & "</subscription><optInType>Off</optInType>")))
         Assert.Equal("Ann", CStr(Db.Scalar("SELECT first_name FROM NewsLetterSystem_Subscriber WHERE subscriber_email = @p0", email)))
         Assert.Equal("Oslo", CStr(Db.Scalar("SELECT city FROM NewsLetterSystem_Subscriber WHERE subscriber_email = @p0", email)))
+        Assert.Equal("blue", CStr(Db.Scalar("SELECT custom_field1 FROM NewsLetterSystem_Subscriber WHERE subscriber_email = @p0", email)))
         Assert.Equal("Norway", CStr(Db.Scalar("SELECT co.country FROM NewsLetterSystem_Subscriber s JOIN NewsLetterSystem_Country co ON co.country_id = s.country_id WHERE s.subscriber_email = @p0", email)))
     End Sub
 
