@@ -121,6 +121,7 @@ Public Class MenuBar_EmailCampaign_Funtion
         Dim user As System.Security.Principal.IIdentity = HttpContext.Current.User.Identity
         If user.Name Is Nothing Or user.Name = "" Then
             RedirectToLoginPage()
+            Response.End()
         End If
 
         ' The user id is not persisted, so it is looked up again on every request, including
@@ -219,6 +220,7 @@ Public Class MenuBar_EmailCampaign_Funtion
         ' If the user cancels the confirm dialog, false is returned and the postback is not
         ' sent.
         bDelete.Attributes.Add("onclick", "return confirm('Are you sure to delete the Email Campaign(s)?');")
+        bDelete2.Attributes.Add("onclick", "return confirm('Are you sure to delete the Email Campaign(s)?');")
 
     End Sub
 
@@ -276,13 +278,13 @@ Public Class MenuBar_EmailCampaign_Funtion
                 ' Feb makes the Date constructor throw. The Catch below then shows the "valid
                 ' date range" message.
                 searchStartSDT = New Date(CInt(ddlStartYear.SelectedValue), CInt(tmpStartMonth.ToString), CInt(ddlStartDate.SelectedValue))
-                searchEndSDT = New Date(CInt(ddlEndYear.SelectedValue), CInt(tmpEndMonth.ToString), CInt(ddlEndDate.SelectedValue))
+                ' The end day is included: the search ends before the next day.
+                searchEndSDT = New Date(CInt(ddlEndYear.SelectedValue), CInt(tmpEndMonth.ToString), CInt(ddlEndDate.SelectedValue)).AddDays(1)
             End If
 
 
-            ' A start equal to the end is accepted, but it matches no rows because the end is
-            ' exclusive.
-            If searchStartSDT <= searchEndSDT Then
+            ' The end is exclusive, so a range holds at least one day when the start is before it.
+            If searchStartSDT < searchEndSDT Then
                 ' The end date is exclusive everywhere (the filter uses cdate_created < end),
                 ' so one day is subtracted for display. For example, "Today" gives start today
                 ' and end tomorrow, and shows the same date twice.
@@ -335,13 +337,13 @@ Public Class MenuBar_EmailCampaign_Funtion
             Case "Last Week"
                 'not include this week, 
                 'last week mean 7 days ago + week day
-                Dim intWeekDay As Integer = Date.Today.DayOfWeek
-                ' Weeks start on Monday. DayOfWeek is 0 for Sunday. On a Wednesday the 10th
-                ' (weekday 3) this gives 10 - 3 - 7 + 1 = the 7th... no: the result is the
-                ' 1st, the Monday of the previous week, because -3 - 7 + 1 = -9 days.
+                Dim intWeekDay As Integer = (Date.Today.DayOfWeek + 6) Mod 7 + 1
+                ' Weeks start on Monday: intWeekDay counts Monday as 1 and Sunday as 7. On a
+                ' Wednesday the 10th (weekday 3) the result is the 1st, the Monday of the previous
+                ' week, because -3 - 7 + 1 = -9 days.
                 Return Date.Today.AddDays(-1 * intWeekDay - 7 + 1)
             Case "This Week"
-                Dim intWeekDay As Integer = Date.Today.DayOfWeek
+                Dim intWeekDay As Integer = (Date.Today.DayOfWeek + 6) Mod 7 + 1 ' Monday 1 ... Sunday 7
                 ' This is the Monday of the current week. The matching end date in dGetEndDate
                 ' is the following Monday, which is excluded.
                 Return Date.Today.AddDays(-1 * intWeekDay + 1)
@@ -374,12 +376,12 @@ Public Class MenuBar_EmailCampaign_Funtion
                 Return Date.Today
 
             Case "Last Week"
-                Dim intWeekDay As Integer = Date.Today.DayOfWeek
+                Dim intWeekDay As Integer = (Date.Today.DayOfWeek + 6) Mod 7 + 1 ' Monday 1 ... Sunday 7
                 ' This is the Monday of the current week. Because the end is exclusive, "Last
                 ' Week" on Wednesday the 10th covers Monday the 1st through Sunday the 7th.
                 Return Date.Today.AddDays(-1 * intWeekDay + 1)
             Case "This Week"
-                Dim intWeekDay As Integer = Date.Today.DayOfWeek
+                Dim intWeekDay As Integer = (Date.Today.DayOfWeek + 6) Mod 7 + 1 ' Monday 1 ... Sunday 7
                 Return Date.Today.AddDays(-1 * intWeekDay + 7 + 1)
 
             Case "Last Month"

@@ -40,6 +40,7 @@ Public Class AddCampaign_PreviewCampaign
         If Not SpreadSecurity.IsInRole("Admins") And _
            Not SpreadSecurity.IsInRole(AppSettings("Spreader_role").ToString()) Then
             System.Web.Security.FormsAuthentication.RedirectToLoginPage()
+            Response.End()
         End If
 
         If Not IsPostBack Then
@@ -82,10 +83,10 @@ Public Class AddCampaign_PreviewCampaign
 
         ' Load campaign content
         With sb
-            .Append("<p>" & Session("CampaignContent").ToString() & "</p>")
+            .Append("<p>" & Session("CampaignContent") & "</p>")
             .AppendLine("<p>" & strEmailFooter & "</p>")
 
-            If Session("CampaignEmail").ToString() IsNot Nothing And Session("CampaignEmail").ToString() <> "" Then
+            If Session("CampaignEmail") IsNot Nothing AndAlso Session("CampaignEmail").ToString() <> "" Then
                 .Replace("[EMAIL_FROM]", Session("CampaignEmail").ToString())
             End If
 
@@ -112,7 +113,7 @@ Public Class AddCampaign_PreviewCampaign
                 .Replace("[CUSTOMFIELD2]", "Custom Field 2")
                 .Replace("[CUSTOMFIELD3]", "Custom Field 3")
 
-                .Replace("[SIGNATURE]", Session("CampaignSignature").ToString())
+                .Replace("[SIGNATURE]", CStr(Session("CampaignSignature")))
             End With
 
         End With

@@ -135,14 +135,14 @@ Partial Class DesktopModules_Spread_DateControl
             Case "Last 7 Days"
                 strGetStartingRangeDate = (System.DateTime.Today).AddDays(-7).ToString()
             Case "Last Week"
-                intCurrentDayOfWeek = CInt(System.DateTime.Today.DayOfWeek)
-                ' DayOfWeek counts Sunday as 0, so Today minus that plus one is this week's
+                intCurrentDayOfWeek = (CInt(System.DateTime.Today.DayOfWeek) + 6) Mod 7 + 1
+                ' Counting Monday as 1 and Sunday as 7, Today minus that plus one is this week's
                 ' Monday, and minus 7 more is last week's Monday. On a Wednesday (3) the offset is
                 ' -3-7+1 = -9.
                 strGetStartingRangeDate = (System.DateTime.Today).AddDays((-1 * intCurrentDayOfWeek) + -7 + 1).ToString
             Case "This Week"
-                intCurrentDayOfWeek = CInt(System.DateTime.Today.DayOfWeek)
-                ' On a Sunday (0) the offset is +1, so "This Week" starts on the following Monday.
+                intCurrentDayOfWeek = (CInt(System.DateTime.Today.DayOfWeek) + 6) Mod 7 + 1
+                ' On a Sunday (7) the offset is -6, back to this week's Monday.
                 strGetStartingRangeDate = (System.DateTime.Today).AddDays((-1 * intCurrentDayOfWeek) + 1).ToString
             Case "Last Month"
                 intDaysOfCurrentMonth = (System.DateTime.Today).Day
@@ -184,11 +184,11 @@ Partial Class DesktopModules_Spread_DateControl
             Case "Last 7 Days"
                 strGetEndRangeDate = (System.DateTime.Today)
             Case "Last Week"
-                intCurrentDayOfWeek = CInt(System.DateTime.Today.DayOfWeek)
+                intCurrentDayOfWeek = (CInt(System.DateTime.Today.DayOfWeek) + 6) Mod 7 + 1
                 ' Last week ends at this week's Monday, which is excluded.
                 strGetEndRangeDate = (System.DateTime.Today).AddDays((-1 * intCurrentDayOfWeek) + 1).ToString
             Case "This Week"
-                intCurrentDayOfWeek = CInt(System.DateTime.Today.DayOfWeek)
+                intCurrentDayOfWeek = (CInt(System.DateTime.Today.DayOfWeek) + 6) Mod 7 + 1
                 strGetEndRangeDate = (System.DateTime.Today.AddDays((-1 * intCurrentDayOfWeek) + 7 + 1)).ToString()
             Case "Last Month"
                 lCurrentDayOfMonth = System.DateTime.Today.Day()

@@ -88,7 +88,7 @@ Category("Paging"), _
         If Not Me.DesignMode Then
             ' Stored in session so LoadViewState can restore the page on the next postback. In
             ' design mode the index is pinned to 1.
-            Page.Session("pageIndex") = PageNum
+            Page.Session(SessionKey("pageIndex")) = PageNum
             _curPageIndex = PageNum
         Else
             _curPageIndex = 1
@@ -951,9 +951,9 @@ Category("Paging"), _
         Dim fieldName As String = searchFor.Split(" "c)(0)
         For i As Integer = 0 To headerRow.Cells.Count - 1
 
-            If headerRow.Cells(i).Controls.Count > 0 Then
-                ' Expects the first control of every non-empty header cell to be a LinkButton, as
-                ' in sortable headers.
+            ' Only a header whose first control is a LinkButton (a sortable header) can match;
+            ' template and other headers are skipped.
+            If headerRow.Cells(i).Controls.Count > 0 AndAlso TypeOf headerRow.Cells(i).Controls(0) Is LinkButton Then
                 lnkHeader = CType(headerRow.Cells(i).Controls(0), LinkButton)
                 If fieldName.ToLower().Equals(lnkHeader.CommandArgument.ToLower()) Then
                     headerColIndex = i
@@ -1005,7 +1005,7 @@ Category("Paging"), _
         If Not Me.DesignMode Then
             ' The whole setup, including parameters and totals, is kept in session for the next
             ' postback.
-            Me.Page.Session("PagingSetup") = Me.PagingSetup
+            Me.Page.Session(SessionKey("PagingSetup")) = Me.PagingSetup
         End If
 
         ' On postbacks the rows-per-page table is added again after binding. It only appears with
@@ -1035,10 +1035,10 @@ Category("Paging"), _
 
     Protected Overrides Sub LoadViewState(ByVal savedState As Object)
         MyBase.LoadViewState(savedState)
-        ' The paging setup and page index live in session, not view state. After a session ends
-        ' the setup keeps its defaults.
-        If Not isSessionExpired Then
-            _pagingSetup = Me.Page.Session("PagingSetup")
+        ' The paging setup and page index live in session, not view state. After a session ends,
+        ' or before this grid was bound in the session, the setup keeps its defaults.
+        If Not isSessionExpired AndAlso Not Me.Page.Session(SessionKey("PagingSetup")) Is Nothing Then
+            _pagingSetup = Me.Page.Session(SessionKey("PagingSetup"))
         End If
 
         If Not Me.Page.Session("sqlPagingDetail") Is Nothing Then
@@ -1046,11 +1046,19 @@ Category("Paging"), _
         If Not Me.Page.Session("RGridViewDetail") Is Nothing Then
         End If
 
-        If Not Me.Page.Session("pageIndex") Is Nothing Then
+        If Not Me.Page.Session(SessionKey("pageIndex")) Is Nothing Then
             'pageIndex
-            _curPageIndex = Me.Page.Session("pageIndex")
+            _curPageIndex = Me.Page.Session(SessionKey("pageIndex"))
         End If
     End Sub
+
+    ''' <summary>
+    ''' The session key of a value of this grid on this page, so that other grids and pages keep
+    ''' their own paging state.
+    ''' </summary>
+    Private Function SessionKey(ByVal name As String) As String
+        Return Me.Page.AppRelativeVirtualPath & "#" & Me.UniqueID & "#" & name
+    End Function
 
     Private Sub RGridView_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
         If Me.PagerSettings.Position = PagerPosition.TopAndBottom Then

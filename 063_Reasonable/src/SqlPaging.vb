@@ -279,7 +279,7 @@ Public Class SqlPaging
 
         Dim template As String = "With TmpTable as ( {0} )" & _
                                  "SELECT {1} FROM (Select *,ROW_NUMBER() OVER (order by {2})as RowNumber " & _
-                                 "from TmpTable {3} ) as TMP WHERE RowNumber between {4} and {5}"
+                                 "from TmpTable {3} ) as TMP WHERE RowNumber >= {4} and RowNumber < {5}"
 
         If String.IsNullOrEmpty(mSortExpression) Then
             Throw New ArgumentException("No Sort Expression")
@@ -381,6 +381,9 @@ Public Class SqlPaging
 
                     cmd.Connection = conn
 
+                    ' A command cloned from SqlCommand already carries Parameters; they are added
+                    ' once, from Parameters.
+                    cmd.Parameters.Clear()
                     If Not Parameters Is Nothing Then
 
                         Dim collection As SqlClient.SqlParameterCollection = Parameters
@@ -535,7 +538,9 @@ Public Class SqlPaging
                 End If
 
                 Dim conn As SqlConnection
-                conn = New SqlConnection(ConnectionString)
+                ' A clone keeps the login even when the shared connection is open (an open
+                ' connection's ConnectionString leaves out the password).
+                conn = CType(getConnection(), ICloneable).Clone()
                 conn.Open()
 
                 Dim Template As String

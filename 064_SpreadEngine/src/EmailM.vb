@@ -1324,7 +1324,8 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
         Dim iis_WebRoot_PhyPath As String ' IIS Web Root object
         Dim MandatoryHeaderFile, HeaderFolder As String
 
-        Dim webroot As String = ConfigurationManager.AppSettings("SpreadWeb-location").ToString()
+        ' Without the setting, New Uri in the Try below fails and the root setting is used.
+        Dim webroot As String = ConfigurationManager.AppSettings("SpreadWeb-location")
         iis_WebRoot_PhyPath = ""
 
         Try

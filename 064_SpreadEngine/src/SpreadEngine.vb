@@ -121,6 +121,8 @@ Public Class SpreadEngine
         objEventLog.Source = sSource
 
         mut.WaitOne()
+        ' The mutex is released even when a run fails, so later ticks can still send.
+        Try
         Dim strHeader As String
 
         strHeader = ""
@@ -152,7 +154,9 @@ Public Class SpreadEngine
             EmailM.RefreshServer()
         End If
 
-        mut.ReleaseMutex()
+        Finally
+            mut.ReleaseMutex()
+        End Try
         objEventLog = Nothing
     End Sub
 

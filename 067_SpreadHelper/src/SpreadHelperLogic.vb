@@ -387,14 +387,13 @@ Public Class SpreadHelperLogic
             End Try
         Next
 
-        ' When no hard bounce is left over, ndrLastMsgID is not advanced here. The messages since
-        ' the last flush are then parsed and recorded again on the next run.
         If hardBounceList.Count() > 0 Then
             changeStatusHardDB(hardBounceList)
             hardBounceList.Clear()
-            ' Marks the last message on the server as handled.
-            If Pop3Client.GetMessageCount() > 0 Then My.Settings.ndrLastMsgID = Pop3Client.GetMessageUID(count)
         End If
+        ' Marks the last message on the server as handled, whether or not hard bounces were left
+        ' over, so the next run does not record the same bounces again.
+        If Pop3Client.GetMessageCount() > 0 Then My.Settings.ndrLastMsgID = Pop3Client.GetMessageUID(count)
 
         ' Runs on every pass, whether or not new bounces arrived.
         changeStatusSoftDB()

@@ -28,7 +28,9 @@ Public Class AccountTests
             Db.Scalar("INSERT INTO NewsLetterSystem_Subscriber (user_id, subscriber_email, status_id) VALUES (@p0, @p1, @p2)", id, Db.NewEmail("sub"), status)
         Next
         Dim b As Browser = Browser.SignedIn(email, "pw")
-        b.GetPage(Browser.Admin & "MyAccount.aspx")
+        ' In a day-first language the visit still records today's peak.
+        b.Send(Browser.Admin & "MyAccount.aspx", Nothing, True, headers:=New Dictionary(Of String, String) From {{"Accept-Language", "en-GB"}})
+        Assert.Equal(Today, CDate(Db.Scalar("SELECT MAX([month]) FROM NewsLetterSystem_PeakSubscriber WHERE user_id = @p0", id)))
         Assert.Contains("Home", b.Html)
         Assert.Equal(email, Text(b.Html, "lbEmail"))
         Assert.Equal("Trial", Text(b.Html, "lbStatus"))

@@ -143,6 +143,10 @@ Public Class CampaignCreationTests
 
         b.GetPage(Browser.Admin & "AddCampaign/PreviewCampaign.aspx")
         Assert.Contains("<p>Dear Alex, from " & User.Value.Email & ".</p><i>The team</i>", b.Html)
+        ' A session without a campaign in it (a new sign-in) still gets the page.
+        Dim fresh As Browser = Browser.SignedIn(User.Value.Email, Password)
+        fresh.GetPage(Browser.Admin & "AddCampaign/PreviewCampaign.aspx")
+        Assert.Equal(200, fresh.Status)
     End Sub
 
     <Fact>

@@ -51,14 +51,19 @@ Public Class CampaignDashboardTests
         Assert.Equal("", Box(b, draft))
         Assert.NotEqual("", Box(b, old))
 
-        ' From five days ago to yesterday (the end day is not included).
+        ' From five days ago to yesterday, both days included.
         b.PostEvent("rblDateRange", "", "rblDateRange", "SpecificDateRange")
-        Dim f As Date = Today.AddDays(-5), t As Date = Today
+        Dim f As Date = Today.AddDays(-5), t As Date = Today.AddDays(-1)
         b.PostBack("ddlStartDate", f.Day.ToString(), "ddlStartMonth", f.ToString("MMM", Globalization.CultureInfo.InvariantCulture), "ddlStartYear", f.Year.ToString(),
                    "ddlEndDate", t.Day.ToString(), "ddlEndMonth", t.ToString("MMM", Globalization.CultureInfo.InvariantCulture), "ddlEndYear", t.Year.ToString(), "bSearchByDateRange", "Search")
         Assert.Equal("", Box(b, draft))
         Assert.NotEqual("", Box(b, old))
-        b.PostBack("ddlStartDate", t.Day.ToString(), "ddlStartMonth", t.ToString("MMM", Globalization.CultureInfo.InvariantCulture), "ddlEndDate", f.Day.ToString(),
+        ' Today alone.
+        b.PostBack("ddlStartDate", Today.Day.ToString(), "ddlStartMonth", Today.ToString("MMM", Globalization.CultureInfo.InvariantCulture), "ddlStartYear", Today.Year.ToString(),
+                   "ddlEndDate", Today.Day.ToString(), "ddlEndMonth", Today.ToString("MMM", Globalization.CultureInfo.InvariantCulture), "ddlEndYear", Today.Year.ToString(), "bSearchByDateRange", "Search")
+        Assert.NotEqual("", Box(b, draft))
+        Assert.Equal("", Box(b, old))
+        b.PostBack("ddlStartDate", t.Day.ToString(), "ddlStartMonth", t.ToString("MMM", Globalization.CultureInfo.InvariantCulture), "ddlStartYear", t.Year.ToString(), "ddlEndDate", f.Day.ToString(),
                    "ddlEndMonth", f.ToString("MMM", Globalization.CultureInfo.InvariantCulture), "ddlEndYear", f.Year.ToString(), "bSearchByDateRange", "Search")
         Assert.Contains("The starting date should not larger than the end date.", b.Html)
     End Sub
@@ -83,6 +88,18 @@ Public Class CampaignDashboardTests
         Assert.EndsWith("Management/Campaign/AddCampaign.aspx?campaign_id=" & draft, b.Url)
         b.PostBack("tbCampaignName", name, "bNext", "Next")
         Assert.Equal(name, CampaignCreationTests.Field(draft, "campaign_name").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub Dashboard_WithTwentyRowsTheLowerDeleteButtonAlsoAsksFirst()
+        Dim s As CampaignCreationTests.Spreader = CampaignCreationTests.NewSpreader("Long List")
+        For i As Integer = 1 To 20
+            EmailCampaignM.intAddCampaign(CampaignCreationTests.Unique("Row"), s.Email, "Long List", "Subject", 1, "", "", "<p>Row</p>", "", Now, Now.AddDays(1), s.UserID, 0, 0, -1, 2)
+        Next
+        Dim b As Browser = Browser.SignedIn(s.Email, Password)
+        b.GetPage(Mgt)
+        b.PostEvent("ddlRecord", "", "ddlRecord", "20")
+        Assert.Matches("name=""[^""]*bDelete2""[^>]*onclick=""return confirm\(", b.Html)
     End Sub
 
     <Fact>

@@ -30,4 +30,22 @@ Public Class GridTests
         Assert.Equal(20, twenty.Count)
         Assert.Contains("13 pages", b.Html)
     End Sub
+
+    <Fact>
+    Public Sub APostBackInANewSession_StillShowsTheGrid()
+        Dim b As New Browser()
+        b.GetPage(Browser.Admin & "admin/GridExample.aspx")
+        b.Cookies = New Net.CookieContainer()
+        Assert.Equal(10, Countries(b.PostEvent("ILink2", "")).Count)
+    End Sub
+
+    <Fact>
+    Public Sub SqlPaging_APageHoldsPageSizeRows()
+        Dim paging As New Reasonable.SqlPaging() With {.ConnectionString = Db.ConnStr, .PageSize = 10,
+            .CommandText = "SELECT country_id, country FROM NewsLetterSystem_Country ORDER BY country"}
+        Dim total As Integer
+        Assert.Equal(10, paging.getPage(1, True, total).Rows.Count)
+        Assert.Equal(CInt(Db.Scalar("SELECT COUNT(*) FROM NewsLetterSystem_Country")), total)
+        Assert.Equal(Db.Scalar("SELECT country FROM NewsLetterSystem_Country ORDER BY country LIMIT 1 OFFSET 10"), paging.getPage(2, False, total).Rows(0)("country"))
+    End Sub
 End Class

@@ -22,6 +22,22 @@ Public Class RulesTests
     End Sub
 
     <Fact>
+    Public Sub ExtractHTMLContent_StartsAtTheTagWithTheId_AndCountsWholeTagNamesOnly()
+        Dim src As String = "<div class='a'>x</div><div id='main'>" & vbLf & "y</div><div>after</div>"
+        Assert.Equal("<div id='main'>" & vbLf & "y</div>", RegexUtil.ExtractHTMLContent("div", "main", src))
+        src = "<tr id='r'>" & vbLf & "<td><track src='a.vtt'></td></tr><tr><td>next</td></tr>"
+        Assert.Equal("<tr id='r'>" & vbLf & "<td><track src='a.vtt'></td></tr>", RegexUtil.ExtractHTMLContent("tr", "r", src))
+    End Sub
+
+    <Fact>
+    Public Sub RemoveHTMLContent_StopsAtAnElementWithoutItsClosingBracket()
+        Dim src As String = "<p>keep</p><div class='x'>" & vbLf & "cut</div"
+        Dim removing As Task(Of String) = Task.Run(Function() RegexUtil.RemoveHTMLContent("div", src))
+        Assert.True(removing.Wait(10000))
+        Assert.Equal(src, removing.Result)
+    End Sub
+
+    <Fact>
     Public Sub ExtractHTMLContent_WithoutTheIdGivesTheSourceBack()
         Dim src As String = "<div id='other'>" & vbLf & "x</div>"
         Assert.Equal(src, RegexUtil.ExtractHTMLContent("div", "main", src))

@@ -206,6 +206,8 @@ Public Class EmailDB
 
             dataAdapter.Fill(dataSet)
         Catch ex As Exception
+            ' A failed query is not an empty list of subscribers.
+            Throw
         Finally
             dataAdapter = Nothing
             sqlConnection1 = Nothing

@@ -29,9 +29,8 @@ Public Class PeakSubscriberDB
 			dcComm.Parameters.Add(prmPeak)
 
 			Dim prmDate As New SqlParameter("@Date", SqlDbType.DateTime)
-			' Formatting with "MM/dd/yyyy" drops the time of day, so only the calendar date
-			' reaches the procedure.
-			prmDate.Value = dDate.ToString("MM/dd/yyyy")
+			' Only the calendar date reaches the procedure; the time of day is dropped.
+			prmDate.Value = dDate.Date
 			dcComm.Parameters.Add(prmDate)
 
 			intVal = 0
@@ -125,7 +124,7 @@ Public Class PeakSubscriberDB
 			dcComm.Parameters.Add(prmPeak)
 
 			Dim prmDate As New SqlParameter("@Date", SqlDbType.DateTime)
-			prmDate.Value = dDate.ToString("MM/dd/yyyy")
+			prmDate.Value = dDate.Date
 			dcComm.Parameters.Add(prmDate)
 
 			intVal = 0

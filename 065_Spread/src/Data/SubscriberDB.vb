@@ -1007,7 +1007,7 @@ Public Class SubscriberDB
             intRowsAffected = objCmd.ExecuteNonQuery
 
         Catch ex As Exception
-            Return True
+            Return False
         Finally
             If objConn.State = ConnectionState.Open Then objConn.Close()
             objCmd = Nothing

@@ -134,10 +134,13 @@ Public Class TemplateDB
 			Dim strResults As String = ""
 			' If several rows come back, the last row's value wins. With no rows the result stays
 			' "".
-			While dcRead.Read()
-				strResults = CStr(dcRead.Item(strColumn))
-			End While
-			dcRead.Close()
+			Try
+				While dcRead.Read()
+					strResults = CStr(dcRead.Item(strColumn))
+				End While
+			Finally
+				dcRead.Close()
+			End Try
 			Return strResults
 		End Function
 

@@ -12,8 +12,8 @@ Public Class RegexUtil
         ' tagType and tagId go into the pattern unescaped, so they are read as regex syntax.
         ' Without Singleline, '.' stops at line breaks. The tag name, the id attribute and at
         ' least one more character must sit on one line that ends in a newline, e.g. "<div
-        ' class='x' id='main'>\n".
-        Dim pattern As String = "\<" & tagType & ".+id=[""']" & tagId & "[""'](.+\n)"
+        ' class='x' id='main'>\n". The id must be inside the tag that the match starts with.
+        Dim pattern As String = "\<" & tagType & "[^>\n]+id=[""']" & tagId & "[""'](.+\n)"
         Dim mc As Match = Regex.Match(src, pattern, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
         ' A StartIndex of 0 or more passed in by the caller is kept when nothing matches, and it
         ' is still used as the start.
@@ -48,6 +48,9 @@ Public Class RegexUtil
             EndIndex = getEndTagIndex(tagType, src, StartIndex + 1)
             If EndIndex > StartIndex Then
                 src = src.Remove(StartIndex, EndIndex - StartIndex + 1)
+            Else
+                ' No '>' closes the element (truncated HTML): the same match would come back.
+                Exit Do
             End If
             mc = Regex.Match(src, pattern, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
         Loop
@@ -59,6 +62,8 @@ Public Class RegexUtil
             EndIndex = getEndTagIndex(tagType, src, StartIndex + 1)
             If EndIndex > StartIndex Then
                 src = src.Remove(StartIndex, EndIndex - StartIndex + 1)
+            Else
+                Exit Do
             End If
             mc = Regex.Match(src, pattern, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
         Loop
@@ -73,8 +78,8 @@ Public Class RegexUtil
         ' count to -1 belongs to the starting element.
         Dim tagFound As Integer = 0
         Dim i As Integer = 0
-        ' Any tag whose name begins with tagType matches too, e.g. "tr" also counts "<track".
-        Dim pattern As String = "<[/]*" & tagType
+        ' Only whole tag names count: "tr" does not count "<track".
+        Dim pattern As String = "<[/]*" & tagType & "\b"
         Dim r As New Regex(pattern, RegexOptions.IgnoreCase Or RegexOptions.Compiled)
         Dim mc As MatchCollection = r.Matches(src, startIndex)
 

@@ -29,7 +29,8 @@ namespace ASP
 				My.MyProject.Computer.FileSystem.WriteAllText(directory + "onStop-URL" + DateTime.Now.Year + DateTime.Now.Month + DateTime.Now.Day + DateTime.Now.Hour + DateTime.Now.Minute + DateTime.Now.Second + DateTime.Now.Millisecond + ".txt", Conversions.ToString(Application["urlTrackingContent"]), true);
 				My.MyProject.Computer.FileSystem.WriteAllText(directory + "onStop-Open" + DateTime.Now.Year + DateTime.Now.Month + DateTime.Now.Day + DateTime.Now.Hour + DateTime.Now.Minute + DateTime.Now.Second + DateTime.Now.Millisecond + ".txt", Conversions.ToString(Application["openTrackingContent"]), true);
 			} catch (Exception ex) {
-				Interaction.MsgBox("Error occur. Find the file from C:\\", MsgBoxStyle.OkOnly, null);
+				// A server has no one to answer a message box, so the error goes to the trace.
+				System.Diagnostics.Trace.TraceError("Error occur. Find the file from C:\\");
 	            // If saving to the configured folder fails, the same data is written under the C:
 	            // drive root instead.
 	            My.MyProject.Computer.FileSystem.WriteAllText("C:\\ERROR-OnStop-URl" + DateTime.Now.Year + DateTime.Now.Month + DateTime.Now.Day + DateTime.Now.Hour + DateTime.Now.Minute +  DateTime.Now.Second + DateTime.Now.Millisecond + ".txt", Conversions.ToString(Application["urlTrackingContent"]), true);
