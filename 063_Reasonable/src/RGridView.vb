@@ -171,9 +171,12 @@ Category("Paging"), _
                 _pagingSetup.SqlConnection = New SqlConnection(sqlds.ConnectionString)
                 Dim sqlCmd As New SqlCommand(sqlds.SelectCommand, _pagingSetup.SqlConnection)
                 sqlCmd.CommandType = IIf(sqlds.SelectCommandType = SqlDataSourceCommandType.StoredProcedure, CommandType.StoredProcedure, CommandType.Text)
+                ' Each parameter takes the value it has now (a control's, a query string's...), as the
+                ' data source itself would select with.
+                Dim values As System.Collections.Specialized.IOrderedDictionary = sqlds.SelectParameters.GetValues(Me.Context, sqlds)
                 Dim para As Parameter
                 For Each para In sqlds.SelectParameters
-                    sqlCmd.Parameters.AddWithValue(para.Name, para.DefaultValue)
+                    sqlCmd.Parameters.AddWithValue(para.Name, If(values(para.Name), DBNull.Value))
                 Next
                 _pagingSetup.SqlCommand = sqlCmd
             End If
