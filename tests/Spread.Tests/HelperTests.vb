@@ -55,7 +55,7 @@ Public Class HelperRun
         Write("bounce", "old", Bounce(Sub9, "5.1.1", "550 5.1.1 No such user", "Undelivered Mail Returned to Sender", old))
 
         Dim root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
-        Using helper As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", Path.Combine(root, "067_SpreadHelper/src/bin/Debug/net48/SpreadHelper.exe")) With {.UseShellExecute = False})
+        Using helper As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", Path.Combine(root, "src/SpreadHelper/bin/Debug/net48/SpreadHelper.exe")) With {.UseShellExecute = False})
             helper.WaitForExit(120000)
             ExitCode = helper.ExitCode
         End Using

@@ -54,7 +54,7 @@ Public Class ReportRun
         File.WriteAllText(Path.Combine(box, "new", name), bounce)
         Try
             Dim root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
-            Using helper As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", Path.Combine(root, "067_SpreadHelper/src/bin/Debug/net48/SpreadHelper.exe")) With {.UseShellExecute = False})
+            Using helper As Diagnostics.Process = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("mono", Path.Combine(root, "src/SpreadHelper/bin/Debug/net48/SpreadHelper.exe")) With {.UseShellExecute = False})
                 helper.WaitForExit(120000)
             End Using
         Finally
