@@ -341,7 +341,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- Spread_* user, role and announcement procedures (001 Web: UsersDB, RolesDB, AnnouncementsDB)
+-- Spread_* user, role and announcement procedures (src/Spread/Web: UsersDB, RolesDB, AnnouncementsDB)
 -- ---------------------------------------------------------------------------------------------
 
 -- New user; returns the new UserID. A used e-mail fails on the unique key (caller gets -1).
@@ -481,7 +481,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- UserDB (065 Data/UserDB.vb)
+-- UserDB (src/Spread/Data/UserDB.vb)
 -- ---------------------------------------------------------------------------------------------
 
 CREATE PROCEDURE NewsLetterSystem_UserDB_GetAllUser()
@@ -619,7 +619,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- SubscriberDB (065 Data/SubscriberDB.vb)
+-- SubscriberDB (src/Spread/Data/SubscriberDB.vb)
 -- ---------------------------------------------------------------------------------------------
 
 CREATE PROCEDURE NewsLetterSystem_SubscriberDB_AddSubscriberFullDetail(OUT SubscriberID int,
@@ -871,7 +871,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- CategoryDB (065 Data/CategoryDB.vb): subscription categories
+-- CategoryDB (src/Spread/Data/CategoryDB.vb): subscription categories
 -- ---------------------------------------------------------------------------------------------
 
 CREATE PROCEDURE NewsLetterSystem_CategoryDB_AddCategory(OUT CategoryID int, IN CategoryName varchar(255),
@@ -1002,7 +1002,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- PeakSubscriberDB (065 Data/PeakSubscriberDB.vb)
+-- PeakSubscriberDB (src/Spread/Data/PeakSubscriberDB.vb)
 -- ---------------------------------------------------------------------------------------------
 
 CREATE PROCEDURE NewsLetterSystem_PeakSubscriberDB_AddPeakSubscriber(IN UserID int, IN Peak int, IN `Date` datetime)
@@ -1060,7 +1060,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- EmailCampaignDB (065 Data/EmailCampaignDB.vb)
+-- EmailCampaignDB (src/Spread/Data/EmailCampaignDB.vb)
 -- ---------------------------------------------------------------------------------------------
 
 CREATE PROCEDURE NewsLetterSystem_EmailCampaignDB_AddCampaign(OUT CampaignID int,
@@ -1293,7 +1293,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- EmailDB (065 Data/EmailDB.vb): the engine's queries
+-- EmailDB (src/Spread/Data/EmailDB.vb): the engine's queries
 -- ---------------------------------------------------------------------------------------------
 
 -- Due campaigns (Waiting or Sending, schedule reached) of active/trial owners, both kinds.
@@ -1464,7 +1464,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- TemplateDB (065 Data/TemplateDB.vb)
+-- TemplateDB (src/Spread/Data/TemplateDB.vb)
 -- ---------------------------------------------------------------------------------------------
 
 CREATE PROCEDURE NewsLetterSystem_TemplateDB_AddTemplate(OUT TemplateID int, IN `Name` varchar(250),
@@ -1559,7 +1559,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- TemplateCategoryDB (065 Data/DB.TemplateCategory.vb; the code's names carry a trailing
+-- TemplateCategoryDB (src/Spread/Data/DB.TemplateCategory.vb; the code's names carry a trailing
 -- space, which SQL Server ignores)
 -- ---------------------------------------------------------------------------------------------
 
@@ -1614,7 +1614,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- TemplateFileDB (065 Data/DB.TemplateFileDB.vb)
+-- TemplateFileDB (src/Spread/Data/DB.TemplateFileDB.vb)
 -- ---------------------------------------------------------------------------------------------
 
 CREATE PROCEDURE NewsLetterSystem_TemplateFileDB_AddFile(OUT FileID int, IN TemplateID int,
@@ -1661,7 +1661,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- TrackingDB (065 Data/DB.Tracking.vb)
+-- TrackingDB (src/Spread/Data/DB.Tracking.vb)
 -- ---------------------------------------------------------------------------------------------
 
 -- Per campaign of the user: sent/failed mails, distinct opens and clicks, bounces, last send.
@@ -1750,7 +1750,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- ReportDB (065 Data/ReportDB.vb)
+-- ReportDB (src/Spread/Data/ReportDB.vb)
 -- ---------------------------------------------------------------------------------------------
 
 -- Rebuilds the sent report of one campaign (campaign_id NULL = all campaigns).

@@ -1,5 +1,5 @@
 ' Stands in for IIS's ADSI provider, which VB's GetObject("IIS://<machine>/W3SVC/...") reaches on
-' Windows (stubs/IIS, not part of Spread). Compiled into Spread.Deployment (066), this module's
+' Windows (stubs/IIS, not part of Spread). Compiled into Spread.Deployment, this module's
 ' GetObject wins over Microsoft.VisualBasic's. The metabase is the XML file that the environment
 ' variable IIS_METABASE names (see metabase.xml): web sites with bindings, state and a ROOT
 ' virtual directory, which holds the site's virtual directories.

@@ -1,5 +1,5 @@
 ' Stands in for the OpenPOP library's MIME parser (OpenPOP.MIMEParser.Message and Attachment), with
-' only the members the helper (067) calls. It hands on to MimeKit.
+' only the members the helper calls. It hands on to MimeKit.
 Imports MimeKit
 
 Namespace OpenPOP.MIMEParser

@@ -1,5 +1,5 @@
 ' Stands in for the OpenPOP library's POP3 client (OpenPOP.POP3.POPClient), with only the members
-' the helper (067) calls. It hands on to MailKit's Pop3Client. Message numbers are 1-based.
+' the helper calls. It hands on to MailKit's Pop3Client. Message numbers are 1-based.
 Imports MailKit.Net.Pop3
 Imports MailKit.Security
 

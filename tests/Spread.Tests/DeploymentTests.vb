@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Xml.Linq
 Imports Spread.Deployment
 
-' 066 IISInterface against the IIS stand-in's metabase file (stubs/IIS) and the database stand-in.
+' Spread.Deployment's IISInterface against the IIS stand-in's metabase file (stubs/IIS) and the database stand-in.
 Public Class DeploymentTests
 
     ' Writes a metabase with the given sites (number, binding, state) and points IIS_METABASE at it.

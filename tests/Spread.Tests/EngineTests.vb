@@ -1,7 +1,7 @@
 Imports Spread.Manager
 Imports Spread.Web
 
-' The engine (064): campaigns made through the Manager classes the admin site uses, sent by
+' The engine: campaigns made through the Manager classes the admin site uses, sent by
 ' EmailM.SendActiveEmail through the SMTP servers of the database. Each campaign is scheduled at
 ' its own time in the past and the engine is asked for the campaigns due by then, so campaigns
 ' of others in the shared database stay out of the run.

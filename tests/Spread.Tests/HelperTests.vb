@@ -1,6 +1,6 @@
 Imports System.IO
 
-' The helper (067) through its console start: the abuse and bounce mailboxes of the POP3 server
+' The helper through its console start: the abuse and bounce mailboxes of the POP3 server
 ' (start.sh) are filled with messages made here, SpreadHelper.exe runs once, then the subscribers,
 ' the spam and bounce rows and the messages left in the boxes are checked.
 Public Class HelperRun

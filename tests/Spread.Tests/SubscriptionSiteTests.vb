@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-' The subscription site's jobs (069 on :8081): subscribe, confirm, unsubscribe, details.
+' The subscription site's jobs (on :8081): subscribe, confirm, unsubscribe, details.
 Public Class SubscriptionSiteTests
 
     ' A new trial spreader signed up on the admin site; returns its UserID.
@@ -15,7 +15,7 @@ Public Class SubscriptionSiteTests
         Return Spread.Data.CategoryDB.intAddCategory("List " & Guid.NewGuid().ToString("N").Substring(0, 6), 0, userID, "", 1)
     End Function
 
-    ' What the admin site's generated sign-up form sends (022 with SpreadSubscribeTemplate:
+    ' What the admin site's generated sign-up form sends (subscribepage.ascx with SpreadSubscribeTemplate:
     ' method get, user, target, re, redirect, spread_email) to its action SubscribeForm.aspx.
     Private Shared Function SubscribeByGeneratedForm(ByVal b As Browser, ByVal userID As Integer, ByVal listID As Integer, ByVal email As String) As String
         Return b.GetPage(Browser.Subscription & "SubscribeForm.aspx?user=" & userID & "&target=" & listID &
@@ -113,7 +113,7 @@ Public Class SubscriptionSiteTests
         SubscribeByGeneratedForm(New Browser(), userID, listID, email)
         Dim subID As Integer = SubscriberID(userID, email)
         Dim campID As Integer = 900000 + subID Mod 100000
-        ' as 064 EmailM.vb builds [UNSUBSCRIBE] in the HTML body
+        ' as the engine's EmailM.vb builds [UNSUBSCRIBE] in the HTML body
         Dim link As String = String.Format("http://{0}Unsubscribe.aspx?sub={2}&user={1}&campid={3}&type=h", "127.0.0.1:8081/", userID, subID, campID)
 
         ' another spreader's link for this subscriber is refused
@@ -135,7 +135,7 @@ Public Class SubscriptionSiteTests
         Dim email As String = Db.NewEmail("receive")
         SubscribeByGeneratedForm(New Browser(), userID, listID, email)
         Dim subID As Integer = SubscriberID(userID, email)
-        ' as 064 EmailM.vb builds [CONFIRM_LINK]
+        ' as the engine's EmailM.vb builds [CONFIRM_LINK]
         Dim b As New Browser()
         b.GetPage("http://127.0.0.1:8081/ConfirmReceive.aspx?subid=" & subID & "&campid=7")
         Assert.Contains("you have confirmed", b.Html)
