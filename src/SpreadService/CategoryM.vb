@@ -12,7 +12,7 @@ Public Class categoryM
     End Function
 
     Friend Shared Function intAddCategory(ByVal subscriptionName As String, ByVal userID As Integer, ByVal description As String) As Integer
-        Return CategoryDB.intAddCategory(subscriptionName, 0, userID, description, 1)
+        Return CategoryDB.intAddCategory(subscriptionName, 0, userID, description, Service.SubscriptionStatus.Active)
     End Function
 
     Friend Shared Function dsGetCategory(ByVal userID As Integer) As DataSet

@@ -83,13 +83,13 @@ Public Class emailM
     End Sub
 
     Friend Shared Function strGetFileContent(ByVal strPhyicalPath As String) As String
-        Dim strStream As System.IO.StreamReader
+        Dim objReader As System.IO.StreamReader
         Dim strFileContent As String = ""
 
         If System.IO.File.Exists(strPhyicalPath) Then
-            strStream = New System.IO.StreamReader(strPhyicalPath)
-            strFileContent = strStream.ReadToEnd()
-            strStream.Close()
+            objReader = New System.IO.StreamReader(strPhyicalPath)
+            strFileContent = objReader.ReadToEnd()
+            objReader.Close()
         End If
         Return strFileContent
     End Function

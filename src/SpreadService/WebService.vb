@@ -102,7 +102,7 @@ Public Class Service
                                 If checkCategory = "" Then
                                     Dim campaignID As Integer = EmailCampaignM.intAddCampaign(campaignArgs.campaignName, campaignArgs.fromEmail, _
                             campaignArgs.from, campaignArgs.subject, 1, "", "", campaignArgs.content, campaignArgs.signature, Date.Now, _
-                            campaignArgs.schedule, userID, 0, 0, interval, 5)
+                            campaignArgs.schedule, userID, 0, 0, interval, CampaignStatus.Waiting)
                                     If campaignID > 0 Then EmailCampaignM.addCampaignCategory(campaignID, intCategoryIDs)
                                     Return campaignID
                                 Else
@@ -554,8 +554,7 @@ Public Class userM
         ' Step 3. The MD5 algorithm converts the byte array to a 128 bit whole number -
         ' this is the MD5 hash code - stored in a byte array
         Dim hashValue As Byte() = CType(System.Security.Cryptography.CryptoConfig.CreateFromName("MD5"), System.Security.Cryptography.HashAlgorithm).ComputeHash(bytes)
-        Dim s As String = System.BitConverter.ToString(hashValue)
-        Return s
+        Return System.BitConverter.ToString(hashValue)
     End Function
     Friend Shared Function isVerifiedEmail(ByVal userID As Integer, ByVal strEmail As String) As Boolean
         Dim dt As DataTable = UserDB.dsGetUserEmail(userID).Tables(0)
