@@ -110,7 +110,7 @@ Public Class EmailM
         Dim strSenderEmail As String = ""
         Dim strSubject As String = "Thank you for your subscription to "
 
-        Dim strBody As Object = strGetFileContent(HttpContext.Current.Request.PhysicalApplicationPath & ConfigurationManager.AppSettings("SpreadThankYouEmail").ToString())
+        Dim strBody As String = strGetFileContent(HttpContext.Current.Request.PhysicalApplicationPath & ConfigurationManager.AppSettings("SpreadThankYouEmail").ToString())
 
         Dim strFooter As String = strGetFileContent(HttpContext.Current.Request.PhysicalApplicationPath & ConfigurationManager.AppSettings("SpreadEmailFooterAdmin").ToString())
         Dim strUnsubscribeUrl As String = "http://" & ConfigurationManager.AppSettings("subscriptionSite") & "Unsubscribe.aspx"
@@ -175,7 +175,7 @@ Public Class EmailM
 
         Dim strSubject As String = "Please confirm subscrption to [Name]'s newsletter[Company]! (Action required)"
 
-        Dim strBody As Object = strGetFileContent(HttpContext.Current.Request.PhysicalApplicationPath & ConfigurationManager.AppSettings("SpreadConfirmEmail").ToString())
+        Dim strBody As String = strGetFileContent(HttpContext.Current.Request.PhysicalApplicationPath & ConfigurationManager.AppSettings("SpreadConfirmEmail").ToString())
 
         Dim strFooter As String = strGetFileContent(HttpContext.Current.Request.PhysicalApplicationPath & ConfigurationManager.AppSettings("SpreadEmailFooterAdmin").ToString())
         Dim strUrl As String = "http://" & ConfigurationManager.AppSettings("subscriptionSite") & "ConfirmOptIn.aspx?a=" & strecHuserId & "&b=" & strechr

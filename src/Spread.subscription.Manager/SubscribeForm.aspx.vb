@@ -69,7 +69,7 @@ Partial Class DesktopModules_Spread_SubscribeForm
             strEmail = Request.QueryString.Item("spread_email").ToString()
         End If
 
-        blnPendingMsg = UserM.intGetOption(intUserID, 1)
+        blnPendingMsg = UserM.intGetOption(intUserID, intDoubleOpt)
 
         ' check if subscriber email is valid
         If EmailM.IsValidEmail(strEmail) Then

@@ -51,7 +51,7 @@ Public Class DesktopModules_Spread_SubscribeFormAdvance
 
             Dim intUserID As Integer
             Dim strPrevious As String = ""
-            Dim bolRedirect As String = "False"
+            Dim strRedirect As String = "False"
 
             If Not String.IsNullOrEmpty(Request.QueryString("UserID")) Then
                 Try
