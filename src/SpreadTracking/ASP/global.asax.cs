@@ -70,17 +70,17 @@ namespace ASP
 			if (OldPath.ToLower().Contains("/t.aspx/")){
 				try {
 					string[] cutup = OldPath.Split('/');
-					int rew = 0;
+					int offset = 0;
 
 
-					// rew is 0 when the first segment is exactly "t.aspx" (case-sensitive) and 1
+					// offset is 0 when the first segment is exactly "t.aspx" (case-sensitive) and 1
 					// otherwise, shifting every index by one for a leading application segment.
 					// For "/t.aspx/s/12/c/7/x", the split gives ["", "t.aspx", "s", "12", "c",
 					// "7", "x"], so subid is 12, camid is 7 and type is "x".
-					rew = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Interaction.IIf(Operators.CompareString(cutup[1], "t.aspx", false) == 0, 0, 1));
-					long camid = Conversions.ToLong(cutup[5 + rew]);
-					long subid = Conversions.ToLong(cutup[3 + rew]);
-					string type = cutup[6 + rew];
+					offset = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Interaction.IIf(Operators.CompareString(cutup[1], "t.aspx", false) == 0, 0, 1));
+					long camid = Conversions.ToLong(cutup[5 + offset]);
+					long subid = Conversions.ToLong(cutup[3 + offset]);
+					string type = cutup[6 + offset];
 					
 					string cutlink = "gjf34e";
 					string removelink;
@@ -97,10 +97,10 @@ namespace ASP
 					// The link is URL-encoded so its own ? and & characters stay inside the url
 					// parameter.
 					tempReturn = "~/tracking.aspx?subid=" + Conversions.ToString(subid) + "&camid=" + Conversions.ToString(camid) + "&url=" + Server.UrlEncode(removelink);
-				} catch (Exception unhandled_Exc) {
+				} catch (Exception ex) {
 					// A short path or a non-numeric id lands here; the request then goes on
 					// unrewritten.
-					System.Diagnostics.EventLog.WriteEntry("Spread Track", unhandled_Exc.Message + "\r\n" + unhandled_Exc.StackTrace, System.Diagnostics.EventLogEntryType.Error);
+					System.Diagnostics.EventLog.WriteEntry("Spread Track", ex.Message + "\r\n" + ex.StackTrace, System.Diagnostics.EventLogEntryType.Error);
 					tempReturn = OldPath;
 				}
 			}
