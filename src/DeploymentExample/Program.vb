@@ -1,4 +1,4 @@
-' What a setup program does with 066 IISInterface: install a virtual directory, attach and grant
+' What a setup program does with IISInterface: install a virtual directory, attach and grant
 ' a database, then detach it and uninstall the directory, with IISInterface's log in a file.
 ' Usage: IIS_METABASE=<metabase.xml> mono DeploymentExample.exe [log file]
 Module Program

@@ -65,16 +65,16 @@ Public Class IISInterface
 
             writeLog("Calling FindServerNum")
             iServerNum = FindServerNum(strPort)
-            Dim objWeb As String = "IIS://" + Environment.MachineName + "/W3SVC/" + iServerNum.ToString & "/ROOT"
-            Dim objSource As String = objWeb & "/" & strVDir
+            Dim strWeb As String = "IIS://" + Environment.MachineName + "/W3SVC/" + iServerNum.ToString & "/ROOT"
+            Dim strSource As String = strWeb & "/" & strVDir
 
-            writeLog("Setting up Virutal Directory for " & objSource & " as " & strVDir)
+            writeLog("Setting up Virutal Directory for " & strSource & " as " & strVDir)
 
             ' Anonymous access runs as IUSR_<computer name>.
             Dim anonymousUserName As String = "IUSR_" + My.Computer.Name
             Dim sourveVDir As String = ""
 
-            objService = GetObject(objWeb)
+            objService = GetObject(strWeb)
             sourveVDir = objService.Path
 
             If Not String.IsNullOrEmpty(strRoot) Then
@@ -86,7 +86,7 @@ Public Class IISInterface
                 ' and reconfigured instead.
                 objVDir = objService.Create("IISWebVirtualDir", strVDir)
             Catch ex As Exception
-                objVDir = GetObject(objSource)
+                objVDir = GetObject(strSource)
             End Try
 
             ' An empty strPath maps the directory to <site path>\<strRoot>\<strVDir>. A leading
@@ -145,9 +145,7 @@ Public Class IISInterface
     Private Function GetIISObject(ByVal strFullObjectPath As String) As Object
         Try
 
-            Dim objService As Object
-            objService = GetObject(strFullObjectPath)
-            Return objService
+            Return GetObject(strFullObjectPath)
 
         Catch ex As System.Exception
             ' Any failure to open the path is raised as error 9999 naming the path.
