@@ -199,12 +199,12 @@ Public Class SubscriberM
 
     Public Shared Function intGetCountryID(ByVal strCountry As String) As Integer
 
-        Dim dsSubscriber As DataSet = Manager.SubscriberM.dsGetCountry(strCountry)
-        Dim dtSubscriber As DataTable = dsSubscriber.Tables(0)
-        Dim drSubscriber As DataRow
+        Dim dsCountry As DataSet = Manager.SubscriberM.dsGetCountry(strCountry)
+        Dim dtCountry As DataTable = dsCountry.Tables(0)
+        Dim drCountry As DataRow
         Dim intId As Integer = -1
-        For Each drSubscriber In dtSubscriber.Rows
-            intId = drSubscriber.Item("country_id")
+        For Each drCountry In dtCountry.Rows
+            intId = drCountry.Item("country_id")
         Next
 
         Return intId

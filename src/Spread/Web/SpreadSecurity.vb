@@ -18,8 +18,7 @@ Public Class SpreadSecurity
         Dim hash As Byte() = CType(CryptoConfig.CreateFromName("MD5"), HashAlgorithm).ComputeHash(encodedPassword)
 
         ' Populate and return the encrypted string.
-        Dim encryptedPassword As String = BitConverter.ToString(hash)
-        Return encryptedPassword
+        Return BitConverter.ToString(hash)
     End Function
 
     Public Shared Function IsInRole(ByVal role As String) As Boolean
