@@ -77,7 +77,7 @@ namespace ASP
 					// otherwise, shifting every index by one for a leading application segment.
 					// For "/t.aspx/s/12/c/7/x", the split gives ["", "t.aspx", "s", "12", "c",
 					// "7", "x"], so subid is 12, camid is 7 and type is "x".
-					offset = Microsoft.VisualBasic.CompilerServices.Conversions.ToInteger(Interaction.IIf(Operators.CompareString(cutup[1], "t.aspx", false) == 0, 0, 1));
+					offset = cutup[1] == "t.aspx" ? 0 : 1;
 					long camid = Conversions.ToLong(cutup[5 + offset]);
 					long subid = Conversions.ToLong(cutup[3 + offset]);
 					string type = cutup[6 + offset];
