@@ -1559,7 +1559,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- TemplateCategoryDB (src/Spread/Data/DB.TemplateCategory.vb; the code's names carry a trailing
+-- TemplateCategoryDB (src/Spread/Data/TemplateCategoryDB.vb; the code's names carry a trailing
 -- space, which SQL Server ignores)
 -- ---------------------------------------------------------------------------------------------
 
@@ -1614,7 +1614,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- TemplateFileDB (src/Spread/Data/DB.TemplateFileDB.vb)
+-- TemplateFileDB (src/Spread/Data/TemplateFileDB.vb)
 -- ---------------------------------------------------------------------------------------------
 
 CREATE PROCEDURE NewsLetterSystem_TemplateFileDB_AddFile(OUT FileID int, IN TemplateID int,
@@ -1661,7 +1661,7 @@ BEGIN
 END$$
 
 -- ---------------------------------------------------------------------------------------------
--- TrackingDB (src/Spread/Data/DB.Tracking.vb)
+-- TrackingDB (src/Spread/Data/TrackingDB.vb)
 -- ---------------------------------------------------------------------------------------------
 
 -- Per campaign of the user: sent/failed mails, distinct opens and clicks, bounces, last send.
