@@ -330,11 +330,11 @@ Namespace Data
             paramDate.Value = dDate
             command.Parameters.Add(paramDate)
 
-            Dim paramLangauge As New SqlClient.SqlParameter("@Language", SqlDbType.VarChar)
+            Dim paramLanguage As New SqlClient.SqlParameter("@Language", SqlDbType.VarChar)
             ' An empty or Nothing language is sent as SQL NULL. IIf evaluates both branches, which
             ' has no side effects here.
-            paramLangauge.Value = IIf(String.IsNullOrEmpty(strLanguage), DBNull.Value, strLanguage)
-            command.Parameters.Add(paramLangauge)
+            paramLanguage.Value = IIf(String.IsNullOrEmpty(strLanguage), DBNull.Value, strLanguage)
+            command.Parameters.Add(paramLanguage)
 
             Dim intAffectedRow As Integer = 0
             Try
@@ -402,12 +402,12 @@ Namespace Data
             paramEmailCDateCreated.Value = dDateCreated
             command.Parameters.Add(paramEmailCDateCreated)
 
-            Dim paramLangauge As New SqlClient.SqlParameter("@Language", SqlDbType.VarChar)
+            Dim paramLanguage As New SqlClient.SqlParameter("@Language", SqlDbType.VarChar)
             ' Unlike the shorter overload, the language is passed unchanged. An empty string stays
             ' an empty string. With Nothing, the parameter counts as not supplied, so the
             ' procedure's default applies or the call fails and returns -1.
-            paramLangauge.Value = strLanguage
-            command.Parameters.Add(paramLangauge)
+            paramLanguage.Value = strLanguage
+            command.Parameters.Add(paramLanguage)
 
 
             Dim intAffectedRow As Integer = 0

@@ -60,15 +60,15 @@ Public Class PeakSubscriberDB
 		Public Shared Function dsGetPeak(ByVal intUserID As Integer) As DataSet
 
 			Dim dcConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-			Dim dcComm As New SqlDataAdapter("NewsLetterSystem_PeakSubscriberDB_GetPeak", dcConn)
-			dcComm.SelectCommand.CommandType = CommandType.StoredProcedure
+			Dim dcAdapter As New SqlDataAdapter("NewsLetterSystem_PeakSubscriberDB_GetPeak", dcConn)
+			dcAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
 
 			Dim prmUserID As New SqlParameter("@UserID", SqlDbType.Int)
 			prmUserID.Value = intUserID
-			dcComm.SelectCommand.Parameters.Add(prmUserID)
+			dcAdapter.SelectCommand.Parameters.Add(prmUserID)
 
 			Dim ds As New DataSet
-			dcComm.Fill(ds)
+			dcAdapter.Fill(ds)
 			Return ds
 		End Function
 
@@ -77,29 +77,29 @@ Public Class PeakSubscriberDB
 		''' </summary>
 		Public Shared Function dsGetLatestPeak(ByVal intUserID As Integer) As DataSet
 			Dim dcConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-			Dim dcComm As New SqlDataAdapter("NewsLetterSystem_PeakSubscriberDB_GetLastestPeak", dcConn)
-			dcComm.SelectCommand.CommandType = CommandType.StoredProcedure
+			Dim dcAdapter As New SqlDataAdapter("NewsLetterSystem_PeakSubscriberDB_GetLastestPeak", dcConn)
+			dcAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
 
 			Dim prmUserID As New SqlParameter("@UserID", SqlDbType.Int)
 			prmUserID.Value = intUserID
-			dcComm.SelectCommand.Parameters.Add(prmUserID)
+			dcAdapter.SelectCommand.Parameters.Add(prmUserID)
 
 			Dim ds As New DataSet
-			dcComm.Fill(ds)
+			dcAdapter.Fill(ds)
 			Return ds
 		End Function
 
 		Public Shared Function dsGetPreviousPeak(ByVal intUserID As Integer) As DataSet
 			Dim dcConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-			Dim dcComm As New SqlDataAdapter("NewsLetterSystem_PeakSubscriberDB_GetPreviousPeak", dcConn)
-			dcComm.SelectCommand.CommandType = CommandType.StoredProcedure
+			Dim dcAdapter As New SqlDataAdapter("NewsLetterSystem_PeakSubscriberDB_GetPreviousPeak", dcConn)
+			dcAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
 
 			Dim prmUserID As New SqlParameter("@UserID", SqlDbType.Int)
 			prmUserID.Value = intUserID
-			dcComm.SelectCommand.Parameters.Add(prmUserID)
+			dcAdapter.SelectCommand.Parameters.Add(prmUserID)
 
 			Dim ds As New DataSet
-			dcComm.Fill(ds)
+			dcAdapter.Fill(ds)
 			Return ds
 		End Function
 

@@ -55,20 +55,20 @@ Namespace Data
         Public Shared Function intInsertSpamRecord(ByVal subscriber_id As Integer, ByVal campaign_Id As Integer) As Integer
             Dim ConnGM As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
             Try
-                Dim BounceInserterCmd As New SqlCommand("Spread_Report_InsertSpam", ConnGM)
-                BounceInserterCmd.CommandTimeout = 180
+                Dim cmdInsertSpam As New SqlCommand("Spread_Report_InsertSpam", ConnGM)
+                cmdInsertSpam.CommandTimeout = 180
                 Dim parCampaignId As New SqlClient.SqlParameter("@campaign_id", SqlDbType.Int, 4)
                 parCampaignId.Value = campaign_Id
-                BounceInserterCmd.Parameters.Add(parCampaignId)
+                cmdInsertSpam.Parameters.Add(parCampaignId)
 
                 Dim parSubscriberId As New SqlClient.SqlParameter("@subscriber_id", SqlDbType.Int, 4)
                 parSubscriberId.Value = subscriber_id
-                BounceInserterCmd.Parameters.Add(parSubscriberId)
+                cmdInsertSpam.Parameters.Add(parSubscriberId)
 
-                BounceInserterCmd.CommandType = CommandType.StoredProcedure
+                cmdInsertSpam.CommandType = CommandType.StoredProcedure
                 Dim rs As Integer = 0
                 ConnGM.Open()
-                rs = BounceInserterCmd.ExecuteNonQuery()
+                rs = cmdInsertSpam.ExecuteNonQuery()
 
                 Return rs
             Catch ex As Exception
@@ -96,25 +96,25 @@ Namespace Data
         Public Shared Function intInsertUnsubscribeRecord(ByVal subscriber_id As Integer, type As String, Optional ByVal campaign_Id As Integer = -1) As Integer
             Dim ConnGM As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
             Try
-                Dim BounceInserterCmd As New SqlCommand("Spread_Report_InsertUnsubscribe", ConnGM)
-                BounceInserterCmd.CommandTimeout = 180
+                Dim cmdInsertUnsubscribe As New SqlCommand("Spread_Report_InsertUnsubscribe", ConnGM)
+                cmdInsertUnsubscribe.CommandTimeout = 180
                 Dim parCampaignId As New SqlClient.SqlParameter("@campaign_id", SqlDbType.Int, 4)
                 parCampaignId.Value = campaign_Id
-                BounceInserterCmd.Parameters.Add(parCampaignId)
+                cmdInsertUnsubscribe.Parameters.Add(parCampaignId)
 
                 Dim parSubscriberId As New SqlClient.SqlParameter("@subscriber_id", SqlDbType.Int, 4)
                 parSubscriberId.Value = subscriber_id
-                BounceInserterCmd.Parameters.Add(parSubscriberId)
+                cmdInsertUnsubscribe.Parameters.Add(parSubscriberId)
 
                 ' A type longer than 50 characters is cut to that size before it is sent.
                 Dim parType As New SqlClient.SqlParameter("@type", SqlDbType.VarChar, 50)
                 parType.Value = type
-                BounceInserterCmd.Parameters.Add(parType)
+                cmdInsertUnsubscribe.Parameters.Add(parType)
 
-                BounceInserterCmd.CommandType = CommandType.StoredProcedure
+                cmdInsertUnsubscribe.CommandType = CommandType.StoredProcedure
                 Dim rs As Integer = 0
                 ConnGM.Open()
-                rs = BounceInserterCmd.ExecuteNonQuery()
+                rs = cmdInsertUnsubscribe.ExecuteNonQuery()
 
                 Return rs
             Catch ex As Exception

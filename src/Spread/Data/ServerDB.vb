@@ -17,9 +17,9 @@ Namespace Data
 
                 Dim daServers As New SqlDataAdapter("Spread_Server_getServer", Conn)
                 daServers.SelectCommand.CommandType = CommandType.StoredProcedure
-                Dim parFGroupNo As New SqlClient.SqlParameter("@Host_address", SqlDbType.NVarChar, 100)
-                parFGroupNo.Value = serverAddress
-                daServers.SelectCommand.Parameters.Add(parFGroupNo)
+                Dim parHostAddress As New SqlClient.SqlParameter("@Host_address", SqlDbType.NVarChar, 100)
+                parHostAddress.Value = serverAddress
+                daServers.SelectCommand.Parameters.Add(parHostAddress)
 
                 Dim dsServers = New DataSet()
                 ' The connection is opened explicitly, so Fill leaves it open. The Finally block
@@ -43,9 +43,9 @@ Namespace Data
 
                 Dim daServers As New SqlDataAdapter("Spread_Server_getServer", Conn)
                 daServers.SelectCommand.CommandType = CommandType.StoredProcedure
-                Dim parFGroupNo As New SqlClient.SqlParameter("@GroupNo", SqlDbType.Int)
-                parFGroupNo.Value = groupNo
-                daServers.SelectCommand.Parameters.Add(parFGroupNo)
+                Dim parGroupNo As New SqlClient.SqlParameter("@GroupNo", SqlDbType.Int)
+                parGroupNo.Value = groupNo
+                daServers.SelectCommand.Parameters.Add(parGroupNo)
 
                 Dim dsServers = New DataSet()
                 Conn.Open()

@@ -192,19 +192,19 @@ Public Class SubscriberDB
     Public Shared Function dsGetSubscriber(ByVal intUserID As Integer) As DataSet
         Dim strSQL As String = "NewsLetterSystem_SubscriberDB_GetSubscriber"
         Dim objConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim objCmd As New SqlDataAdapter(strSQL, objConn)
-        objCmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim objAdapter As New SqlDataAdapter(strSQL, objConn)
+        objAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
 
         ' The parameter is built with a type and no size. For NVarChar parameters here, SqlClient
         ' infers the size from each value it is given.
         Dim prmUserID As New SqlParameter("@UserID", SqlDbType.Int) With {.Value = intUserID}
-        objCmd.SelectCommand.Parameters.Add(prmUserID)
+        objAdapter.SelectCommand.Parameters.Add(prmUserID)
 
 
         Dim ds As New DataSet
         ' Fill opens the closed connection itself and closes it again when done, so the DataSet
         ' methods need no Open, Close or Finally. Exceptions are not caught and reach the caller.
-        objCmd.Fill(ds)
+        objAdapter.Fill(ds)
         Return ds
     End Function
 
@@ -215,17 +215,17 @@ Public Class SubscriberDB
     Public Shared Function dsGetSubscriber(ByVal strSubscriberEmail As String) As DataSet
         Dim strSQL As String = "NewsLetterSystem_SubscriberDB_GetSubscriberByEmail"
         Dim objConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim objCmd As New SqlDataAdapter(strSQL, objConn)
-        objCmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim objAdapter As New SqlDataAdapter(strSQL, objConn)
+        objAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
         ' This overload has no owner to scope the search. It shares the by-email procedure with
         ' the owner-scoped overloads and passes -1 for @UserID. How the procedure treats -1 is
         ' decided in the database.
         Dim prmUserID As New SqlParameter("@UserID", SqlDbType.Int) With {.Value = -1}
-        objCmd.SelectCommand.Parameters.Add(prmUserID)
+        objAdapter.SelectCommand.Parameters.Add(prmUserID)
         Dim prmSubscriberEmail As New SqlParameter("@SubscriberEmail", SqlDbType.NVarChar) With {.Value = strSubscriberEmail}
-        objCmd.SelectCommand.Parameters.Add(prmSubscriberEmail)
+        objAdapter.SelectCommand.Parameters.Add(prmSubscriberEmail)
         Dim ds As New DataSet
-        objCmd.Fill(ds)
+        objAdapter.Fill(ds)
         Return ds
     End Function
     ''' <summary>
@@ -235,14 +235,14 @@ Public Class SubscriberDB
     Public Shared Function dsGetSingleSubscriber(ByVal intSubscriberID As Integer) As DataSet
         Dim strSQL As String = "NewsLetterSystem_SubscriberDB_GetSingleSubscriber"
         Dim objConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim objCmd As New SqlDataAdapter(strSQL, objConn)
-        objCmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim objAdapter As New SqlDataAdapter(strSQL, objConn)
+        objAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
 
         Dim prmSubscriberID As New SqlParameter("@SubscriberID", SqlDbType.Int) With {.Value = intSubscriberID}
-        objCmd.SelectCommand.Parameters.Add(prmSubscriberID)
+        objAdapter.SelectCommand.Parameters.Add(prmSubscriberID)
 
         Dim ds As New DataSet
-        objCmd.Fill(ds)
+        objAdapter.Fill(ds)
         Return ds
     End Function
 
@@ -296,14 +296,14 @@ Public Class SubscriberDB
     Public Shared Function dsGetSubscriber(ByVal intUserID As Integer, ByVal strSubscriberEmail As String) As DataSet
         Dim strSQL As String = "NewsLetterSystem_SubscriberDB_GetSubscriberByEmail"
         Dim objConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim objCmd As New SqlDataAdapter(strSQL, objConn)
-        objCmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim objAdapter As New SqlDataAdapter(strSQL, objConn)
+        objAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
         Dim prmUserID As New SqlParameter("@UserID", SqlDbType.Int) With {.Value = intUserID}
-        objCmd.SelectCommand.Parameters.Add(prmUserID)
+        objAdapter.SelectCommand.Parameters.Add(prmUserID)
         Dim prmSubscriberEmail As New SqlParameter("@SubscriberEmail", SqlDbType.NVarChar) With {.Value = strSubscriberEmail}
-        objCmd.SelectCommand.Parameters.Add(prmSubscriberEmail)
+        objAdapter.SelectCommand.Parameters.Add(prmSubscriberEmail)
         Dim ds As New DataSet
-        objCmd.Fill(ds)
+        objAdapter.Fill(ds)
         Return ds
     End Function
 
@@ -314,13 +314,13 @@ Public Class SubscriberDB
     Public Shared Function dsGetTotalSubscriber(ByVal intUserID As Integer) As DataSet
         Dim strSQL As String = "NewsLetterSystem_SubscriberDB_GetTotalSubscriber"
         Dim objConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim objCmd As New SqlDataAdapter(strSQL, objConn)
-        objCmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim objAdapter As New SqlDataAdapter(strSQL, objConn)
+        objAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
         Dim prmUserID As New SqlParameter("@UserID", SqlDbType.Int)
         prmUserID.Value = intUserID
-        objCmd.SelectCommand.Parameters.Add(prmUserID)
+        objAdapter.SelectCommand.Parameters.Add(prmUserID)
         Dim ds As New DataSet
-        objCmd.Fill(ds)
+        objAdapter.Fill(ds)
         Return ds
     End Function
 
@@ -877,14 +877,14 @@ Public Class SubscriberDB
     Public Shared Function dsGetCategory(ByVal intSubscriberID As Integer) As DataSet
         Dim strSQL As String = "NewsLetterSystem_SubscriberDB_GetCategory"
         Dim objConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim objCmd As New SqlDataAdapter(strSQL, objConn)
-        objCmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim objAdapter As New SqlDataAdapter(strSQL, objConn)
+        objAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
 
         Dim prmSubscriberID As New SqlParameter("@SubscriberID", SqlDbType.Int) With {.Value = intSubscriberID}
-        objCmd.SelectCommand.Parameters.Add(prmSubscriberID)
+        objAdapter.SelectCommand.Parameters.Add(prmSubscriberID)
 
         Dim ds As New DataSet
-        objCmd.Fill(ds)
+        objAdapter.Fill(ds)
         Return ds
     End Function
 
@@ -895,14 +895,14 @@ Public Class SubscriberDB
     Public Shared Function dsGetCountry(ByVal strCountry As String) As DataSet
         Dim strSQL As String = "NewsLetterSystem_SubscriberDB_GetCountryByName"
         Dim objConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim objCmd As New SqlDataAdapter(strSQL, objConn)
-        objCmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim objAdapter As New SqlDataAdapter(strSQL, objConn)
+        objAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
         Dim prmCountry As New SqlParameter("@Country", SqlDbType.NVarChar)
         prmCountry.Value = strCountry
-        objCmd.SelectCommand.Parameters.Add(prmCountry)
+        objAdapter.SelectCommand.Parameters.Add(prmCountry)
 
         Dim ds As New DataSet
-        objCmd.Fill(ds)
+        objAdapter.Fill(ds)
         Return ds
     End Function
 
@@ -913,20 +913,20 @@ Public Class SubscriberDB
     Public Shared Function dsEmailExist(ByVal intSubscriberID As Integer, ByVal strEmail As String, ByVal intUserID As Integer) As DataSet
         Dim strSQL As String = "NewsLetterSystem_SubscriberDB_EmailNameExist"
         Dim objConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim objCmd As New SqlDataAdapter(strSQL, objConn)
-        objCmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim objAdapter As New SqlDataAdapter(strSQL, objConn)
+        objAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
 
         Dim prmSubscriberID As New SqlParameter("@SubscriberID", SqlDbType.Int) With {.Value = intSubscriberID}
-        objCmd.SelectCommand.Parameters.Add(prmSubscriberID)
+        objAdapter.SelectCommand.Parameters.Add(prmSubscriberID)
 
         Dim prmEmail As New SqlParameter("@Email", SqlDbType.NVarChar) With {.Value = strEmail}
-        objCmd.SelectCommand.Parameters.Add(prmEmail)
+        objAdapter.SelectCommand.Parameters.Add(prmEmail)
 
         Dim prmUserID As New SqlParameter("@UserID", SqlDbType.Int) With {.Value = intUserID}
-        objCmd.SelectCommand.Parameters.Add(prmUserID)
+        objAdapter.SelectCommand.Parameters.Add(prmUserID)
 
         Dim ds As New DataSet
-        objCmd.Fill(ds)
+        objAdapter.Fill(ds)
         Return ds
     End Function
     ''' <summary>

@@ -66,15 +66,15 @@ Public Class TemplateDB
 		Public Shared Function dsGetTemplate(ByVal categoryID As Integer) As DataSet
 
 			Dim dcConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-			Dim dcComm As New SqlDataAdapter("NewsLetterSystem_TemplateDB_GetTemplate", dcConn)
-			dcComm.SelectCommand.CommandType = CommandType.StoredProcedure
+			Dim dcAdapter As New SqlDataAdapter("NewsLetterSystem_TemplateDB_GetTemplate", dcConn)
+			dcAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
 
 			Dim prmCatID As New SqlParameter("@Cat_ID", SqlDbType.Int)
 			prmCatID.Value = categoryID
-			dcComm.SelectCommand.Parameters.Add(prmCatID)
+			dcAdapter.SelectCommand.Parameters.Add(prmCatID)
 
 			Dim ds As New DataSet
-			dcComm.Fill(ds)
+			dcAdapter.Fill(ds)
 			Return ds
 		End Function
 
@@ -85,30 +85,30 @@ Public Class TemplateDB
 		Public Shared Function dsGetSingleTemplate(ByVal strTemplateName As String) As DataSet
 
 			Dim dcConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-			Dim dcComm As New SqlDataAdapter("NewsLetterSystem_TemplateDB_GetTemplateInfo", dcConn)
-			dcComm.SelectCommand.CommandType = CommandType.StoredProcedure
+			Dim dcAdapter As New SqlDataAdapter("NewsLetterSystem_TemplateDB_GetTemplateInfo", dcConn)
+			dcAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
 
 			Dim prmTemplateName As New SqlParameter("@TemplateName", SqlDbType.NVarChar)
 			prmTemplateName.Value = strTemplateName
-			dcComm.SelectCommand.Parameters.Add(prmTemplateName)
+			dcAdapter.SelectCommand.Parameters.Add(prmTemplateName)
 
 			Dim ds As New DataSet
-			dcComm.Fill(ds)
+			dcAdapter.Fill(ds)
 			Return ds
 		End Function
 
 		Public Shared Function dsGetSingleTemplate(ByVal intTemplateID As Integer) As DataSet
 
 			Dim dcConn As New SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-			Dim dcComm As New SqlDataAdapter("NewsLetterSystem_TemplateDB_GetSingleTemplate", dcConn)
-			dcComm.SelectCommand.CommandType = CommandType.StoredProcedure
+			Dim dcAdapter As New SqlDataAdapter("NewsLetterSystem_TemplateDB_GetSingleTemplate", dcConn)
+			dcAdapter.SelectCommand.CommandType = CommandType.StoredProcedure
 
 			Dim prmTemplateID As New SqlParameter("@TemplateID", SqlDbType.Int)
 			prmTemplateID.Value = intTemplateID
-			dcComm.SelectCommand.Parameters.Add(prmTemplateID)
+			dcAdapter.SelectCommand.Parameters.Add(prmTemplateID)
 
 			Dim ds As New DataSet
-			dcComm.Fill(ds)
+			dcAdapter.Fill(ds)
 			Return ds
 		End Function
 
@@ -286,9 +286,9 @@ Public Class TemplateDB
 			prmTemplateID.Value = intTemplateID
 			dcComm.Parameters.Add(prmTemplateID)
 
-			Dim prmName As New SqlParameter("@Preview", SqlDbType.NVarChar)
-			prmName.Value = strPreview
-			dcComm.Parameters.Add(prmName)
+			Dim prmPreview As New SqlParameter("@Preview", SqlDbType.NVarChar)
+			prmPreview.Value = strPreview
+			dcComm.Parameters.Add(prmPreview)
 
 			Dim prmDate As New SqlParameter("@Date", SqlDbType.DateTime)
 			prmDate.Value = dDate

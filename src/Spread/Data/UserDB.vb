@@ -15,34 +15,34 @@ Public Class UserDB
     ''' </summary>
     Public Shared Function dsGetUser() As DataSet
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim cmd As New SqlDataAdapter("NewsLetterSystem_UserDB_GetAllUser", cnDB)
-        cmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_GetAllUser", cnDB)
+        da.SelectCommand.CommandType = CommandType.StoredProcedure
         Dim ds As New DataSet
-        cmd.Fill(ds)
+        da.Fill(ds)
         Return ds
     End Function
 
     Public Shared Function dsGetUser(ByVal intUserID As Integer) As DataSet
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim cmd As New SqlDataAdapter("NewsLetterSystem_UserDB_GetUser", cnDB)
-        cmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_GetUser", cnDB)
+        da.SelectCommand.CommandType = CommandType.StoredProcedure
         Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
         par1.Value = intUserID
-        cmd.SelectCommand.Parameters.Add(par1)
+        da.SelectCommand.Parameters.Add(par1)
         Dim ds As New DataSet
-        cmd.Fill(ds)
+        da.Fill(ds)
         Return ds
     End Function
 
     Public Shared Function dsGetUser(ByVal strEmail As String) As DataSet
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim cmd As New SqlDataAdapter("NewsLetterSystem_UserDB_GetUserByEmail", cnDB)
-        cmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_GetUserByEmail", cnDB)
+        da.SelectCommand.CommandType = CommandType.StoredProcedure
         Dim par1 As New SqlParameter("@Email", SqlDbType.NVarChar)
         par1.Value = strEmail
-        cmd.SelectCommand.Parameters.Add(par1)
+        da.SelectCommand.Parameters.Add(par1)
         Dim ds As New DataSet
-        cmd.Fill(ds)
+        da.Fill(ds)
         Return ds
     End Function
 
@@ -299,13 +299,13 @@ Public Class UserDB
 
     Public Shared Function dsGetUserSignature(ByVal intUserID As Integer) As DataSet
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim cmd As New SqlDataAdapter("NewsLetterSystem_UserDB_GetUserSignature", cnDB)
-        cmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_GetUserSignature", cnDB)
+        da.SelectCommand.CommandType = CommandType.StoredProcedure
         Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
         par1.Value = intUserID
-        cmd.SelectCommand.Parameters.Add(par1)
+        da.SelectCommand.Parameters.Add(par1)
         Dim ds As New DataSet
-        cmd.Fill(ds)
+        da.Fill(ds)
         Return ds
     End Function
 
@@ -337,13 +337,13 @@ Public Class UserDB
 
     Public Shared Function dsGetUserEmail(ByVal intUserID As Integer) As DataSet
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim cmd As New SqlDataAdapter("NewsLetterSystem_UserDB_UserEmail", cnDB)
-        cmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_UserEmail", cnDB)
+        da.SelectCommand.CommandType = CommandType.StoredProcedure
         Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
         par1.Value = intUserID
-        cmd.SelectCommand.Parameters.Add(par1)
+        da.SelectCommand.Parameters.Add(par1)
         Dim ds As New DataSet
-        cmd.Fill(ds)
+        da.Fill(ds)
         Return ds
     End Function
 
@@ -400,13 +400,13 @@ Public Class UserDB
     ''' </summary>
     Public Shared Function dtGetOption(ByVal intUserID As Integer) As DataTable
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
-        Dim cmd As New SqlDataAdapter("NewsLetterSystem_UserDB_GetOption", cnDB)
-        cmd.SelectCommand.CommandType = CommandType.StoredProcedure
+        Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_GetOption", cnDB)
+        da.SelectCommand.CommandType = CommandType.StoredProcedure
         Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
         par1.Value = intUserID
-        cmd.SelectCommand.Parameters.Add(par1)
+        da.SelectCommand.Parameters.Add(par1)
         Dim ds As New DataSet
-        cmd.Fill(ds)
+        da.Fill(ds)
         Dim dt As DataTable = ds.Tables(0)
         Return dt
     End Function
