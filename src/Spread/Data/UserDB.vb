@@ -26,9 +26,9 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_GetUser", cnDB)
         da.SelectCommand.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        da.SelectCommand.Parameters.Add(par1)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        da.SelectCommand.Parameters.Add(parUserID)
         Dim ds As New DataSet
         da.Fill(ds)
         Return ds
@@ -38,9 +38,9 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_GetUserByEmail", cnDB)
         da.SelectCommand.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@Email", SqlDbType.NVarChar)
-        par1.Value = strEmail
-        da.SelectCommand.Parameters.Add(par1)
+        Dim parEmail As New SqlParameter("@Email", SqlDbType.NVarChar)
+        parEmail.Value = strEmail
+        da.SelectCommand.Parameters.Add(parEmail)
         Dim ds As New DataSet
         da.Fill(ds)
         Return ds
@@ -55,15 +55,15 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim cmd As New SqlCommand("NewsLettterSystem_UserDB_UpdateUser", cnDB)
         cmd.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        cmd.Parameters.Add(par1)
-        Dim par2 As New SqlParameter("@Name", SqlDbType.NVarChar)
-        par2.Value = strName
-        cmd.Parameters.Add(par2)
-        Dim par3 As New SqlParameter("@Email", SqlDbType.NVarChar)
-        par3.Value = strEmail
-        cmd.Parameters.Add(par3)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        cmd.Parameters.Add(parUserID)
+        Dim parName As New SqlParameter("@Name", SqlDbType.NVarChar)
+        parName.Value = strName
+        cmd.Parameters.Add(parName)
+        Dim parEmail As New SqlParameter("@Email", SqlDbType.NVarChar)
+        parEmail.Value = strEmail
+        cmd.Parameters.Add(parEmail)
         Dim intResult As Integer = 0
         Try
             cnDB.Open()
@@ -97,60 +97,60 @@ Public Class UserDB
         ' With CommandType.StoredProcedure, SqlClient binds parameters by name. The order of the
         ' Add calls need not follow the procedure's list, but each name must match the procedure
         ' exactly.
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        cmd.Parameters.Add(par1)
-        Dim par2 As New SqlParameter("@FirstName", SqlDbType.NVarChar)
-        par2.Value = strFirstName
-        cmd.Parameters.Add(par2)
-        Dim par3 As New SqlParameter("@LastName", SqlDbType.NVarChar)
-        par3.Value = strLastName
-        cmd.Parameters.Add(par3)
-        Dim par4 As New SqlParameter("@Company", SqlDbType.NVarChar)
-        par4.Value = strCompany
-        cmd.Parameters.Add(par4)
-        Dim par5 As New SqlParameter("@Phone", SqlDbType.NVarChar)
-        par5.Value = strPhone
-        cmd.Parameters.Add(par5)
-        Dim par6 As New SqlParameter("@WebAddress", SqlDbType.NVarChar)
-        par6.Value = strWebAddress
-        cmd.Parameters.Add(par6)
-        Dim par7 As New SqlParameter("@Address1", SqlDbType.NVarChar)
-        par7.Value = strAddress1
-        cmd.Parameters.Add(par7)
-        Dim par8 As New SqlParameter("@Address2", SqlDbType.NVarChar)
-        par8.Value = strAddress2
-        cmd.Parameters.Add(par8)
-        Dim par9 As New SqlParameter("@Address3", SqlDbType.NVarChar)
-        par9.Value = strAddress3
-        cmd.Parameters.Add(par9)
-        Dim par10 As New SqlParameter("@City", SqlDbType.NVarChar)
-        par10.Value = strCity
-        cmd.Parameters.Add(par10)
-        Dim par11 As New SqlParameter("@InternationalState", SqlDbType.NVarChar)
-        par11.Value = strInternationalState
-        cmd.Parameters.Add(par11)
-        Dim par12 As New SqlParameter("@PostalCode", SqlDbType.NVarChar)
-        par12.Value = strPostalCode
-        cmd.Parameters.Add(par12)
-        Dim par13 As New SqlParameter("@CountryID", SqlDbType.Int)
-        par13.Value = intCountryID
-        cmd.Parameters.Add(par13)
-        Dim par14 As New SqlParameter("@Fax", SqlDbType.NVarChar)
-        par14.Value = strFax
-        cmd.Parameters.Add(par14)
-        Dim par15 As New SqlParameter("@JobTitle", SqlDbType.NVarChar)
-        par15.Value = strJobTitle
-        cmd.Parameters.Add(par15)
-        Dim par16 As New SqlParameter("@MiddleName", SqlDbType.NVarChar)
-        par16.Value = strMiddleName
-        cmd.Parameters.Add(par16)
-        Dim par17 As New SqlParameter("@Email", SqlDbType.NVarChar)
-        par17.Value = strEmail
-        cmd.Parameters.Add(par17)
-        Dim par18 As New SqlParameter("@Name", SqlDbType.NVarChar)
-        par18.Value = strName
-        cmd.Parameters.Add(par18)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        cmd.Parameters.Add(parUserID)
+        Dim parFirstName As New SqlParameter("@FirstName", SqlDbType.NVarChar)
+        parFirstName.Value = strFirstName
+        cmd.Parameters.Add(parFirstName)
+        Dim parLastName As New SqlParameter("@LastName", SqlDbType.NVarChar)
+        parLastName.Value = strLastName
+        cmd.Parameters.Add(parLastName)
+        Dim parCompany As New SqlParameter("@Company", SqlDbType.NVarChar)
+        parCompany.Value = strCompany
+        cmd.Parameters.Add(parCompany)
+        Dim parPhone As New SqlParameter("@Phone", SqlDbType.NVarChar)
+        parPhone.Value = strPhone
+        cmd.Parameters.Add(parPhone)
+        Dim parWebAddress As New SqlParameter("@WebAddress", SqlDbType.NVarChar)
+        parWebAddress.Value = strWebAddress
+        cmd.Parameters.Add(parWebAddress)
+        Dim parAddress1 As New SqlParameter("@Address1", SqlDbType.NVarChar)
+        parAddress1.Value = strAddress1
+        cmd.Parameters.Add(parAddress1)
+        Dim parAddress2 As New SqlParameter("@Address2", SqlDbType.NVarChar)
+        parAddress2.Value = strAddress2
+        cmd.Parameters.Add(parAddress2)
+        Dim parAddress3 As New SqlParameter("@Address3", SqlDbType.NVarChar)
+        parAddress3.Value = strAddress3
+        cmd.Parameters.Add(parAddress3)
+        Dim parCity As New SqlParameter("@City", SqlDbType.NVarChar)
+        parCity.Value = strCity
+        cmd.Parameters.Add(parCity)
+        Dim parInternationalState As New SqlParameter("@InternationalState", SqlDbType.NVarChar)
+        parInternationalState.Value = strInternationalState
+        cmd.Parameters.Add(parInternationalState)
+        Dim parPostalCode As New SqlParameter("@PostalCode", SqlDbType.NVarChar)
+        parPostalCode.Value = strPostalCode
+        cmd.Parameters.Add(parPostalCode)
+        Dim parCountryID As New SqlParameter("@CountryID", SqlDbType.Int)
+        parCountryID.Value = intCountryID
+        cmd.Parameters.Add(parCountryID)
+        Dim parFax As New SqlParameter("@Fax", SqlDbType.NVarChar)
+        parFax.Value = strFax
+        cmd.Parameters.Add(parFax)
+        Dim parJobTitle As New SqlParameter("@JobTitle", SqlDbType.NVarChar)
+        parJobTitle.Value = strJobTitle
+        cmd.Parameters.Add(parJobTitle)
+        Dim parMiddleName As New SqlParameter("@MiddleName", SqlDbType.NVarChar)
+        parMiddleName.Value = strMiddleName
+        cmd.Parameters.Add(parMiddleName)
+        Dim parEmail As New SqlParameter("@Email", SqlDbType.NVarChar)
+        parEmail.Value = strEmail
+        cmd.Parameters.Add(parEmail)
+        Dim parName As New SqlParameter("@Name", SqlDbType.NVarChar)
+        parName.Value = strName
+        cmd.Parameters.Add(parName)
         Dim intResult As Integer = 0
         Try
             cnDB.Open()
@@ -174,12 +174,12 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim cmd As New SqlCommand("NewsLetterSystem_UserDB_UpdateUserStatus", cnDB)
         cmd.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        cmd.Parameters.Add(par1)
-        Dim par3 As New SqlParameter("@StatusID", SqlDbType.Int)
-        par3.Value = intStatusID
-        cmd.Parameters.Add(par3)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        cmd.Parameters.Add(parUserID)
+        Dim parStatusID As New SqlParameter("@StatusID", SqlDbType.Int)
+        parStatusID.Value = intStatusID
+        cmd.Parameters.Add(parStatusID)
         Dim intResult As Integer = 0
         Try
             cnDB.Open()
@@ -204,12 +204,12 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim cmd As New SqlCommand("NewsLetterSystem_UserDB_AddVerifyEmail", cnDB)
         cmd.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        cmd.Parameters.Add(par1)
-        Dim par3 As New SqlParameter("@Email", SqlDbType.NVarChar)
-        par3.Value = strEmail
-        cmd.Parameters.Add(par3)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        cmd.Parameters.Add(parUserID)
+        Dim parEmail As New SqlParameter("@Email", SqlDbType.NVarChar)
+        parEmail.Value = strEmail
+        cmd.Parameters.Add(parEmail)
         Dim intResult As Integer = 0
         Try
             cnDB.Open()
@@ -239,12 +239,12 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim cmd As New SqlCommand("NewsLetterSystem_UserDB_UpdatePassword", cnDB)
         cmd.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        cmd.Parameters.Add(par1)
-        Dim par2 As New SqlParameter("@Password", SqlDbType.NVarChar)
-        par2.Value = strPassword
-        cmd.Parameters.Add(par2)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        cmd.Parameters.Add(parUserID)
+        Dim parPassword As New SqlParameter("@Password", SqlDbType.NVarChar)
+        parPassword.Value = strPassword
+        cmd.Parameters.Add(parPassword)
 
         Dim intResult As Integer = 0
         Try
@@ -271,18 +271,18 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim cmd As New SqlCommand("NewsLetterSystem_UserDB_AddUserSignature", cnDB)
         cmd.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        cmd.Parameters.Add(par1)
-        Dim par2 As New SqlParameter("@UserSignatureName", SqlDbType.NVarChar)
-        par2.Value = strSignatureName
-        cmd.Parameters.Add(par2)
-        Dim par3 As New SqlParameter("@UserSignature", SqlDbType.NVarChar)
-        par3.Value = strSignature
-        cmd.Parameters.Add(par3)
-        Dim par4 As New SqlParameter("@UserEmail", SqlDbType.NVarChar)
-        par4.Value = strEmail
-        cmd.Parameters.Add(par4)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        cmd.Parameters.Add(parUserID)
+        Dim parUserSignatureName As New SqlParameter("@UserSignatureName", SqlDbType.NVarChar)
+        parUserSignatureName.Value = strSignatureName
+        cmd.Parameters.Add(parUserSignatureName)
+        Dim parUserSignature As New SqlParameter("@UserSignature", SqlDbType.NVarChar)
+        parUserSignature.Value = strSignature
+        cmd.Parameters.Add(parUserSignature)
+        Dim parUserEmail As New SqlParameter("@UserEmail", SqlDbType.NVarChar)
+        parUserEmail.Value = strEmail
+        cmd.Parameters.Add(parUserEmail)
         Dim intResult As Integer = 0
         Try
             cnDB.Open()
@@ -301,9 +301,9 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_GetUserSignature", cnDB)
         da.SelectCommand.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        da.SelectCommand.Parameters.Add(par1)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        da.SelectCommand.Parameters.Add(parUserID)
         Dim ds As New DataSet
         da.Fill(ds)
         Return ds
@@ -315,12 +315,12 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim cmd As New SqlCommand("NewsLetterSystem_UserDB_AddUserEmail", cnDB)
         cmd.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        cmd.Parameters.Add(par1)
-        Dim par2 As New SqlParameter("@UserEmail", SqlDbType.NVarChar)
-        par2.Value = strUserEmail
-        cmd.Parameters.Add(par2)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        cmd.Parameters.Add(parUserID)
+        Dim parUserEmail As New SqlParameter("@UserEmail", SqlDbType.NVarChar)
+        parUserEmail.Value = strUserEmail
+        cmd.Parameters.Add(parUserEmail)
         Dim intResult As Integer = 0
         Try
             cnDB.Open()
@@ -339,9 +339,9 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_UserEmail", cnDB)
         da.SelectCommand.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        da.SelectCommand.Parameters.Add(par1)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        da.SelectCommand.Parameters.Add(parUserID)
         Dim ds As New DataSet
         da.Fill(ds)
         Return ds
@@ -355,12 +355,12 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim cmd As New SqlCommand("NewsLetterSystem_UserDB_GetUserSignatureInfo", cnDB)
         cmd.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        cmd.Parameters.Add(par1)
-        Dim par2 As New SqlParameter("@UserSignatureName", SqlDbType.NVarChar)
-        par2.Value = strUserSignatureName
-        cmd.Parameters.Add(par2)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        cmd.Parameters.Add(parUserID)
+        Dim parUserSignatureName As New SqlParameter("@UserSignatureName", SqlDbType.NVarChar)
+        parUserSignatureName.Value = strUserSignatureName
+        cmd.Parameters.Add(parUserSignatureName)
         cnDB.Open()
         ' CloseConnection ties the connection to the reader, so dr.Close below is what closes
         ' cnDB.
@@ -402,9 +402,9 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim da As New SqlDataAdapter("NewsLetterSystem_UserDB_GetOption", cnDB)
         da.SelectCommand.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        da.SelectCommand.Parameters.Add(par1)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        da.SelectCommand.Parameters.Add(parUserID)
         Dim ds As New DataSet
         da.Fill(ds)
         Dim dt As DataTable = ds.Tables(0)
@@ -420,22 +420,22 @@ Public Class UserDB
         Dim cmd As New SqlCommand("NewsLetterSystem_UserDB_UpdateOption", cnDB)
         cmd.CommandType = CommandType.StoredProcedure
 
-        Dim par4 As New SqlParameter("@UserID", SqlDbType.Int)
-        par4.Value = intUserID
-        cmd.Parameters.Add(par4)
-        Dim par5 As New SqlParameter("@Value", SqlDbType.NVarChar)
-        par5.Value = strValue
-        cmd.Parameters.Add(par5)
-        Dim par6 As New SqlParameter("@Option", SqlDbType.NVarChar)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        cmd.Parameters.Add(parUserID)
+        Dim parValue As New SqlParameter("@Value", SqlDbType.NVarChar)
+        parValue.Value = strValue
+        cmd.Parameters.Add(parValue)
+        Dim parOption As New SqlParameter("@Option", SqlDbType.NVarChar)
         ' Any other UserOption value leaves @Option without a value.
         Select Case intOption
             Case intDoubleOpt
-                par6.Value = "double_opt_in"
+                parOption.Value = "double_opt_in"
             Case UserOption.language
-                par6.Value = "language"
+                parOption.Value = "language"
         End Select
 
-        cmd.Parameters.Add(par6)
+        cmd.Parameters.Add(parOption)
         Dim intResult As Integer = 0
         Try
             cnDB.Open()
@@ -461,9 +461,9 @@ Public Class UserDB
         Dim cnDB As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString)
         Dim cmd As New SqlCommand("NewsLetterSystem_UserDB_OptionAddNewRecord", cnDB)
         cmd.CommandType = CommandType.StoredProcedure
-        Dim par1 As New SqlParameter("@UserID", SqlDbType.Int)
-        par1.Value = intUserID
-        cmd.Parameters.Add(par1)
+        Dim parUserID As New SqlParameter("@UserID", SqlDbType.Int)
+        parUserID.Value = intUserID
+        cmd.Parameters.Add(parUserID)
         Try
             cnDB.Open()
             cmd.ExecuteNonQuery()
