@@ -16,7 +16,7 @@ Public Class TemplateCategoryDB
     ''' </summary>
     Public Shared Function intDeleteCategory(ByVal tempCat_id As Integer) As Integer
 
-        Dim strConnStr As String = ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString.ToString
+        Dim strConnStr As String = ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString
         Dim conConnStr As New SqlClient.SqlConnection(strConnStr)
         Dim cmdCat As New SqlClient.SqlCommand("NewsLetterSystem_TemplateCategoryDB_DeleteCategory", conConnStr)
         cmdCat.CommandType = CommandType.StoredProcedure
@@ -49,7 +49,7 @@ Public Class TemplateCategoryDB
     ''' </summary>
     Public Shared Function intAddCategory(ByVal category_name As String, ByVal parent_id As Integer) As Integer
 
-        Dim strConnStr As String = ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString.ToString
+        Dim strConnStr As String = ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString
         Dim conConnStr As New SqlClient.SqlConnection(strConnStr)
         Dim cmdCat As New SqlClient.SqlCommand("NewsLetterSystem_TemplateCategoryDB_AddCategory ", conConnStr)
         cmdCat.CommandType = CommandType.StoredProcedure
@@ -83,7 +83,7 @@ Public Class TemplateCategoryDB
 
     Public Shared Function dsGetCategory(ByVal tempCat_id As Integer) As DataSet
 
-        Dim strConnStr As String = ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString.ToString
+        Dim strConnStr As String = ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString
         Dim conConnStr As New SqlClient.SqlConnection(strConnStr)
         Dim adpCat As New SqlClient.SqlDataAdapter("NewsLetterSystem_TemplateCategoryDB_GetCategory ", conConnStr)
         adpCat.SelectCommand.CommandType = CommandType.StoredProcedure
@@ -103,7 +103,7 @@ Public Class TemplateCategoryDB
 
     Public Shared Function dsGetChildren(ByVal tempCat_id As Integer) As DataSet
 
-        Dim strConnStr As String = ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString.ToString
+        Dim strConnStr As String = ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString
         Dim conConnStr As New SqlClient.SqlConnection(strConnStr)
         Dim adpCat As New SqlClient.SqlDataAdapter("NewsLetterSystem_TemplateCategoryDB_GetChildren ", conConnStr)
         adpCat.SelectCommand.CommandType = CommandType.StoredProcedure
@@ -121,7 +121,7 @@ Public Class TemplateCategoryDB
 
     Public Shared Function dsGetAllChildren(ByVal tempCat_id As Integer) As DataSet
 
-        Dim strConnStr As String = ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString.ToString
+        Dim strConnStr As String = ConfigurationManager.ConnectionStrings("DefConnStr").ConnectionString
         Dim conConnStr As New SqlClient.SqlConnection(strConnStr)
         Dim adpCat As New SqlClient.SqlDataAdapter("NewsLetterSystem_TemplateCategoryDB_GetAllChildren ", conConnStr)
         adpCat.SelectCommand.CommandType = CommandType.StoredProcedure

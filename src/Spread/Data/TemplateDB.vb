@@ -174,7 +174,7 @@ Public Class TemplateDB
 			Dim prmDate As New SqlParameter("@TemplateCreatedDate", SqlDbType.DateTime)
 			' The created date is stamped with this machine's current local time rather than taken
 			' from the caller.
-			prmDate.Value = CDate(DateTime.Now())
+			prmDate.Value = DateTime.Now()
 			dcComm.Parameters.Add(prmDate)
 
 			Dim prmCategoryID As New SqlParameter("@CategoryID", SqlDbType.Int)

@@ -407,8 +407,7 @@ Public Class UserDB
         da.SelectCommand.Parameters.Add(parUserID)
         Dim ds As New DataSet
         da.Fill(ds)
-        Dim dt As DataTable = ds.Tables(0)
-        Return dt
+        Return ds.Tables(0)
     End Function
 
     ''' <summary>
