@@ -159,8 +159,8 @@ Category("Paging"), _
     End Sub
 
     Protected Overrides Sub OnDataBinding(ByVal e As EventArgs)
-        Dim t3 As New TimeChecker
-        t3.start("OnDataBinding:")
+        Dim objTimeChecker As New TimeChecker
+        objTimeChecker.start("OnDataBinding:")
         If Me.DesignMode = True Then
 
         Else
@@ -209,19 +209,19 @@ Category("Paging"), _
                 ' fetched page, never the full query.
                 Me.DataSource = pageTable
 
-                Dim t2 As New TimeChecker
-                t2.start("OnDataBinding before Bind:")
+                Dim objBindTimeChecker As New TimeChecker
+                objBindTimeChecker.start("OnDataBinding before Bind:")
                 MyBase.OnDataBinding(e)
                 ' Cleared only after the base bind, so later page changes reuse the stored total
                 ' instead of asking for the count again. The flag is set again only from outside.
                 _pagingSetup.ResetCount = False
-                t2.stop()
+                objBindTimeChecker.stop()
 
             Else
                 MyBase.OnDataBinding(e)
             End If
 
-            t3.stop()
+            objTimeChecker.stop()
         End If
 
     End Sub
@@ -291,8 +291,8 @@ Category("Paging"), _
     End Sub
 
     Private Sub startPaging(ByVal pageNum As Integer)
-        Dim t As New TimeChecker
-        t.start("OnPaging:")
+        Dim objTimeChecker As New TimeChecker
+        objTimeChecker.start("OnPaging:")
         ' Zero or negative page numbers go to page 1.
         If pageNum > 0 Then
             SetPageIndex(pageNum)
@@ -300,7 +300,7 @@ Category("Paging"), _
             SetPageIndex(1)
         End If
         DataBind()
-        t.stop()
+        objTimeChecker.stop()
     End Sub
 
     Private Enum PagingType
@@ -314,8 +314,8 @@ Category("Paging"), _
     Protected Overrides Sub OnRowCreated(ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs)
         If e.Row.RowType = DataControlRowType.Pager AndAlso Me._pagingSetup.EnableSQLPaging Then
 
-            Dim t As New TimeChecker
-            t.start("OnRowCreated:")
+            Dim objTimeChecker As New TimeChecker
+            objTimeChecker.start("OnRowCreated:")
 
             'when gridview display pager, add a table contain 2 tables(one for pager btns another for page status);
             Dim paginfo As RPagingSetup = Me._pagingSetup
@@ -367,13 +367,13 @@ Category("Paging"), _
 
             parentTable.Controls.Add(parentTR)
             parentTable.Width = Unit.Percentage(100)
-            With CType(e.Row, System.Web.UI.WebControls.GridViewRow)
+            With e.Row
                 ' The stock pager content of the first cell is replaced by the custom layout.
                 .Cells(0).Controls.Clear()
                 .Cells(0).Controls.Add(parentTable)
             End With
             paginfo = Nothing
-            t.stop()
+            objTimeChecker.stop()
 
         ElseIf e.Row.RowType = DataControlRowType.Header Then
             If Not String.IsNullOrEmpty(_pagingSetup.SortedBy) Then
@@ -713,7 +713,7 @@ Category("Paging"), _
     End Function
 
     Private Function createGotoPageControls(ByVal gotoText As String, ByVal gotoBtnText As String, _
-                                            ByVal defaultValue As String, ByVal s As Style) As System.Web.UI.Control()
+                                            ByVal defaultValue As String, ByVal gotoStyle As Style) As System.Web.UI.Control()
         ' Order matters to createGotoPageTable. 0 to 2 are label, box and button, and 3 onward are
         ' validators.
         Dim ctrls(4) As Control
@@ -722,7 +722,7 @@ Category("Paging"), _
         lblGoto.ID = "lblGoto"
         lblGoto.Text = gotoText
         ctrls(0) = lblGoto
-        lblGoto.ApplyStyle(s)
+        lblGoto.ApplyStyle(gotoStyle)
         lblGoto.ApplyStyle(Me.PagerStyle)
 
         Dim intNumLen As Integer
@@ -752,7 +752,7 @@ Category("Paging"), _
         ' A shared validation group means the Go button fires only these two validators.
         btnGoto.ValidationGroup = "vggoto"
         btnGoto.ApplyStyle(Me.PagerStyle)
-        btnGoto.ApplyStyle(s)
+        btnGoto.ApplyStyle(gotoStyle)
 
         AddHandler btnGoto.Click, AddressOf OnPaging
         ctrls(2) = btnGoto
@@ -767,7 +767,7 @@ Category("Paging"), _
         valdnNum.ValidationGroup = "vggoto"
         valdnNum.EnableClientScript = True
         valdnNum.ApplyStyle(Me.PagerStyle)
-        valdnNum.ApplyStyle(s)
+        valdnNum.ApplyStyle(gotoStyle)
         valdnNum.Font.Size = FontUnit.Smaller
         valdnNum.ForeColor = Drawing.Color.Red
         ctrls(3) = valdnNum
@@ -779,7 +779,7 @@ Category("Paging"), _
         valpage.Display = ValidatorDisplay.Dynamic
         valpage.ControlToValidate = txtGoto.ClientID
         valpage.ApplyStyle(Me.PagerStyle)
-        valpage.ApplyStyle(s)
+        valpage.ApplyStyle(gotoStyle)
         valpage.Font.Size = FontUnit.Smaller
         valpage.Type = ValidationDataType.Integer
         valpage.ForeColor = Drawing.Color.Red
@@ -801,7 +801,7 @@ Category("Paging"), _
         lblStatus.ApplyStyle(Me.PagerStyle)
         lblStatus.ApplyStyle(_pagingSetup.PageStatusStyle)
 
-        Dim litriL As New LiteralControl("&nbsp;&nbsp;")
+        Dim litSpace As New LiteralControl("&nbsp;&nbsp;")
 
         Dim lblRecord As New Label
         lblRecord.Text = FormatNumber(Me.PagingSetup.TotalRecords, 0) + Me.PagingSetup.PageStatusContent.recordText
@@ -814,7 +814,7 @@ Category("Paging"), _
 
         Dim items(2) As System.Web.UI.Control
         items(0) = lblStatus
-        items(1) = litriL
+        items(1) = litSpace
         items(2) = lblRecord
 
         Return items
@@ -975,11 +975,11 @@ Category("Paging"), _
     ''' </summary>
     ''' <param name="headerRow"></param>
     Private Sub AddSortImage(ByRef headerRow As GridViewRow)
-        Dim AddHandlerColNum As Integer
+        Dim sortColNum As Integer
         Dim sortBy As String = Me._pagingSetup.SortedBy
 
-        AddHandlerColNum = findHeaderColNum(sortBy, headerRow)
-        If -1 = AddHandlerColNum Then
+        sortColNum = findHeaderColNum(sortBy, headerRow)
+        If -1 = sortColNum Then
             Exit Sub
         End If
 
@@ -995,15 +995,15 @@ Category("Paging"), _
             sortImage.AlternateText = "Descending Order"
         End If
 
-        headerRow.Cells(AddHandlerColNum).Controls.Add(sortImage)
+        headerRow.Cells(sortColNum).Controls.Add(sortImage)
     End Sub
 #End Region
 
 
 #Region "Event handlers"
     Private Sub RGridView_DataBound(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.DataBound
-        Dim t1 As New TimeChecker
-        t1.start("RGridView_DataBound:")
+        Dim objTimeChecker As New TimeChecker
+        objTimeChecker.start("RGridView_DataBound:")
 
         If Not Me.DesignMode Then
             ' The whole setup, including parameters and totals, is kept in session for the next
@@ -1016,7 +1016,7 @@ Category("Paging"), _
         If Page.IsPostBack AndAlso PagingSetup.EnableNumInPageControl AndAlso PagingSetup.TotalRecords > 1 Then
             AddNumInPageTableToBase()
         End If
-        t1.stop()
+        objTimeChecker.stop()
 
     End Sub
 
@@ -1026,14 +1026,14 @@ Category("Paging"), _
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     Private Sub RGridView_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
-        Dim t1 As New TimeChecker
-        t1.start("RGridView_Init:")
+        Dim objTimeChecker As New TimeChecker
+        objTimeChecker.start("RGridView_Init:")
         ' Paging is forced on so the grid creates the pager rows that OnRowCreated replaces.
         Me.AllowPaging = True
         Me.EnableViewState = True
         sqlPagingObj = New SqlPaging()
         _curPageIndex = Me.InitPage
-        t1.stop()
+        objTimeChecker.stop()
     End Sub
 
     Protected Overrides Sub LoadViewState(ByVal savedState As Object)
@@ -1092,10 +1092,10 @@ Category("Paging"), _
 
     Protected Overrides Sub OnSorting(ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs)
         If Me._pagingSetup.EnableSQLPaging Then
-            Dim t1 As New TimeChecker
-            t1.start("OnSorting:")
+            Dim objTimeChecker As New TimeChecker
+            objTimeChecker.start("OnSorting:")
             Dim SortExpression As String = e.SortExpression()
-            Dim sortText As String = CStr(Me._pagingSetup.SortedBy)
+            Dim sortText As String = Me._pagingSetup.SortedBy
 
             ' Clicking the column already sorted ascending flips it to descending. Any other case
             ' sorts ascending. For example, "Name asc" plus a Name click gives "Name desc", and an
@@ -1109,7 +1109,7 @@ Category("Paging"), _
             End If
             Me._pagingSetup.SortedBy = SortExpression
             Me.DataBind()
-            t1.stop()
+            objTimeChecker.stop()
         End If
 
         ' The base handler still runs after the custom sort so the Sorting event is raised.
