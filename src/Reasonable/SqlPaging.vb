@@ -217,31 +217,31 @@ Public Class SqlPaging
     ''' <remarks></remarks>
     Private Function purifySelectedFields(ByVal rawSelectedFields As String) As String
 
-        Dim s As String()
+        Dim fields As String()
         If rawSelectedFields.IndexOf(",") > 0 Then
-            s = rawSelectedFields.Split(New Char() {","c})
+            fields = rawSelectedFields.Split(New Char() {","c})
         Else
-            ReDim s(0)
-            s(0) = rawSelectedFields
+            ReDim fields(0)
+            fields(0) = rawSelectedFields
         End If
 
 
-        Dim length As Integer = s.Length
+        Dim length As Integer = fields.Length
 
         Dim tmpResult(length - 1) As String
 
         Dim i, location As Integer
         'remove as or .
         For i = 0 To length - 1
-            location = s(i).IndexOf(" as ")
+            location = fields(i).IndexOf(" as ")
             If location > 0 Then
-                tmpResult(i) = s(i).Substring(location + 4)
+                tmpResult(i) = fields(i).Substring(location + 4)
             Else
-                location = s(i).IndexOf(".")
+                location = fields(i).IndexOf(".")
                 If location > 0 Then
-                    tmpResult(i) = s(i).Substring(location + 1)
+                    tmpResult(i) = fields(i).Substring(location + 1)
                 Else
-                    tmpResult(i) = s(i)
+                    tmpResult(i) = fields(i)
                 End If
             End If
 
@@ -356,8 +356,7 @@ Public Class SqlPaging
         End If
 
 
-        Dim op As CommandType = CommandType
-        Select Case op
+        Select Case CommandType
             Case CommandType.Text
 
                 If CommandText = "" Then
