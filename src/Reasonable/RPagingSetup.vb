@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.Web.UI.WebControls
 Imports System.Data.SqlClient
 
-' The sort arrows RGridView serves (blank placeholders).
+' The sort arrows RGridView serves (1x1 transparent GIFs).
 <Assembly: System.Web.UI.WebResource("Reasonable.upward.gif", "image/gif")>
 <Assembly: System.Web.UI.WebResource("Reasonable.dnward.gif", "image/gif")>
 
