@@ -384,7 +384,7 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
 
         Dim intSubscriberID As Integer
         Dim strConfirmLink As String
-        Dim dsSubscriber As DataTable
+        Dim dtSubscriber As DataTable
         Dim intStatus As Integer
         Dim strSubscriberEmail As String
         Dim intRecordCount As Integer
@@ -404,7 +404,7 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
 
         'get sender - root url used for links on email
         Dim site As String
-        Dim trackingSite As String
+        Dim spreadWebLocation As String
         Dim subscriptionSite As String
 
         Try
@@ -419,13 +419,13 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
             strConfirmLink = "href=""http://" & ConfigurationManager.AppSettings("subscriptionSite").ToString() & "ConfirmReceive.aspx?subid=[SUBSCRIBER_ID]&campid=" & intCampaignID & """"
 
             'Return value - dataset containing at least required fields subscriberID & subscriber_email.
-            dsSubscriber = New DataTable
+            dtSubscriber = New DataTable
             ' One call loads at most 1000 subscribers for an active user and 100 for a trial
             ' user.
             If intUserStatusID = intActive Then
-                dsSubscriber = EmailDB.dsGetCampaignSubscribers(intCampaignID, 1000, intRegularInterval)
+                dtSubscriber = EmailDB.dsGetCampaignSubscribers(intCampaignID, 1000, intRegularInterval)
             ElseIf intUserStatusID = intTrial Then
-                dsSubscriber = EmailDB.dsGetCampaignSubscribers(intCampaignID, 100, intRegularInterval)
+                dtSubscriber = EmailDB.dsGetCampaignSubscribers(intCampaignID, 100, intRegularInterval)
             End If
 
             intStatus = intActive
@@ -433,7 +433,7 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
             intLowDayThreshold = CInt(ConfigurationManager.AppSettings("DayThreshold"))
 
             'get subscriber(s)
-            If dsSubscriber.Rows.Count > 0 Then
+            If dtSubscriber.Rows.Count > 0 Then
 
                 strEmailContent = strContent
                 strEmailFrom = strFromName
@@ -470,7 +470,7 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
                 ' is sent.
                 objHeaderContent = GetNewHeaderContent()
 
-                For Each drSubscriber In dsSubscriber.Rows
+                For Each drSubscriber In dtSubscriber.Rows
 
                     'email address
                     intSubscriberID = CInt(drSubscriber("subscriber_id"))
@@ -699,20 +699,20 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
                         'replace subscriber id
                         .Replace("[SUBSCRIBER_ID]", CStr(intSubscriberID))
 
-                        trackingSite = ConfigurationManager.AppSettings("SpreadWeb-location")
-                        If trackingSite Is Nothing Then
-                            trackingSite = "http://localhost/SpreadWeb"
+                        spreadWebLocation = ConfigurationManager.AppSettings("SpreadWeb-location")
+                        If spreadWebLocation Is Nothing Then
+                            spreadWebLocation = "http://localhost/SpreadWeb"
                         End If
 
-                        .Replace("[LOCALHOST]", trackingSite)
+                        .Replace("[LOCALHOST]", spreadWebLocation)
 
-                        If trackingSite(trackingSite.Length - 1) <> "/" Then
-                            trackingSite = trackingSite + "/"
+                        If spreadWebLocation(spreadWebLocation.Length - 1) <> "/" Then
+                            spreadWebLocation = spreadWebLocation + "/"
                         End If
 
-                        trackingSite = trackingSite + "about.aspx"
+                        spreadWebLocation = spreadWebLocation + "about.aspx"
 
-                        .Replace("[ABOUTUS]", trackingSite)
+                        .Replace("[ABOUTUS]", spreadWebLocation)
 
                         'add tracking image
                         .AppendLine("<img src=""http://" + ConfigurationManager.AppSettings("trackingSite").ToString() + "OpenTracking.aspx?subid=" + intSubscriberID.ToString() + "&camid=" + intCampaignID.ToString() + """ width=""1"" height=""1"" >")
@@ -903,30 +903,30 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
             Dim dt As DataTable = ServerDB.dsGetSMTPServers(-1).Tables(0)
 
             'assign servers array into dictionary
-            Dim oMailServersDictionay As Dictionary(Of Integer, MailServersGroup) = New Dictionary(Of Integer, MailServersGroup)
+            Dim oMailServersDictionary As Dictionary(Of Integer, MailServersGroup) = New Dictionary(Of Integer, MailServersGroup)
             Dim intRecords As Integer = 0
 
             For Each drServers As DataRow In dt.Rows
-                Dim onewMialServers As MailServer
-                onewMialServers.address = CStr(drServers("Host_addr"))
-                onewMialServers.loginName = CStr(drServers("Login_name"))
-                onewMialServers.password = CStr(drServers("Pwd"))
-                onewMialServers.port = CInt(drServers("Port"))
-                onewMialServers.authentication = CBool(drServers("SMTP_Auth"))
-                onewMialServers.groupNo = CStr(drServers("ServerGroup"))
+                Dim oMailServer As MailServer
+                oMailServer.address = CStr(drServers("Host_addr"))
+                oMailServer.loginName = CStr(drServers("Login_name"))
+                oMailServer.password = CStr(drServers("Pwd"))
+                oMailServer.port = CInt(drServers("Port"))
+                oMailServer.authentication = CBool(drServers("SMTP_Auth"))
+                oMailServer.groupNo = CStr(drServers("ServerGroup"))
 
                 ' Servers are grouped by the numeric value of ServerGroup and kept in row
                 ' order within each group.
-                If oMailServersDictionay.ContainsKey(CInt(onewMialServers.groupNo)) Then
-                    oMailServersDictionay(CInt(onewMialServers.groupNo)).Add(onewMialServers)
+                If oMailServersDictionary.ContainsKey(CInt(oMailServer.groupNo)) Then
+                    oMailServersDictionary(CInt(oMailServer.groupNo)).Add(oMailServer)
                 Else
                     Dim oMailServersGroup As New MailServersGroup()
-                    oMailServersGroup.Add(onewMialServers)
-                    oMailServersDictionay(CInt(onewMialServers.groupNo)) = oMailServersGroup
+                    oMailServersGroup.Add(oMailServer)
+                    oMailServersDictionary(CInt(oMailServer.groupNo)) = oMailServersGroup
                 End If
             Next
 
-            Return oMailServersDictionay
+            Return oMailServersDictionary
         Else
             Return New Dictionary(Of Integer, MailServersGroup)
         End If
@@ -1399,12 +1399,12 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
 
         Dim nitems, i As Integer
         Dim obj As Object
-        Dim strServerNum, path, String1, String2 As String
+        Dim strServerNum, path, strBinding, strBindingPort As String
         Dim arrsb As Array
         Dim col As New Collection
         Dim sName, target As String
         Dim svc As Object
-        Dim tempstr As Integer
+        Dim intServerNum As Integer
 
         target = Environment.MachineName
         sName = "IIS://" & target & "/W3SVC" ' Web Site object
@@ -1418,8 +1418,8 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
             'Gets rightmost portion of the Adspath. This is the  instance value of the web site
             strServerNum = Right$(path, Len(path) - InStrRev(path, "/"))
             Try
-                tempstr = CInt(strServerNum) 'Only want to try adding numerics to collection
-                col.Add(tempstr)
+                intServerNum = CInt(strServerNum) 'Only want to try adding numerics to collection
+                col.Add(intServerNum)
             Catch 'This is ugly, but needed to work around anomalies in IIS where values don't follow rules
             End Try
         Next
@@ -1434,14 +1434,14 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
 
             'Pulls port number for particular web site instance
             arrsb = svc.ServerBindings
-            String1 = arrsb(0)
+            strBinding = arrsb(0)
             ' The port sits between the first and last colon of the binding. Example: ":80:"
             ' cuts to ":80", then to "80". Only the first binding of each site is checked.
-            String2 = Left$(String1, InStrRev(String1, ":") - 1)
-            String2 = Right$(String2, Len(String2) - InStr(String2, ":"))
+            strBindingPort = Left$(strBinding, InStrRev(strBinding, ":") - 1)
+            strBindingPort = Right$(strBindingPort, Len(strBindingPort) - InStr(strBindingPort, ":"))
 
             'Once a site bound to the requested port is found, we're done
-            If strPort = String2 Then
+            If strPort = strBindingPort Then
                 ' A matching site that is stopped is kept in the collection and counted by the
                 ' checks below.
                 If svc.ServerState = 2 Then '2 = server started
