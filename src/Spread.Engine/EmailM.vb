@@ -118,30 +118,22 @@ Public Class EmailM
     'output - dataset of active campaigns
     Private Shared Function dsGetActiveCampaign(ByVal dSchedule As Date) As DataSet
 
-        Dim ds As DataSet
-
         'call store procedure to get active campaign from EmailCampaign table
-        ds = EmailDB.dsGetActiveCampaign(dSchedule)
-
-        Return ds
+        Return EmailDB.dsGetActiveCampaign(dSchedule)
 
     End Function
 
     Private Shared Function dsGetActivePreplanCampaign(ByVal dSchedule As Date) As DataSet
 
         'call store procedure to get active campaign from EmailCampaign table
-        Dim ds As DataSet = EmailDB.dsGetActivePreplanCampaign(dSchedule)
-
-        Return ds
+        Return EmailDB.dsGetActivePreplanCampaign(dSchedule)
 
     End Function
 
     Private Shared Function dsGetActiveNonPreplanCampaign(ByVal dSchedule As Date) As DataSet
 
         'call store procedure to get active campaign from EmailCampaign table
-        Dim ds As DataSet = EmailDB.dsGetActiveNonPreplanCampaign(dSchedule)
-
-        Return ds
+        Return EmailDB.dsGetActiveNonPreplanCampaign(dSchedule)
 
     End Function
 
@@ -153,12 +145,8 @@ Public Class EmailM
     Public Shared Function dsGetActiveSubscriber(ByVal intCampaignID As Integer, ByVal intCampaignCategoryStatusID As Integer, ByVal intCategorySubscriberStatusID As Integer, ByVal intSubscriberStatusID As Integer, ByVal intRegularInterval As Integer, ByVal dDate As Date) As DataSet
 
         'call store procedure to get all active subscribers of the campaign from EmailSubscrbrCampaign table
-        Dim ds As DataSet
-
-        ds = EmailDB.dsGetActiveSubscriber(intCampaignID, intCampaignCategoryStatusID, intCategorySubscriberStatusID, intSubscriberStatusID, intRegularInterval, dDate)
-
         'retrun datasource - results containing at least subscriber_id and subscriber_email
-        Return ds
+        Return EmailDB.dsGetActiveSubscriber(intCampaignID, intCampaignCategoryStatusID, intCategorySubscriberStatusID, intSubscriberStatusID, intRegularInterval, dDate)
 
     End Function
 
@@ -174,12 +162,8 @@ Public Class EmailM
     Public Shared Function drGetActiveSubscriber(ByVal intCampaignID As Integer, ByVal intCampaignCategoryStatusID As Integer, ByVal intCategorySubscriberStatusID As Integer, ByVal intSubscriberStatusID As Integer, ByVal intRegularInterval As Integer, ByVal dDate As Date) As SqlClient.SqlDataReader
 
         'call store procedure to get all active subscribers of the campaign from EmailSubscrbrCampaign table
-        Dim dr As SqlClient.SqlDataReader
-
-        dr = EmailDB.drGetActiveSubscriber(intCampaignID, intCampaignCategoryStatusID, intCategorySubscriberStatusID, intSubscriberStatusID, intRegularInterval, dDate)
-
         'retrun datasource - results containing at least subscriber_id and subscriber_email
-        Return dr
+        Return EmailDB.drGetActiveSubscriber(intCampaignID, intCampaignCategoryStatusID, intCategorySubscriberStatusID, intSubscriberStatusID, intRegularInterval, dDate)
 
     End Function
 
@@ -191,12 +175,8 @@ Public Class EmailM
     Public Shared Function dsGetActiveSubscriberTrial(ByVal intCampaignID As Integer, ByVal intCampaignCategoryStatusID As Integer, ByVal intCategorySubscriberStatusID As Integer, ByVal intSubscriberStatusID As Integer, ByVal intRegularInterval As Integer) As DataSet
 
         'call store procedure to get all active subscribers of the campaign from EmailSubscrbrCampaign table
-        Dim ds As DataSet
-
-        ds = EmailDB.dsGetActiveSubscriberTrial(intCampaignID, intCampaignCategoryStatusID, intCategorySubscriberStatusID, intSubscriberStatusID, intRegularInterval)
-
         'retrun datasource - results containing at least subscriber_id and subscriber_email
-        Return ds
+        Return EmailDB.dsGetActiveSubscriberTrial(intCampaignID, intCampaignCategoryStatusID, intCategorySubscriberStatusID, intSubscriberStatusID, intRegularInterval)
 
     End Function
 
@@ -208,12 +188,8 @@ Public Class EmailM
     Public Shared Function drGetActiveSubscriberTrial(ByVal intCampaignID As Integer, ByVal intCampaignCategoryStatusID As Integer, ByVal intCategorySubscriberStatusID As Integer, ByVal intSubscriberStatusID As Integer, ByVal intRegularInterval As Integer, ByVal dDate As Date) As SqlClient.SqlDataReader
 
         'call store procedure to get all active subscribers of the campaign from EmailSubscrbrCampaign table
-        Dim dr As SqlClient.SqlDataReader
-
-        dr = EmailDB.drGetActiveSubscriberTrial(intCampaignID, intCampaignCategoryStatusID, intCategorySubscriberStatusID, intSubscriberStatusID, intRegularInterval, dDate)
-
         'retrun datasource - results containing at least subscriber_id and subscriber_email
-        Return dr
+        Return EmailDB.drGetActiveSubscriberTrial(intCampaignID, intCampaignCategoryStatusID, intCategorySubscriberStatusID, intSubscriberStatusID, intRegularInterval, dDate)
 
     End Function
 
@@ -1376,8 +1352,7 @@ ByVal strFromName As String, ByVal strCampaignEmail As String, ByVal strSubject 
         ' Notes:    Handles any errors by raising them to the calling procedures
 
         Try
-            Dim obj As Object = GetObject(strFullObjectPath)
-            Return obj
+            Return GetObject(strFullObjectPath)
         Catch ex As Exception
             Err.Raise(9999, "GetIISObject", "Error opening: " & strFullObjectPath & ". " & ex.Message)
             Exit Function
