@@ -7,14 +7,13 @@ Public Class HeaderContent
         Public DEFAULT_Tag As String = "DEFAULT"
         Public Sub New(ByVal Root As String, ByVal HeaderFolder As String, ByVal DefHeader As String)
             Me.Root = Root
-            Dim Head As String = HeaderFolder
 
-            If String.IsNullOrEmpty(Head) Then
+            If String.IsNullOrEmpty(HeaderFolder) Then
                 Throw New ArgumentException("Please enter the HeaderFolder")
             Else
                 ' Root and HeaderFolder are joined with no separator, so Root must end with one:
                 ' "C:\Spread\" and "headers" give "C:\Spread\headers".
-                Me.HeaderFolder = Root & "" & Head
+                Me.HeaderFolder = Root & "" & HeaderFolder
 
             End If
             ' DefHeader is a file path that is read at once, so a missing file makes this
@@ -40,7 +39,7 @@ Public Class HeaderContent
         End Function
         Private Sub ReadFolder(ByVal folderPath As String)
             Dim Files As String()
-            Dim file2 As String()
+            Dim arrParts As String()
             Dim sName As String = ""
             Dim sLang As String = ""
             Dim sFileName As String = ""
@@ -50,19 +49,19 @@ Public Class HeaderContent
             If Not Files Is Nothing Then
                 For i = 0 To Files.Length - 1
                     ' Mono gives "/" as the separator.
-                    file2 = Files(i).Split("\"c, "/"c)
-                    sFileName = file2(file2.Length - 1)
-                    file2 = sFileName.Split(".")
+                    arrParts = Files(i).Split("\"c, "/"c)
+                    sFileName = arrParts(arrParts.Length - 1)
+                    arrParts = sFileName.Split(".")
                     ' Names must have the form name.lang.ext: "a.b.fr.htm" gives language "fr" and
                     ' host "a.b". Files with fewer than three dot parts are ignored.
-                    If file2.Length >= 3 Then
+                    If arrParts.Length >= 3 Then
 
-                        sLang = file2(file2.Length - 2)
+                        sLang = arrParts(arrParts.Length - 2)
                         sLang = sLang.ToLower
 
-                        For j = 0 To file2.Length - 3
-                            sName = sName & file2(j)
-                            If j < file2.Length - 3 Then
+                        For j = 0 To arrParts.Length - 3
+                            sName = sName & arrParts(j)
+                            If j < arrParts.Length - 3 Then
                                 sName = sName & "."
                             End If
                         Next
@@ -103,9 +102,7 @@ Public Class HeaderContent
         Private Function GetIISObject(ByVal strFullObjectPath As String) As Object
 
             Try
-                Dim objServer As Object
-                objServer = GetObject(strFullObjectPath)
-                GetIISObject = objServer : Exit Function
+                Return GetObject(strFullObjectPath)
             Catch ex As Exception
                 Err.Raise(9999, "GetIISObject", "Error opening: " & strFullObjectPath & ". " & ex.Message)
             End Try
@@ -135,9 +132,9 @@ Public Class HeaderContent
                 strBinding = objSite.AdsPath
                 strBinding = Microsoft.VisualBasic.Right(strBinding, Len(strBinding) - InStrRev(strBinding, "/"))
                 Try
-                    Dim p As Integer
-                    p = strBinding
-                    objIPCol.Add(p)
+                    Dim intSiteNum As Integer
+                    intSiteNum = strBinding
+                    objIPCol.Add(intSiteNum)
                 Catch
                 End Try
             Next
@@ -212,10 +209,10 @@ Public Class HeaderContent
                 Else
                     ' Drops trailing labels until a key matches: "sub.site.org" tries "sub.site"
                     ' and then "sub".
-                    Dim S() As String = Hostname.Split(".")
+                    Dim arrLabels() As String = Hostname.Split(".")
                     Dim hostNew As String
-                    For j As Integer = S.Length - 1 To 1 Step -1
-                        hostNew = String.Join(".", S, 0, j)
+                    For j As Integer = arrLabels.Length - 1 To 1 Step -1
+                        hostNew = String.Join(".", arrLabels, 0, j)
                         If Me.ContainsKey(hostNew) Then Return MyBase.Item(hostNew)
                     Next
                     Return Nothing
