@@ -123,20 +123,20 @@ Public Class SpreadEngine
         mut.WaitOne()
         ' The mutex is released even when a run fails, so later ticks can still send.
         Try
-        Dim strHeader As String
+        Dim strResult As String
 
-        strHeader = ""
+        strResult = ""
 
         Dim sp As TimeSpan = Date.Now - dLastSendPrependEmailTime
 
         ' Checked only on the one-minute tick, so the real prepend interval is PrependTime rounded
         ' up to the next tick.
         If sp.TotalSeconds > CInt(System.Configuration.ConfigurationManager.AppSettings("PrependTime")) Then
-            strHeader = EmailM.SendActiveEmail(Date.Now, True)
+            strResult = EmailM.SendActiveEmail(Date.Now, True)
             dLastSendPrependEmailTime = Date.Now
         End If
 
-        strHeader = EmailM.SendActiveEmail(Date.Now, False)
+        strResult = EmailM.SendActiveEmail(Date.Now, False)
 
         ' With no LastBuildTime, the 1900 base date makes the elapsed time exceed any
         ' BuildInterval, so the refresh runs on every tick.
