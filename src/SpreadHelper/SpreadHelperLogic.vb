@@ -43,7 +43,7 @@ Public Class SpreadHelperLogic
         Dim aryUids As ArrayList
         Dim current As Integer
 
-        Dim reversed As Boolean = False
+        Dim resumed As Boolean = False
         ' Resume after the last handled UID. IndexOf gives -1 for a UID no longer on the server,
         ' so current becomes 0 and the whole mailbox is read again. Example: UIDs a, b, c with b
         ' saved gives current = 2, and the loop starts at message 3.
@@ -51,7 +51,7 @@ Public Class SpreadHelperLogic
             Try
                 aryUids = Pop3Client.GetMessageUIDs
                 current = aryUids.IndexOf(My.Settings.AbuseLastMsgID) + 1
-                reversed = (current > 0)
+                resumed = (current > 0)
             Catch ex As Exception
                 ReportError(ex)
             End Try
@@ -62,7 +62,7 @@ Public Class SpreadHelperLogic
         If count > current Then
             log.WriteEntry((count - current) & " new abuse message(s) found. Total = " & count, EventLogEntryType.Information)
         End If
-        If Not reversed Then
+        If Not resumed Then
             current = 0
         End If
 
@@ -187,17 +187,17 @@ Public Class SpreadHelperLogic
             ' The x-spread headers are read only when the link gave no SubscriberID. Each header
             ' that is found overwrites its slot.
             If retVal(1) = -1 Then
-                Dim reg As New Regex("x-spread-spreaderid: (?<spreaderID>\d*)", RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
-                Dim mtch As Match = reg.Match(content)
-                If mtch.Success Then retVal(0) = CInt(mtch.Groups("spreaderID").Value)
+                Dim spreaderReg As New Regex("x-spread-spreaderid: (?<spreaderID>\d*)", RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
+                Dim mtchSpreader As Match = spreaderReg.Match(content)
+                If mtchSpreader.Success Then retVal(0) = CInt(mtchSpreader.Groups("spreaderID").Value)
 
-                Dim reg2 As New Regex("x-spread-subscriberid: (?<subscriberID>\d*)", RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
-                Dim mtch2 As Match = reg2.Match(content)
-                If mtch2.Success Then retVal(1) = CInt(mtch2.Groups("subscriberID").Value)
+                Dim subscriberReg As New Regex("x-spread-subscriberid: (?<subscriberID>\d*)", RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
+                Dim mtchSubscriber As Match = subscriberReg.Match(content)
+                If mtchSubscriber.Success Then retVal(1) = CInt(mtchSubscriber.Groups("subscriberID").Value)
 
-                Dim reg3 As New Regex("x-spread-campaignid: (?<campaignID>\d*)", RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
-                Dim mtch3 As Match = reg3.Match(content)
-                If mtch3.Success Then retVal(2) = CInt(mtch3.Groups("campaignID").Value)
+                Dim campaignReg As New Regex("x-spread-campaignid: (?<campaignID>\d*)", RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
+                Dim mtchCampaign As Match = campaignReg.Match(content)
+                If mtchCampaign.Success Then retVal(2) = CInt(mtchCampaign.Groups("campaignID").Value)
             End If
 
             ' A zero ID counts as found. Only the -1 default means missing.
@@ -303,12 +303,12 @@ Public Class SpreadHelperLogic
 
         Dim aryUids As ArrayList
         Dim current As Integer
-        Dim reversed As Boolean = False
+        Dim resumed As Boolean = False
         If My.Settings.ndrLastMsgID <> "" Then
             Try
                 aryUids = Pop3Client.GetMessageUIDs
                 current = aryUids.IndexOf(My.Settings.ndrLastMsgID) + 1
-                reversed = (current > 0)
+                resumed = (current > 0)
             Catch ex As Exception
                 ReportError(ex)
             End Try
@@ -319,7 +319,7 @@ Public Class SpreadHelperLogic
         End If
 
         Dim hardBounceList As ArrayList = New ArrayList()
-        If Not reversed Then
+        If Not resumed Then
             current = 0
         End If
 
