@@ -170,11 +170,11 @@ Public Class SpreadHelperLogic
     Private Function ParseUnsubscribeInfo(ByVal content As String) As Integer()
         Try
             Dim retVal As Integer() = {-1, -1, -1}
-            Dim myRegex As Object = New Regex( _
+            Dim myRegex As New Regex( _
                 "Unsubscribe.aspx\?sub=(?<SubscriberID>\d*)&user=(?<SpreaderID>\d*)(&campid=(?<CampaignID>-?\d+))?", _
                 RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
 
-            Dim m As Match = myRegex.match(content)
+            Dim m As Match = myRegex.Match(content)
 
             ' \d* also matches an empty value. CInt then throws, and the catch logs the error and
             ' returns Nothing.
@@ -283,7 +283,7 @@ Public Class SpreadHelperLogic
     Public Sub Undelivered()
         ' Batch size for changeStatusHardDB. Each address is one SQL parameter, so a batch stays
         ' well under SQL Server's limit of 2100 parameters per command.
-        Dim maxHardBounceNumber As Object = 100
+        Dim maxHardBounceNumber As Integer = 100
 
         Dim Pop3Client As OpenPOP.POP3.POPClient = New OpenPOP.POP3.POPClient
 
@@ -445,21 +445,21 @@ Public Class SpreadHelperLogic
 
             ' Final-Recipient has the form "type; address", so the capture starts after the
             ' semicolon and is trimmed on return.
-            Dim recipientReg As Object = New Regex("Final-Recipient:[^;]*;(?<subscriber_email>[^\r\n]*)", RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
+            Dim recipientReg As New Regex("Final-Recipient:[^;]*;(?<subscriber_email>[^\r\n]*)", RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
             Dim mtchRecipient As Match = recipientReg.Match(content)
             If mtchRecipient.Success Then
                 recipientID = mtchRecipient.Groups("subscriber_email").Value
             End If
 
             ' Only the first Status: line in the content is read.
-            Dim statusReg As Object = New Regex("Status: (?<status>[^\r\n]*)", RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
+            Dim statusReg As New Regex("Status: (?<status>[^\r\n]*)", RegexOptions.IgnoreCase + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
             Dim mtchStatus As Match = statusReg.Match(content)
             If mtchStatus.Success Then
                 statusCode = mtchStatus.Groups("status").Value
             End If
 
-            Dim diagnosticReg As Object = New Regex("Diagnostic-Code: smtp;(?<Diagnostic_Code>.*)", RegexOptions.IgnoreCase + RegexOptions.Multiline + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
-            Dim diagnosticMtch As Match = diagnosticReg.match(content)
+            Dim diagnosticReg As New Regex("Diagnostic-Code: smtp;(?<Diagnostic_Code>.*)", RegexOptions.IgnoreCase + RegexOptions.Multiline + RegexOptions.ExplicitCapture + RegexOptions.Compiled)
+            Dim diagnosticMtch As Match = diagnosticReg.Match(content)
             If diagnosticMtch.Success Then
                 diagnosticCode = diagnosticMtch.Groups("Diagnostic_Code").Value
                 diagnosticCode = diagnosticCode.Replace("'", "''")
