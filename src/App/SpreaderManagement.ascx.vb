@@ -57,9 +57,9 @@ Public Class admin_Spread_SpreaderManagement
             Response.End()
         End If
 
-        Dim p As IIdentity
-        p = HttpContext.Current.User.Identity
-        If (p.Name Is Nothing Or p.Name = "") Then
+        Dim objIdentity As IIdentity
+        objIdentity = HttpContext.Current.User.Identity
+        If (objIdentity.Name Is Nothing Or objIdentity.Name = "") Then
             FormsAuthentication.RedirectToLoginPage()
             Response.End()
         End If
