@@ -16,12 +16,12 @@ Partial Class DesktopModules_Spread_CampaignTracking_Sent
     End Property
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim IIdentity As System.Security.Principal.IIdentity = HttpContext.Current.User.Identity
-        If IIdentity.Name Is Nothing Or IIdentity.Name = "" Then
+        Dim objIdentity As System.Security.Principal.IIdentity = HttpContext.Current.User.Identity
+        If objIdentity.Name Is Nothing Or objIdentity.Name = "" Then
             System.Web.Security.FormsAuthentication.RedirectToLoginPage()
             Response.End()
         End If
-        intUserID = Spread.Manager.UserM.intGetUserID(IIdentity.Name)
+        intUserID = Spread.Manager.UserM.intGetUserID(objIdentity.Name)
         Try
             If Not IsPostBack Then
                 Dim uriReferer As Uri = Request.UrlReferrer
