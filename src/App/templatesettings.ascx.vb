@@ -191,7 +191,7 @@ Public Class admin_Spread_TemplateSettings
     End Sub
 
     Private Function GetImagePath(ByVal strPath As Object) As String
-        Return CStr(Server.MapPath("~/" & System.Configuration.ConfigurationManager.AppSettings("Template")) & strPath)
+        Return Server.MapPath("~/" & System.Configuration.ConfigurationManager.AppSettings("Template")) & strPath
     End Function
 
     Protected Sub Tree_SelectedNodeChanged(ByVal sender As Object, ByVal e As EventArgs) Handles Tree.SelectedNodeChanged
