@@ -29,7 +29,7 @@ Public Class Signin
         End If
 
         UserM.LoginUser(email.Text.Trim, RememberCheckbox.Checked)
-        ' The payment pages (019, 061) take the account from the session.
+        ' The payment pages take the account from the session.
         Session("UserID") = UserM.intGetUserID(email.Text.Trim).ToString
 
         ' The user comes online in the list of his role, keyed by IP as UserM.LogoutUser expects.
