@@ -109,9 +109,9 @@ Public Class ManageUsers
             lblResult.Text = ""
             Try
 
-                Dim menuDB As New UsersDB
+                Dim db As New UsersDB
 
-                menuDB.UpdateUser(userId, Email.Text, SpreadSecurity.Encrypt(Password.Text))
+                db.UpdateUser(userId, Email.Text, SpreadSecurity.Encrypt(Password.Text))
                 lblResult.Text = "Password Saved"
                 ' The page finds the user by the e-mail in its query string: follow the new one.
                 Response.Redirect("~/Admin/ManageUsers.aspx?userId=" & userId & "&username=" & Server.UrlEncode(Email.Text), False)
