@@ -147,40 +147,40 @@ Public Class MenuBar_EmailCampaign_Funtion
             lbResult.Text = ddlViewCampaign.SelectedValue
             If isNew() Then
                 ' Each step is finished when the first table returned for it has at least one
-                ' row. tmpObject is reset to False before the next step so one result cannot
+                ' row. isStepFinished is reset to False before the next step so one result cannot
                 ' carry over.
-                Dim tmpObject As Object = False
+                Dim isStepFinished As Boolean = False
                 Dim tmpDs As DataSet
                 tmpDs = Manager.UserM.dsGetUserEmail(intUserID)
                 If Not tmpDs Is Nothing AndAlso tmpDs.Tables.Count > 0 Then
-                    tmpObject = (tmpDs.Tables(0).Rows.Count > 0)
+                    isStepFinished = (tmpDs.Tables(0).Rows.Count > 0)
 
                 End If
-                ApplyStepStyle(lblStepVerify, CBool(tmpObject))
+                ApplyStepStyle(lblStepVerify, isStepFinished)
 
 
-                tmpObject = False
+                isStepFinished = False
 
                 'Email Campaign
                 tmpDs = Manager.EmailCampaignM.dsGetSingleUserCampaign(intUserID)
 
                 If Not tmpDs Is Nothing AndAlso tmpDs.Tables.Count > 0 Then
-                    tmpObject = (tmpDs.Tables(0).Rows.Count > 0)
+                    isStepFinished = (tmpDs.Tables(0).Rows.Count > 0)
                 End If
 
-                ApplyStepStyle(lblStepCampaign, CBool(tmpObject))
+                ApplyStepStyle(lblStepCampaign, isStepFinished)
 
-                tmpObject = False
+                isStepFinished = False
 
 
                 ' Category
                 tmpDs = Manager.CategoryM.dsGetCategory(intUserID)
                 If Not tmpDs Is Nothing AndAlso tmpDs.Tables.Count > 0 Then
-                    tmpObject = (tmpDs.Tables(0).Rows.Count > 0)
+                    isStepFinished = (tmpDs.Tables(0).Rows.Count > 0)
                 End If
-                ApplyStepStyle(lblStepSubscription, CBool(tmpObject))
+                ApplyStepStyle(lblStepSubscription, isStepFinished)
 
-                tmpObject = False
+                isStepFinished = False
 
 
 
@@ -442,8 +442,8 @@ Public Class MenuBar_EmailCampaign_Funtion
 
     Private Sub SearchEmailCampaignByStatus(Optional ByVal intCurrentPage As Integer = 0, Optional ByVal strRowSorting As String = "cdate_created")
         Dim dvShowCategory As New DataView
-        Dim str As String = ddlViewCampaign.SelectedValue
-        Select Case str
+        Dim strView As String = ddlViewCampaign.SelectedValue
+        Select Case strView
             Case "View All Campaigns"
                 With dvShowCategory
                     .Table = Manager.EmailCampaignM.dsGetSingleUserCampaign(intUserID).Tables(0)
@@ -522,7 +522,7 @@ Public Class MenuBar_EmailCampaign_Funtion
     ''' displayed text. The status checks below compare against that display text, not against
     ''' status_id.
     ''' </summary>
-    Private Sub strCheckBoxSelected(ByVal strAction As String)
+    Private Sub UpdateCheckedCampaigns(ByVal strAction As String)
         Dim intRowCounting As Integer = 0
         Dim intCampaignID As Integer = 0
         Dim dgRow As DataGridItem
@@ -568,17 +568,17 @@ Public Class MenuBar_EmailCampaign_Funtion
     End Sub
 
     Private Sub bPause_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bPause.Click
-        strCheckBoxSelected("Pause")
+        UpdateCheckedCampaigns("Pause")
         LoadFilteredDataGrid(0, lbRow.Text)
     End Sub
 
     Private Sub bResume_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bResume.Click
-        strCheckBoxSelected("Resume")
+        UpdateCheckedCampaigns("Resume")
         LoadFilteredDataGrid(0, lbRow.Text)
     End Sub
 
     Private Sub bDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bDelete.Click
-        strCheckBoxSelected("Delete")
+        UpdateCheckedCampaigns("Delete")
         LoadFilteredDataGrid(0, lbRow.Text)
     End Sub
 
@@ -662,17 +662,17 @@ Public Class MenuBar_EmailCampaign_Funtion
 
 
     Protected Sub bPause2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bPause2.Click
-        strCheckBoxSelected("Pause")
+        UpdateCheckedCampaigns("Pause")
         LoadFilteredDataGrid(0, lbRow.Text)
     End Sub
 
     Protected Sub bResume2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bResume2.Click
-        strCheckBoxSelected("Resume")
+        UpdateCheckedCampaigns("Resume")
         LoadFilteredDataGrid(0, lbRow.Text)
     End Sub
 
     Protected Sub bDelete2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bDelete2.Click
-        strCheckBoxSelected("Delete")
+        UpdateCheckedCampaigns("Delete")
         LoadFilteredDataGrid(0, lbRow.Text)
     End Sub
 
