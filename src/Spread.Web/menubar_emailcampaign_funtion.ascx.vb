@@ -91,8 +91,7 @@ Public Class MenuBar_EmailCampaign_Funtion
 
     ''' <summary>
     ''' These are the status_id values stored for campaigns. They are used in RowFilter strings
-    ''' and passed to intUpdateCampaignStatus. isNew compares against the literals 1 and 4,
-    ''' which equal intSent and intSending.
+    ''' and passed to intUpdateCampaignStatus. isNew compares against intSent and intSending.
     ''' </summary>
     Private intAllExceptDeleted As Integer = -2
     Private intError As Integer = -1
@@ -206,7 +205,7 @@ Public Class MenuBar_EmailCampaign_Funtion
             If dt.Rows.Count > 0 Then
                 For i As Integer = 0 To dt.Rows.Count - 1
 
-                    If dt.Rows(i).Item("status_id") = 1 Or dt.Rows(i).Item("status_id") = 4 Then
+                    If dt.Rows(i).Item("status_id") = intSent Or dt.Rows(i).Item("status_id") = intSending Then
                         Return False
                     End If
                 Next
@@ -277,9 +276,9 @@ Public Class MenuBar_EmailCampaign_Funtion
                 ' month number. Day lists always offer 1..31, so an impossible day such as 31
                 ' Feb makes the Date constructor throw. The Catch below then shows the "valid
                 ' date range" message.
-                searchStartSDT = New Date(CInt(ddlStartYear.SelectedValue), CInt(tmpStartMonth.ToString), CInt(ddlStartDate.SelectedValue))
+                searchStartSDT = New Date(CInt(ddlStartYear.SelectedValue), tmpStartMonth, CInt(ddlStartDate.SelectedValue))
                 ' The end day is included: the search ends before the next day.
-                searchEndSDT = New Date(CInt(ddlEndYear.SelectedValue), CInt(tmpEndMonth.ToString), CInt(ddlEndDate.SelectedValue)).AddDays(1)
+                searchEndSDT = New Date(CInt(ddlEndYear.SelectedValue), tmpEndMonth, CInt(ddlEndDate.SelectedValue)).AddDays(1)
             End If
 
 
@@ -426,7 +425,7 @@ Public Class MenuBar_EmailCampaign_Funtion
         Next
 
         ' The year lists run from 2005 through next year.
-        For i = 2005 To CInt(Date.Today.AddYears(1).Year.ToString)
+        For i = 2005 To Date.Today.AddYears(1).Year
             ddlStartYear.Items.Add(i.ToString)
             ddlEndYear.Items.Add(i.ToString)
         Next
