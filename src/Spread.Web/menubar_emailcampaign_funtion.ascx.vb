@@ -130,8 +130,6 @@ Public Class MenuBar_EmailCampaign_Funtion
 
         ' Messages are cleared on every request, so they last for only one postback.
         lbError.Text = ""
-
-        lbError.Text = ""
         lbDate.Text = ""
 
 
@@ -228,7 +226,7 @@ Public Class MenuBar_EmailCampaign_Funtion
     ''' ignored here.
     ''' </summary>
     Private Sub DisplayEmailCampaign()
-        '2a. Get Email Campaign based on logon user
+        'Get Email Campaign based on logon user
         Dim dvShowCategory As New DataView
         With dvShowCategory
             .Table = Manager.EmailCampaignM.dsGetSingleUserCampaign(intUserID).Tables(0)
@@ -236,7 +234,7 @@ Public Class MenuBar_EmailCampaign_Funtion
             .Sort = "cdate_created desc"
         End With
 
-        '2c. DataBind 
+        'DataBind 
         dgEmailCampaign.DataSource = dvShowCategory
         dgEmailCampaign.DataBind()
         Paging()
