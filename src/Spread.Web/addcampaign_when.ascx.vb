@@ -22,7 +22,7 @@ Partial Public Class AddCampaign_When
     Private Const intExpired As Integer = 2  'Expired'
     Private Const intHold As Integer = 6  'Hold'
 
-    Private _intUserID As Object
+    Private _intUserID As Integer
 
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
 
