@@ -99,23 +99,23 @@ Public Class AddCampaign_Template
         Dim strParentPath As String = ""
         Dim row As DataRow
 
-        Dim tmp As TreeNode
+        Dim node As TreeNode
         For Each row In TemplateCategoryM.dsGetAllChildren(0).Tables(0).Rows
             intParentID = CInt(row("parent_id"))
             intCategoryID = CInt(row("tempcat_id"))
             strName = row("category_name").ToString
             strParentPath = row("parentPath").ToString
-            tmp = New TreeNode
-            tmp.Text = strName
-            tmp.Value = intCategoryID
-            Tree.FindNode(strParentPath).ChildNodes.Add(tmp)
+            node = New TreeNode
+            node.Text = strName
+            node.Value = intCategoryID
+            Tree.FindNode(strParentPath).ChildNodes.Add(node)
         Next
 
-        Dim tmpPrivate As New TreeNode
-        tmpPrivate.Value = -1
-        tmpPrivate.Expanded = True
-        tmpPrivate.Text = "Private"
-        Tree.FindNode(CStr(0)).ChildNodes.Add(tmpPrivate)
+        Dim nodePrivate As New TreeNode
+        nodePrivate.Value = -1
+        nodePrivate.Expanded = True
+        nodePrivate.Text = "Private"
+        Tree.FindNode(CStr(0)).ChildNodes.Add(nodePrivate)
 
     End Sub
     Private Sub LoadCampaign(ByVal intCampaignID As Integer)
@@ -172,7 +172,7 @@ Public Class AddCampaign_Template
     End Function
     Private Function strGetFileContent(ByVal strPhysicalPath As String) As String
 
-        Dim strContent As Object = ""
+        Dim strContent As String = ""
 
         If File.Exists(strPhysicalPath) Then
             Dim sr As New StreamReader(strPhysicalPath)
