@@ -173,8 +173,8 @@ Public Class admin_Spread_TemplateSettings
     End Sub
 
     Private Sub loadUserList()
-        Dim obj As New RolesDB()
-        allUsers.DataSource = obj.GetUsers()
+        Dim objRoles As New RolesDB()
+        allUsers.DataSource = objRoles.GetUsers()
         allUsers.DataBind()
         ' At index 0, "All" becomes the default and means no owner filter.
         allUsers.Items.Insert(0, "All")
