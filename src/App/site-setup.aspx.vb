@@ -79,7 +79,7 @@ Partial Public Class site_setup
             ' If it exists, then set the new value.
             If Not settingElement Is Nothing Then
 
-                settingElement.Value = ((CType(GridView1.Rows(i).FindControl("value"), TextBox).Text))
+                settingElement.Value = CType(GridView1.Rows(i).FindControl("value"), TextBox).Text
                 CType(doc.SelectSingleNode("/configuration/appSettings/add[@key='" & settingElement.Key & "']"), XmlElement).SetAttribute("value", settingElement.Value)
 
             End If
