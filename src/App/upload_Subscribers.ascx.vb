@@ -83,7 +83,7 @@ Public Class DesktopModules_Spread_upload_Subscribers
 
                     LoadSubscription(intSubscribeID)
 
-                    hlinkHome.NavigateUrl = "~/Management/Subscription/SubscriptionMgt.aspx".ToString
+                    hlinkHome.NavigateUrl = "~/Management/Subscription/SubscriptionMgt.aspx"
                     lbSubscription.NavigateUrl = "~/Management/Subscription/SubscriptionDetail.aspx?category_id=" & Request.QueryString("category_id")
                     hlReturn.NavigateUrl = "~/Management/Subscription/SubscriptionDetail.aspx?category_id=" & Request.QueryString("category_id")
                 End If
@@ -369,7 +369,7 @@ Public Class DesktopModules_Spread_upload_Subscribers
     End Function
 
     Private Function drGetImportHeader(ByVal strPhyscialPath As String, ByVal strFileName As String) As OleDbDataReader
-        Dim strExtention As Object
+        Dim strExtention As String
         Dim strConn As String
         Dim oleDbCmd As OleDbCommand
 
