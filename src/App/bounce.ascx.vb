@@ -86,17 +86,17 @@ Public Class DesktopModules_Spread_CampaignTracking_Bounce
     End Sub
 
     Protected Function getText() As String
-        Dim strXML As String = ""
+        Dim strText As String = ""
 
         ' Called while binding rows. Permanently deleted subscribers show this text in place of
         ' their address.
         If Me.Eval("status_id") = intPermanantlyDeleted Then
-            strXML = "Permanantly Deleted"
+            strText = "Permanantly Deleted"
         Else
-            strXML = Me.Eval("subscriber_email")
+            strText = Me.Eval("subscriber_email")
         End If
 
-        Return strXML
+        Return strText
     End Function
 
     Protected Function getURL() As String
