@@ -24,7 +24,7 @@ Partial Public Class admin_Spread_ViewImage
                 If Not Request.QueryString("Preview") Is Nothing And Request.QueryString("Preview") <> "" Then
                     ' The Template setting needs a trailing slash: "tpl/", tempID 5 and Preview
                     ' a.jpg give ~/tpl/5/a.jpg. If the setting is missing, this line throws.
-                    ImgPreview.ImageUrl = "~/" + System.Configuration.ConfigurationManager.AppSettings("Template").ToString + Request.QueryString("tempID") + "/" + Request.QueryString("Preview").ToString
+                    ImgPreview.ImageUrl = "~/" + System.Configuration.ConfigurationManager.AppSettings("Template").ToString + Request.QueryString("tempID") + "/" + Request.QueryString("Preview")
                 End If
             End If
         End If
