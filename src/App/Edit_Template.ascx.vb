@@ -162,15 +162,15 @@ Partial Class admin_Spread_Edit_Template
     End Sub
 
     Private Sub LoadTemplateFile(ByVal intTemplateID As Integer, Optional ByVal intCurrentPage As Integer = 0, Optional ByVal strRowSorting As String = "")
-        Dim h As New DataView
-        With h
+        Dim dv As New DataView
+        With dv
             .Table = TemplateFileM.dsGetFile(intTemplateID).Tables(0)
             If Not strRowSorting = "" Then
                 ' lbSort holds the direction, so the sort reads like "file_name desc".
                 .Sort = strRowSorting & " " & lbSort.Text
             End If
             gvUpload.PageIndex = intCurrentPage
-            gvUpload.DataSource = h
+            gvUpload.DataSource = dv
             gvUpload.DataBind()
         End With
     End Sub
@@ -386,24 +386,24 @@ Partial Class admin_Spread_Edit_Template
                 File.Delete(sFolder & "Thumbnail.jpg")
             End If
 
-            Dim i As System.Drawing.Image = System.Drawing.Image.FromFile(sFolder & strFileName)
-            Dim preview As System.Drawing.Image = i
+            Dim img As System.Drawing.Image = System.Drawing.Image.FromFile(sFolder & strFileName)
+            Dim preview As System.Drawing.Image = img
 
-            With i
+            With img
                 ' The longer side becomes thumbnailsize: 800x600 at 200 gives 200x150, and 600x800
                 ' gives 150x200.
                 If .Height > .Width Then
                     Dim ratio As Double = CDbl(.Width) / CDbl(.Height)
-                    i = i.GetThumbnailImage(CInt(thumbnailsize * ratio), thumbnailsize, Nothing, System.IntPtr.Zero)
+                    img = img.GetThumbnailImage(CInt(thumbnailsize * ratio), thumbnailsize, Nothing, System.IntPtr.Zero)
                 Else
                     Dim ratio As Double = CDbl(.Height) / CDbl(.Width)
-                    i = i.GetThumbnailImage(thumbnailsize, CInt(thumbnailsize * ratio), Nothing, System.IntPtr.Zero)
+                    img = img.GetThumbnailImage(thumbnailsize, CInt(thumbnailsize * ratio), Nothing, System.IntPtr.Zero)
                 End If
             End With
             ' Both images are released, so the preview file can be deleted or uploaded again.
             preview.Dispose()
-            i.Save(sFolder & "thumbnail.jpg")
-            i.Dispose()
+            img.Save(sFolder & "thumbnail.jpg")
+            img.Dispose()
         End If
     End Sub
 
@@ -521,7 +521,7 @@ Partial Class admin_Spread_Edit_Template
         Next
     End Sub
 
-    Protected Sub CheckBox1_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CBPrivate.CheckedChanged
+    Protected Sub CBPrivate_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CBPrivate.CheckedChanged
         If CBPrivate.Checked Then
             ' The tree check is cleared because the save methods test the tree before the private
             ' flag.
