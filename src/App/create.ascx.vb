@@ -20,10 +20,10 @@ Partial Public Class AddSubscription_Create
     End Sub
 
 #End Region
-    Private _intUserID As Object
+    Private _intUserID As Integer
     Private Property intUserID() As Integer
         Get
-            Return CInt(_intUserID)
+            Return _intUserID
         End Get
         Set(ByVal Value As Integer)
             _intUserID = Value
@@ -130,8 +130,7 @@ Partial Public Class AddSubscription_Create
         Return True
     End Function
     Private Function AddSubscription() As Integer
-        Dim intRecipientID As Integer = Spread.Manager.CategoryM.intAddCategory(Me.tbSubscriptionName.Text.Trim, 0, intUserID, "", intActive)
-        Return intRecipientID
+        Return Spread.Manager.CategoryM.intAddCategory(Me.tbSubscriptionName.Text.Trim, 0, intUserID, "", intActive)
     End Function
     Private Function isSubscriptionNameExist(ByVal strName As String) As Boolean
         Dim dsRecipient As DataSet = Spread.Manager.CategoryM.dsGetSingleCategory(intUserID, strName)
