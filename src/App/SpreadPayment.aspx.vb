@@ -27,7 +27,7 @@ Partial Class DesktopModules_Spread_SpreadPayment
         Else
             intUserID = CInt(Session("UserID"))
             ' The ID is stored back as a string, so CInt parses it again on every request.
-            Session("UserID") = CStr(intUserID.ToString)
+            Session("UserID") = intUserID.ToString
         End If
 
         ' Every first, non-postback load where the tier differs sends the notice email again.
@@ -63,14 +63,14 @@ Partial Class DesktopModules_Spread_SpreadPayment
 
     Private Sub LoadPreviousRecord(ByVal intLatestPeak As Integer)
         Dim dsGetPreviousPeak As DataSet = Spread.Manager.PeakSubscriberM.dsGetPreviousPeak(intUserID)
-        Dim dtGetLatestPeak As DataTable = dsGetPreviousPeak.Tables(0)
+        Dim dtGetPreviousPeak As DataTable = dsGetPreviousPeak.Tables(0)
         Dim dr As DataRow
-        Dim dtmLatestMonth As Date = DateTime.Now
+        Dim dtmPreviousMonth As Date = DateTime.Now
         ' -1 marks "no previous row", because a real peak is never below 0.
         Dim intPreviousSubscriber As Integer = -1
 
-        For Each dr In dtGetLatestPeak.Rows
-            dtmLatestMonth = dr.Item("month")
+        For Each dr In dtGetPreviousPeak.Rows
+            dtmPreviousMonth = dr.Item("month")
             intPreviousSubscriber = dr.Item("peak_subscriber")
         Next
 
@@ -111,14 +111,14 @@ Partial Class DesktopModules_Spread_SpreadPayment
         Dim strBody As String
         Dim dsGetUser As DataSet = Spread.Manager.UserM.dsGetUser(intUserID)
         Dim dtGetUser As DataTable = dsGetUser.Tables(0)
-        Dim strYahooEmail As String = ""
+        Dim strUserEmail As String = ""
         Dim strUserName As String = ""
         Dim dr As DataRow
 
         ' The last matching user row supplies the name and address. With no rows, both stay empty.
         For Each dr In dtGetUser.Rows
             strUserName = dr.Item("Name").ToString
-            strYahooEmail = dr.Item("Email").ToString
+            strUserEmail = dr.Item("Email").ToString
         Next
 
         ' A missing SpreadSubscriptionNotification setting throws here. A missing template file
@@ -130,13 +130,13 @@ Partial Class DesktopModules_Spread_SpreadPayment
         strBody = strBody.Replace("[PreviousPeak]", intPreviousPeak.ToString)
         strBody = strBody.Replace("[UpDownGrade]", strUpDownGrade)
         strBody = strBody.Replace("[LatestPeak]", intLatestPeak.ToString)
-        strBody = strBody.Replace("[Email]", strYahooEmail)
+        strBody = strBody.Replace("[Email]", strUserEmail)
 
         'send email to user.
-        Spread.Manager.EmailM.intSendEmail("Fabrikam Spread", ConfigurationManager.AppSettings("SMTPUser").ToString, strYahooEmail, strUpDownGrade & " of Spread Subscription", strBody)
+        Spread.Manager.EmailM.intSendEmail("Fabrikam Spread", ConfigurationManager.AppSettings("SMTPUser").ToString, strUserEmail, strUpDownGrade & " of Spread Subscription", strBody)
 
         ' The recipient address is returned so the page can show where the notice went.
-        Return strYahooEmail
+        Return strUserEmail
     End Function
 
     Private Function strGetFileContent(ByVal strPhyicalPath As String) As String
