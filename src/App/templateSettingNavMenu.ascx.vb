@@ -1,4 +1,4 @@
-' The menu between the template admin pages (021, 051, 057); its links are in the markup.
+' The menu between the template admin pages; its links are in the markup.
 Partial Public Class admin_Spread_templateSettingNavMenu
     Inherits System.Web.UI.UserControl
 
