@@ -134,7 +134,7 @@ Partial Public Class SubscribePage
         Dim objUsers As DataTable = UserM.dsGetUser(intUserID).Tables(0)
         If objUsers.Rows.Count > 0 Then
             With objUsers.Rows(0)
-                Dim strLogoPath, strImageVirtualPath As Object
+                Dim strLogoPath, strImageVirtualPath As String
                 strLogoPath = getSpreaderFilesPath() + "logo.jpg" 'logo file
                 strImageVirtualPath = String.Format("<img src=""http://{0}{1}{2}/logo.jpg"" border=""0"">", HttpContext.Current.Request.Url.Host & IIf(HttpContext.Current.Request.ApplicationPath = "/", "", HttpContext.Current.Request.ApplicationPath + "/"), ConfigurationManager.AppSettings("SpreaderFiles"), intUserID)
                 'check if logo file is avaliable
