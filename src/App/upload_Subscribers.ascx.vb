@@ -125,7 +125,7 @@ Public Class DesktopModules_Spread_upload_Subscribers
                 If strExtension <> ".txt" And strExtension <> ".csv" And strExtension <> ".xls" Then
                     lbInvalidEmail.Text = "* The file format must be .txt, .csv or .xls"
                 Else
-                    strPhyscialPath = Server.MapPath("~/" & ConfigurationManager.AppSettings("SpreadTemp")).ToString
+                    strPhyscialPath = Server.MapPath("~/" & ConfigurationManager.AppSettings("SpreadTemp"))
                     strFileName = UploadFile() & strExtension
                     ImportSubscriber(strPhyscialPath, strFileName)
                 End If
@@ -135,7 +135,7 @@ Public Class DesktopModules_Spread_upload_Subscribers
 
                     Dim arrHeader() As String = tbSubscriber.Text.Split(Environment.NewLine)
                     Dim arrFirstLine() As String = arrHeader(0).Split(",")
-                    strPhyscialPath = Server.MapPath("~/" & ConfigurationManager.AppSettings("SpreadTemp")).ToString
+                    strPhyscialPath = Server.MapPath("~/" & ConfigurationManager.AppSettings("SpreadTemp"))
                     If arrFirstLine.Length > 1 Or arrFirstLine(0).ToLower = "email address" Then
                         strFileName = strCreateTextFile(tbSubscriber.Text)
                     Else
@@ -197,7 +197,7 @@ Public Class DesktopModules_Spread_upload_Subscribers
         If FileUploadSubscriber.PostedFile.FileName Is Nothing = False And FileUploadSubscriber.PostedFile.FileName <> "" Then
             SaveLocation = ""
 
-            Dim strPhyscialPath As String = Server.MapPath("~/" & ConfigurationManager.AppSettings("SpreadTemp")).ToString
+            Dim strPhyscialPath As String = Server.MapPath("~/" & ConfigurationManager.AppSettings("SpreadTemp"))
             strFileName = Date.Now.Year.ToString & Date.Now.Month.ToString & Date.Now.Day.ToString & Date.Now.Hour.ToString & Date.Now.Minute.ToString & Date.Now.Second.ToString & Date.Now.Millisecond.ToString
 
             strExtension = Path.GetExtension(FileUploadSubscriber.FileName).ToLower
@@ -213,7 +213,7 @@ Public Class DesktopModules_Spread_upload_Subscribers
         Dim strFileName As String
         Dim strPhyscialPath As String
 
-        strPhyscialPath = Server.MapPath("~/" & System.Configuration.ConfigurationManager.AppSettings("SpreadTemp")).ToString
+        strPhyscialPath = Server.MapPath("~/" & System.Configuration.ConfigurationManager.AppSettings("SpreadTemp"))
 
         strFileName = Date.Now.Year.ToString & Date.Now.Month.ToString & Date.Now.Day.ToString & Date.Now.Hour.ToString & Date.Now.Minute.ToString & Date.Now.Second.ToString & Date.Now.Millisecond.ToString & ".txt"
         My.Computer.FileSystem.WriteAllText(strPhyscialPath + strFileName, strContent, False, System.Text.Encoding.Default)
