@@ -49,10 +49,10 @@ Partial Class admin_Spread_Edit_Template
             'Load Template
             If Not Request.QueryString("TemplateID") Is Nothing And Request.QueryString("TemplateID") <> "" Then
                 If ViewState("templateID") Is Nothing Then
-                    ViewState.Add("templateID", CType(Request.QueryString("TemplateID").ToString, Integer))
+                    ViewState.Add("templateID", CType(Request.QueryString("TemplateID"), Integer))
                 End If
-                LoadSpreadTemplate(CType(Request.QueryString("TemplateID").ToString, Integer))
-                LoadTemplateFile(CType(Request.QueryString("TemplateID").ToString, Integer))
+                LoadSpreadTemplate(CType(Request.QueryString("TemplateID"), Integer))
+                LoadTemplateFile(CType(Request.QueryString("TemplateID"), Integer))
 
                 ' In edit mode the source and preview already exist, so a new upload is optional.
                 RequiredFieldValidator2.Enabled = False
@@ -226,7 +226,7 @@ Partial Class admin_Spread_Edit_Template
         ' Empty upload slots are skipped, so BatchUpload can pass all ten controls.
         If Not upload.PostedFile.FileName Is Nothing And upload.PostedFile.FileName <> "" Then
 
-            Dim sFolder As String = Server.MapPath("~/" & ConfigurationManager.AppSettings("Template") & CType(intTemplateID, String) & "/").ToString
+            Dim sFolder As String = Server.MapPath("~/" & ConfigurationManager.AppSettings("Template") & CType(intTemplateID, String) & "/")
 
             If Not Directory.Exists(sFolder) Then
                 Directory.CreateDirectory(sFolder)
@@ -331,7 +331,7 @@ Partial Class admin_Spread_Edit_Template
                 'upload new file
                 UploadFile(fileSource, intTemplateID)
             Else
-                Dim sFolder As String = Server.MapPath("~/" & ConfigurationManager.AppSettings("Template") & CType(intTemplateID, String) & "/").ToString
+                Dim sFolder As String = Server.MapPath("~/" & ConfigurationManager.AppSettings("Template") & CType(intTemplateID, String) & "/")
                 ' With no new source uploaded, the editor text is written back over the current
                 ' source file.
                 WriteFileContent(sFolder + lbSource.Text, tbTemplate.Text)
@@ -374,7 +374,7 @@ Partial Class admin_Spread_Edit_Template
     Private Sub saveThumbnail(ByVal intTemplateID As Integer, ByVal thumbnailsize As Integer)
         If Not filePreview.PostedFile.FileName Is Nothing And filePreview.PostedFile.FileName <> "" Then
 
-            Dim sFolder As String = Server.MapPath("~/" & ConfigurationManager.AppSettings("Template") & CType(intTemplateID, String) & "/").ToString
+            Dim sFolder As String = Server.MapPath("~/" & ConfigurationManager.AppSettings("Template") & CType(intTemplateID, String) & "/")
 
             If Not Directory.Exists(sFolder) Then
                 Directory.CreateDirectory(sFolder)
