@@ -122,7 +122,7 @@ Partial Public Class SubscribePage
 
     Private Function GenerateSubscribePageHTML(ByVal intSubscriptionID As Integer) As String
         Dim strPath, strSubscriptionSite, strHTMLTemplate, strJavascriptLocation, strLogoWebSite, strSignUpAdvance As String
-        strPath = Server.MapPath("~/" & ConfigurationManager.AppSettings("SpreadSubscribeTemplate")).ToString()
+        strPath = Server.MapPath("~/" & ConfigurationManager.AppSettings("SpreadSubscribeTemplate"))
         strHTMLTemplate = strGetFileContent(strPath) 'read the template content
         strSubscriptionSite = "http://" + ConfigurationManager.AppSettings("subscriptionSite").ToString() + "SubscribeForm.aspx"
         strJavascriptLocation = "http://" + ConfigurationManager.AppSettings("subscriptionSite").ToString() + ConfigurationManager.AppSettings("SpreadJavascript").ToString()
