@@ -88,15 +88,15 @@ namespace ASP
 						// The target begins one character past "camid/<camid>" to skip the slash,
 						// so everything after it, including any appended query string, becomes the
 						// link.
-						removelink = OldPath.Substring(OldPath.IndexOf("camid/" + Conversions.ToString(camid)) + ("camid/" + Conversions.ToString(camid)).Length + 1);
+						removelink = OldPath.Substring(OldPath.IndexOf("camid/" + camid) + ("camid/" + camid).Length + 1);
 						removelink = removelink.Replace(cutlink, "://");
 					} else {
-						removelink = OldPath.Substring(OldPath.IndexOf("camid/" + Conversions.ToString(camid)) + ("camid/" + Conversions.ToString(camid)).Length + 1);
+						removelink = OldPath.Substring(OldPath.IndexOf("camid/" + camid) + ("camid/" + camid).Length + 1);
 						removelink = "http://" + removelink;
 					}
 					// The link is URL-encoded so its own ? and & characters stay inside the url
 					// parameter.
-					tempReturn = "~/tracking.aspx?subid=" + Conversions.ToString(subid) + "&camid=" + Conversions.ToString(camid) + "&url=" + Server.UrlEncode(removelink);
+					tempReturn = "~/tracking.aspx?subid=" + subid + "&camid=" + camid + "&url=" + Server.UrlEncode(removelink);
 				} catch (Exception ex) {
 					// A short path or a non-numeric id lands here; the request then goes on
 					// unrewritten.
